@@ -1,0 +1,10 @@
+Imports EasyServiceBusiness.ApplicationServices
+
+Public Class DatabaseCore
+    ''' <summary>
+    ''' Set this before any data call, because every ClientData method connects with it.
+    ''' </summary>
+    Public Shared EasyServiceConn As String
+    Public Shared EasyBuildReportConn As String
+
+End Class
