@@ -242,6 +242,7 @@ Public Class Enums
 		OnGoingHire = 7
 		Completed = 8
 		Invoiced = 9
+		ReadyToQuote = 10
 	End Enum
 
 	Public Enum JobListControls As Integer
@@ -694,6 +695,7 @@ Public Class Enums
            UnsuccessfulTimeframe = 37
            UnsuccessfulQuality = 38
            UnableToMeetRequirements = 39
+           CallOutOnly = 40
        End Enum
 
 	Public Enum KPIWorkType As Integer
@@ -718,6 +720,9 @@ Public Class Enums
 		JobCount_Emerg_Dispatched = 72
 		JobCount_Emerg_All = 73
 		JobCount_Sched_All = 74
+		EmergencyFirstVisitJobs = 9
+		PlannedFirstVisitJobs = 10
+		SpendFacilities = 11
 	End Enum
 
 #End Region
@@ -886,6 +891,34 @@ Public Class Enums
            Critical = 1
            SemiCritical = 2
            NonCritical = 3
+       End Enum
+
+       Public Enum JobPriority As Integer
+           Estimated = 4
+           Urgent = 5
+           Arrange = 6
+       End Enum
+
+       ''' <summary>
+       ''' DALDEFENJobView.WorkTypeID: 1 is the default emergency work type and 2 is scheduled.
+       ''' </summary>
+       Public Enum WorkType As Integer
+           WaitAndSee = 3
+           CallOutOnly = 4
+       End Enum
+
+       Public Enum ExcessStatusTypeID As Integer
+           ExcessCollected = 1
+           NotRequired = NewJobConsts.ExcessStatusID
+       End Enum
+
+       Public Enum DivisionTypeID As Integer
+           ServiceAndMultiTrade = NewJobConsts.DivisionID
+       End Enum
+
+       Public Enum UserPermissionAction As Integer
+           Add = 1
+           Remove = 2
        End Enum
 
        Public Class ReallocateTradeConsts

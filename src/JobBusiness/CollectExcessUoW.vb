@@ -44,7 +44,7 @@ Public Class CollectExcessUoW
             Dim job As New JobData.JobDetails(mJobViewID)
             job.Load()
 
-            Dim pt As New PaymentType(mPaymentMethodID)
+            Dim pt As New JobImmutables.PaymentType(mPaymentMethodID)
             pt.Load()
 
             conn.Open()

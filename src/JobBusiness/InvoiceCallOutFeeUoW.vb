@@ -138,7 +138,7 @@ Public Class InvoiceCallOutFeeUoW
                     End If
 
                     If mAddLostStatus Then
-                        JobDetails.UpdateToLost(conn, trans, mJobViewID, job.EasyBuildID, JobLossReason.CallOutOnly, easyBuildUserID, mUserID)
+                        JobDetails.UpdateToLost(conn, trans, mJobViewID, job.EasyBuildID, LostJobReasons.CallOutOnly, easyBuildUserID, mUserID)
                     End If
 
                     trans.Commit()

@@ -161,7 +161,7 @@ Namespace JobBusiness
 
                         'Add the warranty report
                         If mAddWarrantyReport = True Then
-                            Dim cWarranty As New JobData.JobDocs(mJobViewID, mUserID, Enums.JobDocTypes.Warranty_Report)
+                            Dim cWarranty As New JobData.JobDocs(mJobViewID, mUserID, Enums.JobAttachmentTypes.Warranty)
                             ' The name uses only minutes and seconds. A save at 14:07:32 gives
                             ' "Warranty_0732.pdf", so the same name can come back an hour later.
                             Dim WarrantyFileNo As String = "Warranty_" & DateTime.Now.ToString("mmss") & ".pdf"
@@ -320,7 +320,7 @@ Namespace JobBusiness
                                 Dim Deduction As Double = 0
                                 'Application specific code that provides the correct vendor cost
                                 'field item price(s) from the price list object grid dataset
-                                Dim rowPriceD() As DataRow = dtG.Select("GlassItemTypeID = " & Enums.GlassItemTypes.Service_or_accessory_charge & " And GlassItemSizeID = " & dt.Rows(iLoop)("GlassItemSizeID"))
+                                Dim rowPriceD() As DataRow = dtG.Select("GlassItemTypeID = " & Enums.GlassItemType.MultiplesDiscount & " And GlassItemSizeID = " & dt.Rows(iLoop)("GlassItemSizeID"))
                                 If rowPriceD.Length > 0 Then
                                     Deduction = rowPriceD(0)("VendorCompanyAmount")
                                 End If

@@ -176,7 +176,7 @@ Public Class ScheduledJobScheduleUoW
                             ' Rewind so the document is read from its start, whatever position the
                             ' caller left the stream at. The length is passed as text.
                             mScopeStream.Position = 0
-                            Dim doc As New JobDocs(mJobID, mUserID, Enums.JobDocumentTypes.Scope)
+                            Dim doc As New JobDocs(mJobID, mUserID, Enums.JobAttachmentTypes.Scope)
                             doc.SaveDoc(cn, tr, mScopeFilename, CStr(mScopeStream.Length), mScopeStream, Nothing)
                         End If
 

@@ -482,6 +482,41 @@ Namespace JobData
         End Function
 
         ''' <summary>
+        ''' Sets ER_DateTime to the given time, or back to null for Nothing.
+        ''' </summary>
+        Public Shared Function UpdateEnRouteTime(ByVal JobViewID As Integer, ByVal value As Date?, ByVal cn As SqlConnection, ByVal trans As SqlTransaction) As String
+            Return UpdateStageTime("ER_DateTime", "EnRoute", JobViewID, value, cn, trans)
+        End Function
+
+        Public Shared Function UpdateAcceptanceTime(ByVal JobViewID As Integer, ByVal value As Date?, ByVal cn As SqlConnection, ByVal trans As SqlTransaction) As String
+            Return UpdateStageTime("AC_DateTime", "Acceptance", JobViewID, value, cn, trans)
+        End Function
+
+        Public Shared Function UpdateRejectionTime(ByVal JobViewID As Integer, ByVal value As Date?, ByVal cn As SqlConnection, ByVal trans As SqlTransaction) As String
+            Return UpdateStageTime("JR_DateTime", "Rejection", JobViewID, value, cn, trans)
+        End Function
+
+        Private Shared Function UpdateStageTime(ByVal column As String, ByVal stage As String, ByVal JobViewID As Integer, ByVal value As Date?, ByVal cn As SqlConnection, ByVal trans As SqlTransaction) As String
+            Dim strError As String = ""
+            Try
+                PrepareConnection(cn)
+
+                Using cm As SqlCommand = cn.CreateCommand
+                    PrepareCommand(cm, trans)
+                    cm.CommandText = "UPDATE DALDEFENJobView SET " & column & " = @Value WHERE ID = @ID"
+                    cm.CommandType = CommandType.Text
+                    cm.Parameters.AddWithValue("@Value", If(value.HasValue, CObj(value.Value), DBNull.Value))
+                    cm.Parameters.AddWithValue("@ID", JobViewID)
+                    cm.ExecuteNonQuery()
+                End Using
+            Catch ex As Exception
+                strError = "Error while updating " & stage & " time. Desc:" & ex.Message
+            End Try
+
+            Return strError
+        End Function
+
+        ''' <summary>
         ''' This sets ER_DateTime back to null, so the job reads as never en route.
         ''' </summary>
         Public Shared Function ClearEnRouteTime(ByVal JobViewID As Integer, ByVal cn As SqlClient.SqlConnection, ByVal trans As SqlClient.SqlTransaction) As String
@@ -2066,7 +2101,7 @@ Namespace JobData
                 cm.Parameters.AddWithValue("@CompanyID", info.CompanyID)
                 cm.Parameters.AddWithValue("@DivisionID", DivisionTypeID.ServiceAndMultiTrade)
 
-                cm.Parameters.AddWithValue("@StatusID", JobStatusID.Registered)
+                cm.Parameters.AddWithValue("@StatusID", EasyBuildJobStatus.Registered)
 
                 cm.Parameters.AddWithValue("@ScopeID", 39)
                 cm.Parameters.AddWithValue("@ProductTypeID", 3)
@@ -2172,9 +2207,9 @@ Namespace JobData
                 cm.Parameters.AddWithValue("@DivisionID", DivisionTypeID.ServiceAndMultiTrade)
 
                 If info.WorkTypeID = 2 Then
-                    cm.Parameters.AddWithValue("@StatusID", JobStatusID.Registered)
+                    cm.Parameters.AddWithValue("@StatusID", EasyBuildJobStatus.Registered)
                 Else
-                    cm.Parameters.AddWithValue("@StatusID", JobStatusID.ReadyToQuote)
+                    cm.Parameters.AddWithValue("@StatusID", EasyBuildJobStatus.ReadyToQuote)
                 End If
 
                 cm.Parameters.AddWithValue("@ScopeID", 39)

@@ -1,7 +1,7 @@
 Imports EasyServiceBusiness.UserData
 Imports EasyServiceBusiness.EHADB
 Imports System.Data.SqlClient
-Imports EasyServiceBusiness.JobData.Enums
+Imports EasyServiceBusiness.Enums
 
 Namespace JobData
     ''' <summary>

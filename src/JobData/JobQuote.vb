@@ -414,7 +414,7 @@ Namespace JobData
                 ' or removed twice. This method never changes the Accepted flag itself, so calling
                 ' it again before that flag changes would apply the amounts again.
                 Select Case integrationMode
-                    Case Enums.QuoteIntegrationMode.Automatic
+                    Case Enums.QuoteIntegrationMode.Add
                         If header.Accepted Then
                             integrationsuccessful = False
                         Else
@@ -422,7 +422,7 @@ Namespace JobData
                             ' integrated, so True here means proceed.
                             integrationsuccessful = True 'This is not a mistake
                         End If
-                    Case Enums.QuoteIntegrationMode.AutomaticRejection
+                    Case Enums.QuoteIntegrationMode.Revert
                         If header.Accepted Then
                             integrationsuccessful = True
                         Else
@@ -445,12 +445,12 @@ Namespace JobData
                     ' price 200 + 80 = 280. Rejection subtracts the same header values. No floor
                     ' is applied, so a result can go below zero.
                     Select Case integrationMode
-                        Case Enums.QuoteIntegrationMode.Automatic
+                        Case Enums.QuoteIntegrationMode.Add
                             newVendorAmount = JobVendor.VendorPrice + headerVendorCost
                             newMaterials = JobPrice.MaterialSpend + headerMaterials
                             newJobAmount = JobPrice.JobAmount + headerJobAmount
                             integrationType = "acceptance"
-                        Case Enums.QuoteIntegrationMode.AutomaticRejection
+                        Case Enums.QuoteIntegrationMode.Revert
                             newVendorAmount = JobVendor.VendorPrice - headerVendorCost
                             newMaterials = JobPrice.MaterialSpend - headerMaterials
                             newJobAmount = JobPrice.JobAmount - headerJobAmount

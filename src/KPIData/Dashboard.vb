@@ -98,7 +98,7 @@ Public Class Dashboard
         ''' </summary>
         Private Sub Configure()
             Select Case mID
-                Case Enums.KPIs.EmergencyArrivedIn60
+                Case Enums.KPIs.Arrival60Mins
                     mStoredProcName = "prSEL_EHAKPIArrivalTimeCounts"
                     AddStandardParameters()
                     Dim p As New SqlParameter("@ArrivalTime", SqlDbType.Int)
@@ -112,7 +112,7 @@ Public Class Dashboard
                     mIsReliant = True
                     mReliantOn = Enums.KPIs.JobCount_Emerg_Arrived
 
-                Case Enums.KPIs.EmergencyArrivedIn90
+                Case Enums.KPIs.Arrival90Mins
                     mStoredProcName = "prSEL_EHAKPIArrivalTimeCounts"
                     AddStandardParameters()
                     Dim p As New SqlParameter("@ArrivalTime", SqlDbType.Int)
@@ -127,7 +127,7 @@ Public Class Dashboard
 
                 Case Enums.KPIs.PlannedFirstVisitJobs
 
-                Case Enums.KPIs.EmergencyFullRepairs
+                Case Enums.KPIs.FullRepairRate
                     mStoredProcName = "prSEL_EHAKPIFullRepairCounts"
                     AddStandardParameters()
                     Dim p As New SqlParameter("@CompleteCode", SqlDbType.VarChar)
@@ -153,7 +153,7 @@ Public Class Dashboard
 
                 Case Enums.KPIs.SpendFacilities
 
-                Case Enums.KPIs.EmergencyOnSchedule
+                Case Enums.KPIs.DispatchTime
                     mStoredProcName = "prSEL_EHAKPIDispatchTimeCounts"
                     AddStandardParameters()
                     Dim p As New SqlParameter("@DispatchTime", SqlDbType.Int)

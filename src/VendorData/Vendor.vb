@@ -1014,24 +1014,24 @@ Namespace VendorData
                             RecordExists = True
                             If getHourlyRatePrice Then
                                 Select Case jobPriceType
-                                    Case Enums.PriceTypes.InHoursMetro
+                                    Case Enums.PriceTypes.InHours
                                         price = IIf(IsDBNull(dr("InHoursHourlyRate")), 0, dr("InHoursHourlyRate"))
 
-                                    Case Enums.PriceTypes.OutHoursMetro
+                                    Case Enums.PriceTypes.OutHours
                                         price = IIf(IsDBNull(dr("OutHoursHourlyRate")), 0, dr("OutHoursHourlyRate"))
 
-                                    Case Enums.PriceTypes.PublicHolidayMetro
+                                    Case Enums.PriceTypes.PublicHoliday
                                         price = IIf(IsDBNull(dr("PublicHolidayHourlyRate")), 0, dr("PublicHolidayHourlyRate"))
                                 End Select
                             Else
                                 Select Case jobPriceType
-                                    Case Enums.PriceTypes.InHoursMetro
+                                    Case Enums.PriceTypes.InHours
                                         price = IIf(IsDBNull(dr("InHoursPrice")), 0, dr("InHoursPrice"))
 
-                                    Case Enums.PriceTypes.OutHoursMetro
+                                    Case Enums.PriceTypes.OutHours
                                         price = IIf(IsDBNull(dr("OutHoursPrice")), 0, dr("OutHoursPrice"))
 
-                                    Case Enums.PriceTypes.PublicHolidayMetro
+                                    Case Enums.PriceTypes.PublicHoliday
                                         price = IIf(IsDBNull(dr("PublicHolidayPrice")), 0, dr("PublicHolidayPrice"))
                                 End Select
                             End If
@@ -1071,25 +1071,25 @@ Namespace VendorData
                             RecordExists = True
                             If getHourlyRatePrice Then
                                 Select Case jobPriceType
-                                    Case Enums.PriceTypes.InHoursMetro
+                                    Case Enums.PriceTypes.InHours
                                         price = IIf(IsDBNull(dr("DefaultInHoursHourlyRate")), 0, dr("DefaultInHoursHourlyRate"))
 
-                                    Case Enums.PriceTypes.OutHoursMetro
+                                    Case Enums.PriceTypes.OutHours
                                         price = IIf(IsDBNull(dr("DefaultOutHoursHourlyRate")), 0, dr("DefaultOutHoursHourlyRate"))
 
-                                    Case Enums.PriceTypes.PublicHolidayMetro
+                                    Case Enums.PriceTypes.PublicHoliday
                                         price = IIf(IsDBNull(dr("DefaultPublicHolidayHourlyRate")), 0, dr("DefaultPublicHolidayHourlyRate"))
                                 End Select
                             Else
 
                                 Select Case jobPriceType
-                                    Case Enums.PriceTypes.InHoursMetro
+                                    Case Enums.PriceTypes.InHours
                                         price = IIf(IsDBNull(dr("DefaultInHoursPrice")), 0, dr("DefaultInHoursPrice"))
 
-                                    Case Enums.PriceTypes.OutHoursMetro
+                                    Case Enums.PriceTypes.OutHours
                                         price = IIf(IsDBNull(dr("DefaultOutHoursPrice")), 0, dr("DefaultOutHoursPrice"))
 
-                                    Case Enums.PriceTypes.PublicHolidayMetro
+                                    Case Enums.PriceTypes.PublicHoliday
                                         price = IIf(IsDBNull(dr("DefaultPublicHolidayPrice")), 0, dr("DefaultPublicHolidayPrice"))
                                 End Select
 
