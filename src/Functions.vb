@@ -106,7 +106,7 @@ Public Class Functions
         ' With RegexOptions.ECMAScript, \d and the letter ranges match ASCII only.
         If Regex.IsMatch(password, "\d+", RegexOptions.ECMAScript) Then strength += 1 '//Numbers
         If Regex.IsMatch(password, "[a-z]", RegexOptions.ECMAScript) AndAlso Regex.IsMatch(password, "[A-Z]", RegexOptions.ECMAScript) Then strength += 1 '//Both upper and lower case
-        If Regex.IsMatch(password, "[!,@,#,$,%,^,&,*,?,_,~,-,£,(,)]", RegexOptions.ECMAScript) Then strength += 1 '//Special characters
+        If Regex.IsMatch(password, "[!,@,#,$,%,^,&,*,?,_,~,\-,£,(,)]", RegexOptions.ECMAScript) Then strength += 1 '//Special characters
 
         Return strength
     End Function
