@@ -543,7 +543,8 @@ Public Class ScriptWorkflow
                     End Using
                     '*** Get rid of the data rows we are keeping 
                     For Each idRow As DataRow In safeKyes
-                        orphansTable.Rows.Remove(idRow)
+                        ' A row kept twice, or a kept parent already removed above, is detached.
+                        If idRow.RowState <> DataRowState.Detached Then orphansTable.Rows.Remove(idRow)
                     Next
                     orphansTable.AcceptChanges()
                     '*** Just delete the rest

@@ -213,9 +213,9 @@ Namespace AdminData
             Dim rowTS As New TimeSpan(thresholdTime.Hour, thresholdTime.Minute, 0)
             Dim dt As DataTable = GetTimeSlotDT(True)
             For i = 0 To dt.Rows.Count - 1
-                ' Both bounds are strict. For a 9:00–10:00 slot, neither 9:00 nor 10:00 matches,
-                ' but 9:01 does.
-                If rowTS > CType(dt.Rows.Item(i).Item("StartTimeSpan"), TimeSpan) And rowTS < CType(dt.Rows.Item(i).Item("EndTimeSpan"), TimeSpan) Then
+                ' The start is inside the slot and the end is not. For a 9:00–10:00 slot, 9:00
+                ' matches but 10:00 does not (it belongs to a slot starting at 10:00).
+                If rowTS >= CType(dt.Rows.Item(i).Item("StartTimeSpan"), TimeSpan) And rowTS < CType(dt.Rows.Item(i).Item("EndTimeSpan"), TimeSpan) Then
                     rowNum = i
                     Exit For
                 End If

@@ -25,7 +25,7 @@
 '
 ' Calling a procedure:
 ' - Each header parameter is bound as the SQLite named parameter @Name (names match without regard
-'   to case): the value the caller sent; if the caller sent NULL or left it out, the header default;
+'   to case): the value the caller sent (NULL included); if the caller left it out, the header default;
 '   else NULL. A parameter the caller sent that is not in the header is bound too (so sp_executesql
 '   and loose headers work). An @name used in the body that nothing binds is NULL.
 ' - Table-valued parameters: a parameter declared "@X TypeName READONLY" (or any TVP sent) becomes a

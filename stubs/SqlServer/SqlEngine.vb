@@ -253,7 +253,7 @@ Friend Class SqlEngine
                         tvps(pp.Name) = If(a, New CallArg With {.Name = pp.Name})
                         If a IsNot Nothing AndAlso tableTypes.ContainsKey(pp.TypeName) Then a.TvpTypeName = pp.TypeName
                         If a Is Nothing Then tvps(pp.Name).TvpTypeName = pp.TypeName
-                    ElseIf a Is Nothing OrElse a.IsDefault OrElse IsDBNull(a.Value) OrElse a.Value Is Nothing Then
+                    ElseIf a Is Nothing OrElse a.IsDefault Then
                         binds(pp.Name) = pp.DefaultValue
                     Else
                         binds(pp.Name) = a.Value

@@ -1,5 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.IO
+Imports System.Runtime.CompilerServices
 
 ''' <summary>
 ''' Starts the SQL Server stand-in in-process on a free loopback port with a fresh database built
@@ -11,14 +12,17 @@ Public Class DbFixture
     Private ReadOnly server As SqlServerStandIn.TdsServer
 
     Public Sub New()
-        Dim dir As New DirectoryInfo(AppContext.BaseDirectory)
-        Do Until Directory.Exists(Path.Combine(dir.FullName, "db")) AndAlso Directory.Exists(Path.Combine(dir.FullName, "src"))
-            dir = dir.Parent
-        Loop
-        server = New SqlServerStandIn.TdsServer(Path.Combine(dir.FullName, "db"), 0)
+        server = New SqlServerStandIn.TdsServer(DbFolder(), 0)
         server.Start()
         DatabaseCore.EasyServiceConn = $"Data Source=127.0.0.1,{server.Port};Initial Catalog=EasyService;User ID=sa;Password=sa;Encrypt=False"
     End Sub
+
+    ''' <summary>
+    ''' The repository's db folder, found from this source file's path (tests/EasyServiceBusiness.Tests/).
+    ''' </summary>
+    Private Shared Function DbFolder(<CallerFilePath> Optional sourceFile As String = "") As String
+        Return Path.GetFullPath(Path.Combine(Path.GetDirectoryName(sourceFile), "..", "..", "db"))
+    End Function
 
     ''' <summary>
     ''' Runs SQL text with @p0, @p1, ... bound to the values, and returns the rows affected.
