@@ -52,11 +52,12 @@ Public Class JobDocs
         Using cn As New SqlConnection(EasyServiceConn)
             Using cmd As New SqlCommand("prSEL_DALDEFENJobViewDoc", cn)
                 cmd.CommandType = CommandType.StoredProcedure
+                cmd.Parameters.AddWithValue("@ID", DocID)
                 cmd.Parameters.AddWithValue("@JobID", jobID)
                 cmd.Connection.Open()
                 Using da As New SqlClient.SqlDataAdapter(cmd)
                     da.Fill(ds)
-                    ' Returns the Comments of the first row only. An empty result set throws here.
+                    ' Returns the Comments of attachment DocID. An empty result set throws here.
                     ' Returning inside the Using blocks still disposes the adapter, command and
                     ' connection.
                     Return ds.Tables(0).Rows(0)("Comments")
@@ -135,9 +136,8 @@ Public Class JobDocs
         fileType = System.IO.Path.GetExtension(filePath)
         filename = System.IO.Path.GetFileNameWithoutExtension(filePath)
 
-        ' VB declares the upper bound, not the count, so the array holds fileLength + 1 bytes. For
-        ' 1024 that is 1025, and the last byte stays zero.
-        Dim fileAtt(fileLength) As Byte
+        ' VB declares the upper bound, not the count, so the bound is fileLength - 1.
+        Dim fileAtt(fileLength - 1) As Byte
         fileStream.Read(fileAtt, 0, fileLength)
 
         Using cmd = cn.CreateCommand

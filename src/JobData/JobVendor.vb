@@ -55,8 +55,8 @@ Public Class JobVendor
     End Function
 
     ''' <summary>
-    ''' cn must be closed on entry. It is opened below and closed again by CloseConnection when the
-    ''' reader is disposed.
+    ''' A closed cn is opened below and closed again by CloseConnection when the reader is disposed;
+    ''' an open cn (the caller's, with its transaction tr) is left open.
     ''' </summary>
     Public Function Load(cn As SqlConnection, tr As SqlTransaction) As String
 
@@ -74,8 +74,10 @@ Public Class JobVendor
                 cmd.CommandType = CommandType.Text
 
                 cmd.Parameters.AddWithValue("@ID", jobViewID)
-                cmd.Connection.Open()
-                Using reader As SqlDataReader = cmd.ExecuteReader(System.Data.CommandBehavior.CloseConnection)
+                cmd.Transaction = tr
+                Dim opened As Boolean = cn.State <> ConnectionState.Open
+                If opened Then cmd.Connection.Open()
+                Using reader As SqlDataReader = cmd.ExecuteReader(IIf(opened, System.Data.CommandBehavior.CloseConnection, System.Data.CommandBehavior.Default))
                     ' A vendor with several contacts yields several rows, and the last row read
                     ' wins. With no matching row, every field keeps its earlier value.
                     While reader.Read()

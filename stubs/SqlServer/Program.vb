@@ -49,6 +49,8 @@
 ' - Row counts (for ExecuteNonQuery) are always sent; SET NOCOUNT ON is ignored.
 ' SQL batches and sp_executesql text (parameterised CommandType.Text) run through the same
 ' splitting and rewrites, with parameters bound the same way.
+' Text that is only a procedure call, "[EXEC] name @a, @b" or "name @P = @a", runs that procedure
+' with those arguments (the text's own parameters or literals), as SQL Server does.
 '
 ' Types. Values are stored as SQLite values: integers, bit (0/1), decimal/money and float as REAL,
 ' strings as TEXT, binary as BLOB, and dates as TEXT: datetime parameters arrive as

@@ -3,6 +3,7 @@
 ' result-set typing and the T-SQL functions registered on the connection.
 Imports System.Globalization
 Imports System.IO
+Imports System.Text.RegularExpressions
 Imports Microsoft.Data.Sqlite
 
 Friend Class ProcParam
@@ -221,6 +222,8 @@ Friend Class SqlEngine
     ' ---------- running ----------
 
     Public Function RunBatch(sql As String) As ExecResult
+        Dim direct = DirectCall(sql, New List(Of CallArg))
+        If direct IsNot Nothing Then Return direct
         Dim res As New ExecResult
         raised = Nothing
         Try
@@ -230,6 +233,34 @@ Friend Class SqlEngine
             res.ErrorMessage = ErrorText(ex)
         End Try
         Return res
+    End Function
+
+    ''' <summary>
+    ''' Text that calls a stored procedure ("[EXEC] name @a, @b" or "name @P = @a"): runs the procedure with
+    ''' the arguments taken from the text's own parameters or literals; Nothing for any other text.
+    ''' </summary>
+    Private Function DirectCall(text As String, args As List(Of CallArg)) As ExecResult
+        Dim m = Regex.Match(text, "^\s*(?:EXEC(?:UTE)?\s+)?(?:\[?dbo\]?\.)?\[?(\w+)\]?\s*(.*?)\s*;?\s*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+        Dim p As ProcDef = Nothing
+        If Not m.Success OrElse Not procs.TryGetValue(m.Groups(1).Value, p) Then Return Nothing
+        Dim callArgs As New List(Of CallArg)
+        Dim parts = If(m.Groups(2).Value = "", Array.Empty(Of String)(), m.Groups(2).Value.Split(","c))
+        For i = 0 To parts.Length - 1
+            Dim part = parts(i).Trim()
+            Dim name = If(i < p.Params.Count, p.Params(i).Name, "")
+            Dim eq = part.IndexOf("="c)
+            If eq > 0 AndAlso part.StartsWith("@") Then name = part.Substring(1, eq - 1).Trim() : part = part.Substring(eq + 1).Trim()
+            If part.StartsWith("@") Then
+                Dim src = args.FirstOrDefault(Function(a) a.Name.Equals(part.Substring(1), StringComparison.OrdinalIgnoreCase))
+                callArgs.Add(If(src Is Nothing, New CallArg With {.Name = name}, New CallArg With {.Name = name, .Value = src.Value, .Type = src.Type, .TvpColumns = src.TvpColumns, .TvpRows = src.TvpRows, .TvpTypeName = src.TvpTypeName}))
+            ElseIf part.Equals("NULL", StringComparison.OrdinalIgnoreCase) Then
+                callArgs.Add(New CallArg With {.Name = name})
+            Else
+                Dim l As Long
+                callArgs.Add(New CallArg With {.Name = name, .Value = If(Long.TryParse(part, l), CObj(l), part.Trim("'"c))})
+            End If
+        Next
+        Return RunProc(p.Name, callArgs)
     End Function
 
     Public Function RunProc(procName As String, args As List(Of CallArg)) As ExecResult
@@ -243,6 +274,8 @@ Friend Class SqlEngine
             Dim p As ProcDef = Nothing
             If procName.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) Then
                 If args.Count = 0 Then Throw New InvalidOperationException("sp_executesql needs a statement")
+                Dim direct = DirectCall(Convert.ToString(args(0).Value), args.Skip(2).ToList())
+                If direct IsNot Nothing Then Return direct
                 stmts = SplitStatements(Convert.ToString(args(0).Value)).Select(Function(s) Rewrite(s)).ToList()
                 rest = args.Skip(2)
             ElseIf procs.TryGetValue(procName, p) Then
@@ -426,7 +459,7 @@ Friend Class SqlEngine
         If d.Contains("BIT") OrElse d.Contains("BOOL") Then Return TdsType.Bit
         If d.Contains("DEC") OrElse d.Contains("NUMERIC") OrElse d.Contains("MONEY") Then
             Dim scale = If(d.Contains("MONEY"), 4, 2)
-            Dim m = System.Text.RegularExpressions.Regex.Match(d, "\(\s*(\d+)\s*(,\s*(\d+)\s*)?\)")
+            Dim m = Regex.Match(d, "\(\s*(\d+)\s*(,\s*(\d+)\s*)?\)")
             If m.Success Then scale = If(m.Groups(3).Success, Integer.Parse(m.Groups(3).Value), 0)
             Return TdsType.Dec(CByte(Math.Min(scale, 38)))
         End If
