@@ -102,7 +102,7 @@ Namespace JobData
             Dim strError As String = ""
             Try
                 Using cn As New SqlClient.SqlConnection(EasyServiceConn)
-                    Call Load(cn, Nothing)
+                    strError = Load(cn, Nothing)
                 End Using
 
             Catch ex As Exception
@@ -202,11 +202,11 @@ Namespace JobData
                                 ArrivalDateTime = GetDisplayDateTime(CStr(rdr("ArrivalTime")))
                             End If
                             If Not IsDBNull(rdr("AsbestosReportRequestedTime")) Then
-                                AsbestosReportRequestedDateTime = GetDisplayDateTime(CStr(rdr("AsbestosReportRequestedTime")))
+                                AsbestosReportRequestedDateTime = rdr("AsbestosReportRequestedTime")
                             End If
 
                             If Not IsDBNull(rdr("AsbestosReportReceivedTime")) Then
-                                AsbestosReportReceivedDateTime = GetDisplayDateTime(CStr(rdr("AsbestosReportReceivedTime")))
+                                AsbestosReportReceivedDateTime = rdr("AsbestosReportReceivedTime")
                             End If
 
                             ' JC_DateTime holds the full completion date and is Nothing when the
