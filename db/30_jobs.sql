@@ -641,23 +641,19 @@ WHERE jv.ID = @ID;
 GO
 
 -- The EasyBuild job's site address (both procedure names are used by the library).
-CREATE PROCEDURE prSEL_JobSiteAddressByJobID @JobID int AS
+CREATE VIEW JobSiteAddress AS
 SELECT jd.ID AS JobID, jd.StreetNumber, jd.StreetName, jd.StreetTypeID, stt.Code AS StreetType, jd.SuburbID,
     sub.Name AS Suburb, jd.StateID, st.Code AS State, jd.PostCode
 FROM AttachJobDetails jd
     LEFT JOIN AttachMenuStreetType stt ON stt.ID = jd.StreetTypeID
     LEFT JOIN AttachMenuCountryStateCitySuburb sub ON sub.ID = jd.SuburbID
     LEFT JOIN AttachMenuCountryState st ON st.ID = jd.StateID
-WHERE jd.ID = @JobID;
+GO
+CREATE PROCEDURE prSEL_JobSiteAddressByJobID @JobID int AS
+SELECT * FROM JobSiteAddress WHERE JobID = @JobID;
 GO
 CREATE PROCEDURE prSEL_JobDetailsSiteAddressByJobID @JobID int AS
-SELECT jd.ID AS JobID, jd.StreetNumber, jd.StreetName, jd.StreetTypeID, stt.Code AS StreetType, jd.SuburbID,
-    sub.Name AS Suburb, jd.StateID, st.Code AS State, jd.PostCode
-FROM AttachJobDetails jd
-    LEFT JOIN AttachMenuStreetType stt ON stt.ID = jd.StreetTypeID
-    LEFT JOIN AttachMenuCountryStateCitySuburb sub ON sub.ID = jd.SuburbID
-    LEFT JOIN AttachMenuCountryState st ON st.ID = jd.StateID
-WHERE jd.ID = @JobID;
+SELECT * FROM JobSiteAddress WHERE JobID = @JobID;
 GO
 
 -- The key (primary) contact's address parts as text.
