@@ -85,7 +85,7 @@ Public Class CollectExcessUoW
                             ' The cancelled update, the lost update and the note commit or roll
                             ' back together.
                             JobData.JobDetails.UpdateToCancelled(mJobViewID, conn, trans)
-                            JobData.JobDetails.UpdateToLost(conn, trans, mJobViewID, easyBuildID, 0, easyBuildUserID, mUserID)
+                            JobData.JobDetails.UpdateToLost(conn, trans, mJobViewID, easyBuildID, LostJobReasons.JobCancelled, easyBuildUserID, mUserID)
                             Dim NoteText As String = "Customer decided not to proceed with the job"
                             Dim Note As New JobData.JobNotes(mJobViewID, NoteText, mUserName, JobNoteTypes.Lost_Reason)
                             Note.Save(conn, trans)
@@ -94,7 +94,7 @@ Public Class CollectExcessUoW
 
                     End Select
 
-                    JobDetails.UpdateCallerEmail(conn, trans, easyBuildID, mCallerEmail)
+                    JobDetails.UpdateCallerEmail(conn, trans, mJobViewID, mCallerEmail)
 
                     trans.Commit()
                     ok = True
