@@ -21,7 +21,7 @@ Module Program
         Show("Suburb", ApplicationServices.Zone.GetSuburbID(suburb, suburbID, postcode, stateID), $"{suburb} {postcode} is suburb {suburbID} in state {stateID}")
         Show("Zone", ApplicationServices.Zone.GetZoneBySuburbID(suburbID, zoneID), $"zone {zoneID}")
         Show("Job type", ApplicationServices.JobType.GetJobTypeID(jobTypeCode, companyID, jobTypeID), $"{jobTypeCode} is job type {jobTypeID}")
-        Show("ETA", ApplicationServices.ETA.GetETA(suburbID, jobTypeID, eta), $"{eta} minutes")
+        Show("ETA", ApplicationServices.ETA.GetETA(suburbID, jobTypeID, eta), $"{eta} seconds")
         Show("Price", ApplicationServices.Pricing.GetJobPrice(clientID, jobTypeID, Date.Now, price, stateID), $"{price:0.00} for client {clientID} now")
         Return 0
     End Function
