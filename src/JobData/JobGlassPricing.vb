@@ -122,7 +122,7 @@ Public Class JobGlassPricing
                 ' surcharge row's size differs.
                 Dim filteredDataRowsAfterHours As Data.DataRow() = dt.Select("GlassItemTypeID = " & AfterHoursGlassItemTypeID, "GlassItemSizeID")
                 Dim loopIterator As Integer
-                If Not filteredDataRowsAfterHours Is Nothing Then
+                If filteredDataRowsAfterHours.Length > 0 Then
                     If Not filteredDataRows Is Nothing Then
                         For loopIterator = 0 To filteredDataRows.Count - 1
                             If filteredDataRows(loopIterator)("GlassItemSizeID") <> filteredDataRowsAfterHours(arrayIterator)("GlassItemSizeID") Then
@@ -139,7 +139,7 @@ Public Class JobGlassPricing
                                 ' The amount is added to the row inside dt, so the returned table
                                 ' holds the summed price. For example, 120 base plus 30 surcharge
                                 ' gives 150.
-                                If Not IsDBNull(filteredDataRows(arrayIterator)("VendorCompanyAmount")) Then filteredDataRows(loopIterator)("VendorCompanyAmount") += filteredDataRowsAfterHours(arrayIterator)("VendorCompanyAmount")
+                                If Not IsDBNull(filteredDataRows(loopIterator)("VendorCompanyAmount")) Then filteredDataRows(loopIterator)("VendorCompanyAmount") += filteredDataRowsAfterHours(arrayIterator)("VendorCompanyAmount")
                             End If
                         Next
                     End If
@@ -187,7 +187,7 @@ Public Class JobGlassPricing
             If Not AfterHoursGlassItemTypeID = 0 Then
                 Dim filteredDataRowsAfterHours As Data.DataRow() = dt.Select("GlassItemTypeID = " & AfterHoursGlassItemTypeID, "GlassItemSizeID")
                 Dim loopIterator As Integer
-                If Not filteredDataRowsAfterHours Is Nothing Then
+                If filteredDataRowsAfterHours.Length > 0 Then
                     If Not filteredDataRows Is Nothing Then
                         For loopIterator = 0 To filteredDataRows.Count - 1
                             If filteredDataRows(loopIterator)("GlassItemSizeID") <> filteredDataRowsAfterHours(arrayIterator)("GlassItemSizeID") Then
@@ -199,7 +199,7 @@ Public Class JobGlassPricing
                                 Next
                             End If
                             If filteredDataRows(loopIterator)("GlassItemSizeID") = filteredDataRowsAfterHours(arrayIterator)("GlassItemSizeID") Then
-                                If Not IsDBNull(filteredDataRows(arrayIterator)("ClientCompanyAmount")) Then filteredDataRows(loopIterator)("ClientCompanyAmount") += filteredDataRowsAfterHours(arrayIterator)("ClientCompanyAmount")
+                                If Not IsDBNull(filteredDataRows(loopIterator)("ClientCompanyAmount")) Then filteredDataRows(loopIterator)("ClientCompanyAmount") += filteredDataRowsAfterHours(arrayIterator)("ClientCompanyAmount")
                             End If
                         Next
                     End If

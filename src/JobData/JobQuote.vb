@@ -288,15 +288,14 @@ Namespace JobData
                 Return ds.Tables(0)
             End Function
 
-            Public Shared Function GetQuoteHeadersDT(cn As SqlConnection, jobID As Integer, accepted As Boolean, Optional QuoteTypeID As Integer = 0) As DataTable
+            Public Shared Function GetQuoteHeadersDT(cn As SqlConnection, jobID As Integer, accepted As Boolean, Optional QuoteTypeID As Integer = 0, Optional tr As SqlTransaction = Nothing) As DataTable
                 Dim ds As New DataSet
 
-                Using cm As New SqlCommand("prSEL_DALDEFENJobQuoteHeader", cn)
+                Using cm As New SqlCommand("prSEL_DALDEFENJobQuoteHeader", cn, tr)
                     cm.CommandType = CommandType.StoredProcedure
-                    ' This opens the passed connection, so it must arrive closed, because Open on
-                    ' an open connection throws. The connection is left open for the caller to
-                    ' close.
-                    cm.Connection.Open()
+                    ' A closed connection is opened here and left open for the caller to close; an
+                    ' open one (with the caller's transaction tr) is used as it is.
+                    If cn.State <> ConnectionState.Open Then cm.Connection.Open()
 
                     cm.Parameters.AddWithValue("@JobID", jobID)
                     cm.Parameters.AddWithValue("@Accepted", accepted)
@@ -852,7 +851,7 @@ Namespace JobData
                     cm.Parameters.AddWithValue("@GlassItemHeight", IIf(mGlassItemHeight = 0, DBNull.Value, mGlassItemHeight))
                     cm.Parameters.AddWithValue("@GlassItemWidth", IIf(mGlassItemWidth = 0, DBNull.Value, mGlassItemWidth))
                     cm.Parameters.AddWithValue("@ClientMultiplePanelDiscountAmount", IIf(mClientMultiplePanelDiscountAmount = 0, DBNull.Value, mClientMultiplePanelDiscountAmount))
-                    cm.Parameters.AddWithValue("@VendorMultiplePanelDiscountAmount", IIf(mClientMultiplePanelDiscountAmount = 0, DBNull.Value, mVendorMultiplePanelDiscountAmount))
+                    cm.Parameters.AddWithValue("@VendorMultiplePanelDiscountAmount", IIf(mVendorMultiplePanelDiscountAmount = 0, DBNull.Value, mVendorMultiplePanelDiscountAmount))
 
                     cm.ExecuteNonQuery()
                 End Using
