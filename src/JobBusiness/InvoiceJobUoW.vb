@@ -107,7 +107,7 @@ Namespace JobBusiness
                             Dim VendorCostAmount As Double = UpdateQuotationWithVendorCosts(mReferenceDate, mStateID, cn, tr)
 
                             'Load up quote
-                            Dim dtQ As DataTable = JobData.JobQuote.QuoteHeader.GetQuoteHeadersDT(cn, mJobViewID, True, 1)
+                            Dim dtQ As DataTable = JobData.JobQuote.QuoteHeader.GetQuoteHeadersDT(cn, mJobViewID, True, 1, tr)
                             ' Throwing here rolls back the whole transaction, including any quote
                             ' written earlier in this Save.
                             If dtQ.Rows.Count = 0 Then Throw New Exception("No glass quote was present to use in creating invoices")
@@ -165,6 +165,9 @@ Namespace JobBusiness
                             ' The name uses only minutes and seconds. A save at 14:07:32 gives
                             ' "Warranty_0732.pdf", so the same name can come back an hour later.
                             Dim WarrantyFileNo As String = "Warranty_" & DateTime.Now.ToString("mmss") & ".pdf"
+                            ' The document is read from the current position, so the stream is rewound
+                            ' after the caller wrote into it.
+                            mWarrantyReport.Position = 0
                             cWarranty.SaveDoc(WarrantyFileNo, mWarrantyReport.Length, mWarrantyReport, Nothing)
                         End If
 

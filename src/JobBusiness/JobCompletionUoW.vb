@@ -106,7 +106,7 @@ Public Class JobCompletionUoW
                             ' For example, "1234" gives "1234F".
                             Dim jobID As Integer = ScheduledJob.CreateScheduledWorksJob(cn, tr, Me.mJobViewID, uow.JobNo & "F", Me.mUserID, currentUser.LoginName,
                                             Enums.JobCreationSource.EasyLinkCompleteAutoCreate, 66, recommendationTextCum)
-                            JobDetails.UpdateJobStatus(jobID, Enums.JobStatus.QuoteNeededDecision, mUserID)
+                            JobDetails.UpdateJobStatus(jobID, Enums.JobStatus.QuoteNeededDecision, mUserID, cn, tr)
                         End If
                     End If
 

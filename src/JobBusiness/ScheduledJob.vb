@@ -32,18 +32,19 @@ Public Class ScheduledJob
 
     ''' <summary>
     ''' Copies the source job into a scheduled works job inside the caller's cn and tr, so the
-    ''' caller decides whether to commit or roll back. Returns False when the source job fails to
-    ''' load or CopyJob reports an error. Exceptions propagate.
+    ''' caller decides whether to commit or roll back. Returns the new job's ID, or 0 when the source
+    ''' job fails to load or CopyJob reports an error. Exceptions propagate.
     ''' </summary>
     Public Shared Function CreateScheduledWorksJob(ByVal cn As SqlConnection, ByVal tr As SqlTransaction,
                                                   ByVal jobID As Integer, ByVal jobNo As String, ByVal userID As Integer,
-                                                  ByVal userName As String, ByVal source As Enums.JobCreationSource, ByVal companyID As Integer, ByVal additionalWorksText As String) As Boolean
+                                                  ByVal userName As String, ByVal source As Enums.JobCreationSource, ByVal companyID As Integer, ByVal additionalWorksText As String) As Integer
 
         Dim uow As New JobDetails(jobID)
 
         ' Load returns an error message. An empty string means the load succeeded.
         Dim errorMsg As String = uow.Load()
         Dim success As Boolean = True
+        Dim newJobID As Integer = 0
 
         If errorMsg.Equals(String.Empty) Then
             Dim newjobdata As New NewJobData()
@@ -77,6 +78,7 @@ Public Class ScheduledJob
             ' when it is still empty.
             If errorMsg.Equals(String.Empty) Then
                 success = SaveAuditTrail(cn, tr, sjUow, uow, userID, userName, additionalWorksText)
+                newJobID = sjUow.JobID
             Else
                 success = False
             End If
@@ -84,7 +86,7 @@ Public Class ScheduledJob
             success = False
         End If
 
-        Return success
+        Return If(success, newJobID, 0)
     End Function
 
     Private Shared Sub SaveNote(ByVal cn As SqlConnection, ByVal tr As SqlTransaction, ByVal jobID As Integer, ByVal noteText As String, ByVal userName As String)

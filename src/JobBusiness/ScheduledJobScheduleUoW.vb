@@ -128,6 +128,7 @@ Public Class ScheduledJobScheduleUoW
 
                         If mAddChangeJobToScheduledWorkType Then
                             Dim jobDetail = New JobDetails(mJobID)
+                            jobDetail.Load(cn, tr)
                             ' Only a job still on work type 1 is moved to 2 and recorded as
                             ' scheduled. Any other work type is left as is.
                             If jobDetail.workTypeID = 1 Then
@@ -142,7 +143,7 @@ Public Class ScheduledJobScheduleUoW
                         End If
 
 
-                        If mAddPaymentType Or mAddAppointment Then
+                        If mAddPaymentType Or mAddAppointment Or mAddScope Then
                             ' GetSaveJob sets mChangingAppointment and the old appointment values,
                             ' so it must run before the change-note check below.
                             Dim saveJob As ScheduledJobDetails = GetSaveJob(cn, tr)

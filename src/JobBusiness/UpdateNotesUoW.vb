@@ -48,6 +48,8 @@ Public Class UpdateNotesUoW
             cn.Open()
             Using tr As SqlTransaction = cn.BeginTransaction()
                 Try
+                    ScheduledJobInclusions.SaveNew(cn, tr, mJobID, mUserID, mToBeInserted)
+                    ScheduledJobInclusions.Delete(cn, tr, mJobID, mToBeDeleted)
                     tr.Commit()
                     retVal = True
 
