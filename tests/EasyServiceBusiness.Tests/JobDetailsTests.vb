@@ -8,29 +8,6 @@ Public Class JobDetailsTests
     Public Sub New(fx As DbFixture)
     End Sub
 
-    Private Shared Function Col(id As Integer, column As String) As Object
-        Return DbFixture.Scalar("SELECT " & column & " FROM DALDEFENJobView WHERE ID = @p0", id)
-    End Function
-
-    Private Shared Function Count(sql As String, ParamArray values() As Object) As Integer
-        Return CInt(DbFixture.Scalar("SELECT COUNT(*) FROM " & sql, values))
-    End Function
-
-    ' Each row of the query as its values joined by "|".
-    Private Shared Function Rows(sql As String, ParamArray values() As Object) As String()
-        Return DbFixture.Table(sql, values).Rows.Cast(Of DataRow).Select(Function(d) String.Join("|", d.ItemArray)).ToArray
-    End Function
-
-    Private Shared Sub InTx(work As Action(Of SqlConnection, SqlTransaction))
-        Using cn As New SqlConnection(DatabaseCore.EasyServiceConn)
-            cn.Open()
-            Using tr = cn.BeginTransaction()
-                work(cn, tr)
-                tr.Commit()
-            End Using
-        End Using
-    End Sub
-
     Private Shared Function Loaded(id As Integer) As JobDetails
         Dim j As New JobDetails(id)
         Assert.Equal("", j.Load())

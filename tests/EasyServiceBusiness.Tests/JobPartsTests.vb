@@ -13,25 +13,6 @@ Public Class JobPartsTests
     Public Sub New(fx As DbFixture)
     End Sub
 
-    Private Shared Function Tag() As String
-        Return Guid.NewGuid.ToString("N").Substring(0, 8)
-    End Function
-
-    Private Shared Function Count(sql As String, ParamArray values() As Object) As Integer
-        Return CInt(DbFixture.Scalar("SELECT COUNT(*) FROM " & sql, values))
-    End Function
-
-    ''' <summary>Runs work in a transaction on an open connection; commits unless told to roll back.</summary>
-    Private Shared Sub InTx(work As Action(Of SqlConnection, SqlTransaction), Optional commit As Boolean = True)
-        Using cn As New SqlConnection(DatabaseCore.EasyServiceConn)
-            cn.Open()
-            Using tr = cn.BeginTransaction()
-                work(cn, tr)
-                If commit Then tr.Commit() Else tr.Rollback()
-            End Using
-        End Using
-    End Sub
-
     Private Shared Function LastNoteID(jobID As Integer) As Integer
         Return CInt(DbFixture.Scalar("SELECT MAX(ID) FROM DALDEFENJobViewNote WHERE JobViewID = @p0", jobID))
     End Function

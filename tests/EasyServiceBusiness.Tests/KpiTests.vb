@@ -16,10 +16,6 @@ Public Class KpiTests
     Private Shared mDash As Integer()        ' client, group, other group
     Private Shared mVendors As Integer()     ' vendor with 3 months, vendor with month 1 only
 
-    Private Shared Function Tag() As String
-        Return Guid.NewGuid.ToString("N").Substring(0, 8)
-    End Function
-
     Private Shared Function NewJobType(ByRef groupID As Integer) As Integer
         Dim t = Tag()
         groupID = DbFixture.Insert("INSERT INTO AttachMenuJobTypeGroup (Code, CompanyID) VALUES (@p0, 66)", "KG" & t)
@@ -177,8 +173,8 @@ Public Class KpiTests
             {7, 5D}, {73, 4D}, {74, 1D}, {71, 3D}, {72, 3D}, {2, 1D / 3D}, {3, 2D / 3D}, {1, 1D / 3D}, {8, 2D / 3D}}
         For Each kv In expected
             Dim row = KpiRow(dt, kv.Key)
-            For Each col In {"Today", "WeekToday", "MonthToday", "YTD"}
-                Assert.Equal(kv.Value, CDec(row(col)))
+            For Each period In {"Today", "WeekToday", "MonthToday", "YTD"}
+                Assert.Equal(kv.Value, CDec(row(period)))
             Next
         Next
         Assert.Equal(0D, CDec(KpiRow(dt, 7)("Yesterday")))

@@ -11,20 +11,6 @@ Public Class QuoteInvoiceTests
     Public Sub New(fx As DbFixture)
     End Sub
 
-    Private Shared Function Tag() As String
-        Return Guid.NewGuid.ToString("N").Substring(0, 8)
-    End Function
-
-    Private Shared Sub InTx(work As Action(Of SqlConnection, SqlTransaction))
-        Using cn As New SqlConnection(DatabaseCore.EasyServiceConn)
-            cn.Open()
-            Using tr = cn.BeginTransaction()
-                work(cn, tr)
-                tr.Commit()
-            End Using
-        End Using
-    End Sub
-
     Private Shared Function Prices(jobID As Integer) As Decimal()
         Dim p As New JobPricing(jobID)
         p.Load()

@@ -16,24 +16,11 @@ Public Class ScheduledWorkflowTests
 
     Private Shared ReadOnly RefDate As Date = #3/11/2031 10:00:00 AM#   ' a Tuesday, in the client's hours
 
-    Private Shared Function Tag() As String
-        Return Guid.NewGuid.ToString("N").Substring(0, 8)
-    End Function
-
     Private Shared ReadOnly Property User As Integer
         Get
             Return TestJobs.Refs.UserID
         End Get
     End Property
-
-    Private Shared Function Col(jobID As Integer, column As String) As Object
-        Return DbFixture.Scalar("SELECT " & column & " FROM DALDEFENJobView WHERE ID = @p0", jobID)
-    End Function
-
-    ' Each row of the query as its values joined by "|".
-    Private Shared Function Rows(sql As String, ParamArray values() As Object) As String()
-        Return DbFixture.Table(sql, values).Rows.Cast(Of DataRow).Select(Function(d) String.Join("|", d.ItemArray)).ToArray
-    End Function
 
     Private Shared Function Notes(jobID As Integer, type As JobNoteTypes) As String()
         Return Rows("SELECT Notes FROM DALDEFENJobViewNote WHERE JobViewID = @p0 AND NoteTypeID = @p1 ORDER BY ID", jobID, CInt(type))

@@ -70,4 +70,34 @@ Public Module TestJobs
         Dim err As String = ""
         Return JobDetails.FactoryCreateJob(info, err, Enums.JobCreationSource.EasyLinkWizard)
     End Function
+
+    ''' <summary>A short unique text for names and codes.</summary>
+    Public Function Tag() As String
+        Return Guid.NewGuid.ToString("N").Substring(0, 8)
+    End Function
+
+    ''' <summary>One column of a job's DALDEFENJobView row.</summary>
+    Public Function Col(jobID As Integer, column As String) As Object
+        Return DbFixture.Scalar("SELECT " & column & " FROM DALDEFENJobView WHERE ID = @p0", jobID)
+    End Function
+
+    Public Function Count(sql As String, ParamArray values() As Object) As Integer
+        Return CInt(DbFixture.Scalar("SELECT COUNT(*) FROM " & sql, values))
+    End Function
+
+    ''' <summary>Each row of the query as its values joined by "|".</summary>
+    Public Function Rows(sql As String, ParamArray values() As Object) As String()
+        Return DbFixture.Table(sql, values).Rows.Cast(Of DataRow).Select(Function(d) String.Join("|", d.ItemArray)).ToArray
+    End Function
+
+    ''' <summary>Runs work in a transaction of its own, then commits it (or rolls it back).</summary>
+    Public Sub InTx(work As Action(Of System.Data.SqlClient.SqlConnection, System.Data.SqlClient.SqlTransaction), Optional commit As Boolean = True)
+        Using cn As New System.Data.SqlClient.SqlConnection(DatabaseCore.EasyServiceConn)
+            cn.Open()
+            Using tr = cn.BeginTransaction()
+                work(cn, tr)
+                If commit Then tr.Commit() Else tr.Rollback()
+            End Using
+        End Using
+    End Sub
 End Module

@@ -31,19 +31,6 @@ Public Class WorkflowTests
         Return TestJobs.CreateJob(info:=info)
     End Function
 
-    Private Shared Function Col(id As Integer, column As String) As Object
-        Return DbFixture.Scalar("SELECT " & column & " FROM DALDEFENJobView WHERE ID = @p0", id)
-    End Function
-
-    Private Shared Function Count(sql As String, ParamArray values() As Object) As Integer
-        Return CInt(DbFixture.Scalar("SELECT COUNT(*) FROM " & sql, values))
-    End Function
-
-    ' Each row of the query as its values joined by "|".
-    Private Shared Function Rows(sql As String, ParamArray values() As Object) As String()
-        Return DbFixture.Table(sql, values).Rows.Cast(Of DataRow).Select(Function(d) String.Join("|", d.ItemArray)).ToArray
-    End Function
-
     ' The job's status history, oldest first.
     Private Shared Function History(id As Integer) As Integer()
         Return DbFixture.Table("SELECT StatusID FROM DALDEFENJobViewStatus WHERE JobID = @p0 ORDER BY ID", id).Rows.Cast(Of DataRow).Select(Function(d) CInt(d(0))).ToArray
