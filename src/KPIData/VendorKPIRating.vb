@@ -190,8 +190,8 @@ Public Class VendorKPIRating
             'Get highest current list order
             Dim maxOrder As Integer = dt.AsEnumerable().Max(Function(row As DataRow) row.Field(Of Integer)("ListOrder"))
 
-            'Round down to a multiple of 10
-            Dim flooredOrder As Integer = maxOrder \ 10
+            'Round to nearest 10
+            Dim flooredOrder As Integer = maxOrder / 10
 
             'New suggested order (add 10)
             Return (flooredOrder * 10) + 10

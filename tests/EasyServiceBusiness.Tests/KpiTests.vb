@@ -412,7 +412,7 @@ Public Class KpiTests
             Assert.Equal(55, back.ListOrder)
             Assert.Equal("Red", back.ColourHexValue)
             Assert.Equal(4, back.ModifiedByID)
-            Assert.Equal(60, VendorKPIRating.GetNextListOrder())     ' floor(55 / 10) * 10 + 10
+            Assert.Equal(70, VendorKPIRating.GetNextListOrder())     ' 55 rounds to 60, plus 10
 
             Dim ddl = VendorKPIRating.GetRatingsForDDL()
             Assert.Equal("", ddl(0).Value)
