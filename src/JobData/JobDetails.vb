@@ -2984,7 +2984,7 @@ Namespace JobData
             End Using
 
             ' Use the complete name if the caller name is not provided in detail
-            If info.CallerSalutationID = 0 And info.CallerFirstName.Equals(String.Empty) And info.CallerLastName.Equals(String.Empty) Then
+            If info.CallerSalutationID = 0 And String.IsNullOrEmpty(info.CallerFirstName) And String.IsNullOrEmpty(info.CallerLastName) Then
                 ' The caller is split only when salutation and both names are empty, so the split
                 ' below never overwrites detailed names.
                 If Not fullCallerName.Equals(String.Empty) Then

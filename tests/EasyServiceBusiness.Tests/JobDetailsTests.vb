@@ -407,6 +407,18 @@ Public Class JobDetailsTests
         Assert.Equal("Ann", merged.CallerFirstName)
     End Sub
 
+    ' J33: a linked job with no key contact, only a nominated site contact, keeps the job's own caller.
+    <Fact>
+    Public Sub CopyJob_WithoutKeyContactUsesTheJobsCaller()
+        Dim parent = TestJobs.CreateJob()
+        DbFixture.Exec("UPDATE AttachJobContact SET PrimaryContact = 0 WHERE JobID = @p0", parent.EasyBuildID)
+        Dim err As String = ""
+        Dim copy = parent.CopyJob(New NewJobData, JobCreationSource.JobDetailsCopyJob, err)
+        Assert.Equal(parent.JobNo & "R", copy.JobNo)
+        Assert.Equal("Ann Lee", CStr(Col(copy.JobID, "CallerName")))
+        Assert.Equal("Bob Site", copy.SiteContactName)
+    End Sub
+
     ' J34: a direct-works EasyBuild job from a job (no new EasyService job).
     <Fact>
     Public Sub CreateDirectWorksJob_MakesEasyBuildJobWithContacts()
