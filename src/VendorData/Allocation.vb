@@ -100,9 +100,7 @@ Public Class Allocation
             mJobTypeID = eJ.JobTypeID
             mStateID = eJ.StateID
             mClientID = eJ.ClientCompanyID
-            ' A creation value that CDate cannot convert throws here and is reported as a
-            ' job-record error.
-            mCreated = CDate(eJ.CreateDateTime)
+            mCreated = eJ.JRCVD
             Return ""
         Catch ex As Exception
             Return "Allocate Contractor: Error occurred getting the job record! : " & ex.Message

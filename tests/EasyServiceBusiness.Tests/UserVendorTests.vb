@@ -492,16 +492,12 @@ Public Class UserVendorTests
         Dim mob = MakeUser("al" & u, "x", vendorID:=first)
         Dim land = MakeUser("am" & u, "x", vendorID:=first, mobile:="")
 
-        ' The job's creation time comes back as dd/MM/yyyy display text and is read with CDate,
-        ' so the list is built under the Australian culture the library is written for.
+        ' Received on day 14: under this machine's culture too, the time is read as that date.
+        DbFixture.Exec("UPDATE DALDEFENJobView SET JRCVD_DateTime = '2026-12-14 09:00' WHERE ID = @p0", job.JobID)
         Dim ds As DataSet = Nothing
-        Dim old = Globalization.CultureInfo.CurrentCulture
-        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("en-AU")
-        Try
-            Assert.Equal("", New Allocation(job.JobID, CStr(r.UserID), Company).GetVendorList(ds))
-        Finally
-            Globalization.CultureInfo.CurrentCulture = old
-        End Try
+        Dim alloc As New Allocation(job.JobID, CStr(r.UserID), Company)
+        Assert.Equal("", alloc.GetVendorList(ds))
+        Assert.Equal(#12/14/2026 9:00 AM#, alloc.CreatedDT)
         Dim v = ds.Tables("Vendors").Rows.Cast(Of DataRow).Single()
         Assert.Equal(first, CInt(v("ID")))
         Assert.Equal("Al1" & u & " (1300 111 222)", CStr(v("Vendor")))
