@@ -267,7 +267,7 @@ Namespace JobBusiness
             Dim iLoop As Integer
 
             'Delete any existing quotations
-            dtQ = JobData.JobQuote.QuoteHeader.GetQuoteHeadersDT(mJobViewID, True, 1)
+            dtQ = JobData.JobQuote.QuoteHeader.GetQuoteHeadersDT(cn, mJobViewID, True, 1, tr)
             For iLoop = 0 To dtQ.Rows.Count - 1
                 JobData.JobQuote.QuoteHeader.DeleteQuote(dtQ.Rows(iLoop)("ID"), cn, tr)
             Next
@@ -297,7 +297,7 @@ Namespace JobBusiness
                 Dim QuoteSizeID As String
                 Dim lDeductions As List(Of String)
 
-                dt = JobData.JobQuote.QuoteItem.GetQuoteItemsByJobDT(mJobViewID, True, 1)
+                dt = JobData.JobQuote.QuoteItem.GetQuoteItemsByJobDT(cn, mJobViewID, True, 1, tr)
                 VendorCostAmount = 0
 
                 If dt.Rows.Count > 0 Then

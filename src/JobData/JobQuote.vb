@@ -790,6 +790,25 @@ Namespace JobData
                 Return ds.Tables(0)
             End Function
 
+            ''' <summary>As above, on the caller's connection and transaction.</summary>
+            Public Shared Function GetQuoteItemsByJobDT(cn As SqlConnection, jobID As Integer, accepted As Boolean, QuoteTypeID As Integer, tr As SqlTransaction) As DataTable
+                Dim ds As New DataSet
+
+                Using cm As New SqlCommand("prSEL_DALDEFENJobQuoteItem", cn, tr)
+                    cm.CommandType = CommandType.StoredProcedure
+                    cm.Parameters.AddWithValue("@JobID", jobID)
+                    cm.Parameters.AddWithValue("@Accepted", accepted)
+                    If QuoteTypeID > 0 Then
+                        cm.Parameters.AddWithValue("@QuoteTypeID", QuoteTypeID)
+                    End If
+                    Using da As New SqlDataAdapter(cm)
+                        da.Fill(ds)
+                    End Using
+                End Using
+
+                Return ds.Tables(0)
+            End Function
+
             Public Shared Function GetGlassQuoteItemsByJobDT(jobID As Integer, accepted As Boolean, Optional QuoteTypeID As Integer = 0) As DataTable
                 Dim ds As New DataSet
 
