@@ -25,9 +25,13 @@
 '
 ' Calling a procedure:
 ' - Each header parameter is bound as the SQLite named parameter @Name (names match without regard
-'   to case): the value the caller sent (NULL included); if the caller left it out, the header default;
-'   else NULL. A parameter the caller sent that is not in the header is bound too (so sp_executesql
+'   to case): the value the caller sent (NULL included); if the caller left it out or sent it as
+'   "default" (SqlClient does that for a value of Nothing), the header default; with no header default
+'   the call fails as SQL Server's does ("Procedure or function 'X' expects parameter '@Y', which was
+'   not supplied."). A parameter the caller sent that is not in the header is bound too (so sp_executesql
 '   and loose headers work). An @name used in the body that nothing binds is NULL.
+' - SQL text with parameters (sp_executesql) fails in the same way when a parameter comes as "default":
+'   "The parameterized query '...' expects the parameter '@Y', which was not supplied.".
 ' - Table-valued parameters: a parameter declared "@X TypeName READONLY" (or any TVP sent) becomes a
 '   TEMP table named X (the name without @) with the type's columns (by position; for an unknown
 '   type, the column names SqlClient sent, else Col1..n), filled with the rows sent, dropped after

@@ -10,6 +10,7 @@ Friend Class ProcParam
     Public Name As String          ' without @
     Public TypeName As String
     Public DefaultValue As Object = DBNull.Value
+    Public HasDefault As Boolean
     Public IsOutput As Boolean
     Public IsReadOnly As Boolean
 End Class
@@ -153,7 +154,7 @@ Friend Class SqlEngine
             End While
             pp.TypeName = String.Join("", typeToks).Replace("dbo.", "", StringComparison.OrdinalIgnoreCase)
             If k < sig.Count AndAlso sig(k).IsOp("=") Then
-                k += 1
+                k += 1 : pp.HasDefault = True
                 Dim neg = False
                 If k < sig.Count AndAlso sig(k).IsOp("-") Then neg = True : k += 1
                 If k < sig.Count Then
@@ -274,6 +275,8 @@ Friend Class SqlEngine
             Dim p As ProcDef = Nothing
             If procName.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) Then
                 If args.Count = 0 Then Throw New InvalidOperationException("sp_executesql needs a statement")
+                Dim unsupplied = args.Skip(2).FirstOrDefault(Function(x) x.IsDefault)
+                If unsupplied IsNot Nothing Then Throw New InvalidOperationException("The parameterized query '" & Convert.ToString(args(1).Value) & Convert.ToString(args(0).Value) & "' expects the parameter '@" & unsupplied.Name & "', which was not supplied.")
                 Dim direct = DirectCall(Convert.ToString(args(0).Value), args.Skip(2).ToList())
                 If direct IsNot Nothing Then Return direct
                 stmts = SplitStatements(Convert.ToString(args(0).Value)).Select(Function(s) Rewrite(s)).ToList()
@@ -287,6 +290,7 @@ Friend Class SqlEngine
                         If a IsNot Nothing AndAlso tableTypes.ContainsKey(pp.TypeName) Then a.TvpTypeName = pp.TypeName
                         If a Is Nothing Then tvps(pp.Name).TvpTypeName = pp.TypeName
                     ElseIf a Is Nothing OrElse a.IsDefault Then
+                        If Not pp.HasDefault Then Throw New InvalidOperationException("Procedure or function '" & procName & "' expects parameter '@" & pp.Name & "', which was not supplied.")
                         binds(pp.Name) = pp.DefaultValue
                     Else
                         binds(pp.Name) = a.Value
@@ -297,7 +301,7 @@ Friend Class SqlEngine
                 Throw New InvalidOperationException("Could not find stored procedure '" & procName & "'.")
             End If
             For Each a In rest
-                If a.TvpRows IsNot Nothing Then tvps(a.Name) = a Else binds(a.Name) = If(a.IsDefault OrElse a.Value Is Nothing, DBNull.Value, a.Value)
+                If a.TvpRows IsNot Nothing Then tvps(a.Name) = a Else binds(a.Name) = If(a.Value, DBNull.Value)
             Next
             For Each a In tvps.Values : CreateTvpTable(a) : Next
             RunStatements(stmts, binds, New HashSet(Of String)(tvps.Keys, StringComparer.OrdinalIgnoreCase), res)

@@ -227,6 +227,10 @@ Public Class QuoteInvoiceTests
         loaded.LoadInvoiceDetails()
         Assert.Equal({number & "A", "First run"}, {loaded.InvoiceNumber, loaded.InvoiceNotes})
         Assert.Equal(#3/15/2026#, CDate(loaded.InvoiceDate))
+        ' Notes left out (Nothing) are sent as "default", which SQL text cannot take: the message, and no change.
+        Assert.StartsWith("An error occurred while updating Invoice details! ", New JobInvoice(inv, "X", "16 March 2026", Nothing).UpdateInvoiceDetails())
+        loaded.LoadInvoiceDetails()
+        Assert.Equal({number & "A", "First run"}, {loaded.InvoiceNumber, loaded.InvoiceNotes})
 
         Assert.Equal("", New JobInvoice(CStr(j1), inv).SaveJobInvoiceDetails())
         Assert.Equal("", New JobInvoice(CStr(j2), inv).SaveJobInvoiceDetails())
