@@ -769,28 +769,13 @@ Namespace JobData
             End Function
 
             Public Shared Function GetQuoteItemsByJobDT(jobID As Integer, accepted As Boolean, Optional QuoteTypeID As Integer = 0) As DataTable
-                Dim ds As New DataSet
-
                 Using cn As New SqlConnection(DatabaseCore.EasyServiceConn)
-                    Using cm As New SqlCommand("prSEL_DALDEFENJobQuoteItem", cn)
-                        cm.CommandType = CommandType.StoredProcedure
-                        cm.Connection.Open()
-
-                        cm.Parameters.AddWithValue("@JobID", jobID)
-                        cm.Parameters.AddWithValue("@Accepted", accepted)
-                        If QuoteTypeID > 0 Then
-                            cm.Parameters.AddWithValue("@QuoteTypeID", QuoteTypeID)
-                        End If
-                        Using da As New SqlDataAdapter(cm)
-                            da.Fill(ds)
-                        End Using
-                    End Using
+                    cn.Open()
+                    Return GetQuoteItemsByJobDT(cn, jobID, accepted, QuoteTypeID, Nothing)
                 End Using
-
-                Return ds.Tables(0)
             End Function
 
-            ''' <summary>As above, on the caller's connection and transaction.</summary>
+            ''' <summary>The quote items of a job on the caller's open connection and its transaction (or Nothing).</summary>
             Public Shared Function GetQuoteItemsByJobDT(cn As SqlConnection, jobID As Integer, accepted As Boolean, QuoteTypeID As Integer, tr As SqlTransaction) As DataTable
                 Dim ds As New DataSet
 
