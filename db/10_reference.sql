@@ -222,10 +222,10 @@ WHERE (@StateID IS NULL OR z.StateID = @StateID)
                   WHERE e.ZoneID = z.ID AND g.CompanyID = @CompanyID);
 GO
 
--- Always one row: the ETA, or NULL when none is set for the zone and group.
+-- The ETA of the zone and group; no row when none is set.
 CREATE PROCEDURE prSEL_DALDEFENZoneETAByZoneGroup @GroupID int, @ZoneID int
 AS
-SELECT (SELECT ETA FROM DALDEFENZoneGroupETA WHERE ZoneID = @ZoneID AND JobTypeGroupID = @GroupID) AS ETA;
+SELECT ETA FROM DALDEFENZoneGroupETA WHERE ZoneID = @ZoneID AND JobTypeGroupID = @GroupID;
 GO
 
 CREATE PROCEDURE prSEL_DALDEFENZoneETACountByZoneGroup @GroupID int, @ZoneID int

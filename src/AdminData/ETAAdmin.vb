@@ -199,9 +199,9 @@ Namespace AdminData
 
                     ' Execute and process the command.
                     Dim result = cmd.ExecuteScalar()
-                    ' A NULL ETA gives a message and ETA = 0. Otherwise the scalar is converted
-                    ' implicitly to Integer.
-                    If IsDBNull(result) Then
+                    ' No ETA row (Nothing) or a NULL ETA gives a message and ETA = 0. Otherwise the
+                    ' scalar is converted implicitly to Integer.
+                    If result Is Nothing OrElse IsDBNull(result) Then
                         strErr = "No ETA set for this Zone and Trade"
                         ETA = 0
                     Else

@@ -150,9 +150,9 @@ Public Class ArrivedUoW
                     End If
 
                     If mAddDangers Then
-                        ' This step runs after the asbestos step and calls DeleteNotes with the
-                        ' same arguments.
-                        JobNotes.DeleteNotes(mJobViewID, 42, conn, trans)
+                        ' This step runs after the asbestos step, which has already deleted these
+                        ' notes; deleting again would lose its asbestos note.
+                        If Not mAddAsbestos Then JobNotes.DeleteNotes(mJobViewID, 42, conn, trans)
                         ' Prefixing "" makes Nothing behave as empty. A null or empty description
                         ' therefore deletes the notes and adds none.
                         If "" + mDangersDescription <> "" Then

@@ -133,7 +133,8 @@ Public Class InvoiceCallOutFeeUoW
                         newAPDocumentHeaderID = EBInvoiceBase.CreateAndPostAPInvoiceVendorCompanyCallOutFee(easyBuildID, mVendorCompanyID, VendorAmount, easyBuildUserID, conn, trans)
                         ' Markup is the client margin over vendor cost, rounded to four places. A
                         ' client fee of 150 and a vendor fee of 120 give (150 - 120) / 120 = 0.25.
-                        JobDetails.UpdateEasyBuildJobDetailsBudgetMarkup(conn, trans, easyBuildID, CDec(Math.Round((ClientAmount - VendorAmount) / VendorAmount, 4)))
+                        ' A zero vendor fee leaves the markup unset.
+                        If VendorAmount <> 0 Then JobDetails.UpdateEasyBuildJobDetailsBudgetMarkup(conn, trans, easyBuildID, CDec(Math.Round((ClientAmount - VendorAmount) / VendorAmount, 4)))
 
                     End If
 

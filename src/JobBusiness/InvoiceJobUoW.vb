@@ -145,9 +145,9 @@ Namespace JobBusiness
                                     EasyBuildUserID, cn, tr)
                             End If
 
-                            'update the job budget mark up here
+                            'update the job budget mark up here (none over a zero vendor cost)
 
-                            JobData.JobDetails.UpdateEasyBuildJobDetailsBudgetMarkup(cn, tr, EasyBuildJobID, Math.Round((GlassQuotedAmount - VendorCostAmount) / VendorCostAmount, 4))
+                            If VendorCostAmount <> 0 Then JobData.JobDetails.UpdateEasyBuildJobDetailsBudgetMarkup(cn, tr, EasyBuildJobID, Math.Round((GlassQuotedAmount - VendorCostAmount) / VendorCostAmount, 4))
 
                         End If
 
@@ -168,7 +168,7 @@ Namespace JobBusiness
                             ' The document is read from the current position, so the stream is rewound
                             ' after the caller wrote into it.
                             mWarrantyReport.Position = 0
-                            cWarranty.SaveDoc(WarrantyFileNo, mWarrantyReport.Length, mWarrantyReport, Nothing)
+                            cWarranty.SaveDoc(cn, tr, WarrantyFileNo, mWarrantyReport.Length, mWarrantyReport, Nothing)
                         End If
 
                         'Add the survey responses

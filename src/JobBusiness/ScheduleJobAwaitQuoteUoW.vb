@@ -11,6 +11,7 @@ Public Class ScheduleJobAwaitQuoteUoW
     Private mJobID As Integer
     Private mJobTypeID As Integer
     Private mJobType As String
+    Private mOldJobType As String
     Private mEmailText As String
     Private mEmailSubject As String
     Private mUserID As Integer
@@ -112,8 +113,8 @@ Public Class ScheduleJobAwaitQuoteUoW
         Dim dataChangeText As String
         dataChangeText = "{0} changed {1} from {2} to {3}."
 
-        ' The note always gives the previous job type as "no value". The old job type is not read.
-        Return String.Format(dataChangeText, mUserName, "job type", "no value", mJobType)
+        ' The previous job type is the one GetSaveJob loaded, or "no value" when the job had none.
+        Return String.Format(dataChangeText, mUserName, "job type", If(String.IsNullOrEmpty(mOldJobType), Enums.NoValue, mOldJobType), mJobType)
 
     End Function
 
@@ -126,6 +127,7 @@ Public Class ScheduleJobAwaitQuoteUoW
         If Not message.Equals(String.Empty) Then Throw New DataException("Could not load job data.")
 
         ' update the job type
+        mOldJobType = j.JobType
         j.JobType = mJobType
         j.JobTypeID = mJobTypeID
         Return j

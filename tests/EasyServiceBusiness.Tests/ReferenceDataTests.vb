@@ -261,6 +261,9 @@ Public Class ReferenceDataTests
         Dim minutes As Integer
         Assert.Equal("", ETAAdmin.GetETAValue(ga, z1, minutes))
         Assert.Equal(35, minutes)
+        ' A zone and trade with no ETA row: the message, and 0.
+        Assert.Equal("No ETA set for this Zone and Trade", ETAAdmin.GetETAValue(gb, z1, minutes))
+        Assert.Equal(0, minutes)
         Assert.Equal("Error. Could not resolve Trade column.", ETAAdmin.UpdateETA(z1, Tag("NONE"), 5, 1, company))
 
         ' UpdateAll sets every cell of the state, inserting the missing ones.

@@ -138,6 +138,20 @@ Public Class ScheduledWorkflowTests
         Assert.Equal(0D, Invoice(plain, g.Vendor).ExcessAmount)
         Assert.Equal({"Glass Works|240.00|0.00"}, ArInvoices(plain))
 
+        ' No vendor cost (the glass priced at 0, no other charge): invoiced, the markup left as it was.
+        Dim free = DbFixture.Insert("INSERT INTO AttachVendorCompany (Name) VALUES (@p0)", "Free glazier " & Tag())
+        DbFixture.Exec("INSERT INTO AttachVendorCompanyGlassPrice (VendorCompanyID, GlassItemID, GlassItemSizeID, Amount) VALUES (@p0, @p1, 1, 0)", free, g.Item)
+        Dim costless = TestJobs.CreateJob()
+        Dim glassOnly = QuoteRows(g.Item)
+        glassOnly.Rows.RemoveAt(2)
+        Dim quoting As New InvoiceJobUoW(costless.JobID, User)
+        quoting.AddQuotation(glassOnly, RefDate)
+        Assert.True(quoting.Save())
+        Dim markup = DbFixture.Scalar("SELECT ExpectedMarkup FROM AttachJobDetailsBudget WHERE JobID = @p0", costless.EasyBuildID)
+        Invoice(costless, free)
+        Assert.Equal({"Glass Works|190.00|0.00"}, ArInvoices(costless))
+        Assert.Equal(markup, DbFixture.Scalar("SELECT ExpectedMarkup FROM AttachJobDetailsBudget WHERE JobID = @p0", costless.EasyBuildID))
+
         Dim noQuote = TestJobs.CreateJob()
         Dim ex = Assert.ThrowsAny(Of Exception)(Sub() Invoice(noQuote, g.Vendor))
         Assert.Equal("No glass quote was present to use in creating invoices", ex.Message)
@@ -295,7 +309,7 @@ Public Class ScheduledWorkflowTests
         Assert.True(uow.Save())
 
         Assert.Equal($"{typeID}|{code}|12 High St", String.Join("|", Col(job.JobID, "JobTypeID"), Col(job.JobID, "JobType"), Col(job.JobID, "Address")))
-        Assert.Equal({$"sam changed job type from no value to {code}."}, Notes(job.JobID, JobNoteTypes.Data_Change))
+        Assert.Equal({$"sam changed job type from {TestJobs.Refs.JobTypeCode} to {code}."}, Notes(job.JobID, JobNoteTypes.Data_Change))
         Assert.Equal({String.Join(Environment.NewLine, "From: office@example.com", "To: vendor@example.com", "Subject: Quote please", "", "Email Body: Please quote.", "")},
                      Notes(job.JobID, JobNoteTypes.Email_Sent))
         Assert.Equal(CInt(JobStatus.AwaitingQuote), CInt(Col(job.JobID, "Status")))

@@ -149,10 +149,11 @@ Public Class WorkflowTests
         recs.Rows.Add("Replace hot water unit")
         recs.Rows.Add("Check the roof")
         uow = New ArrivedUoW(id, UserID)
+        uow.AddAsbestos()
         uow.AddDangers("Exposed wiring")
         uow.AddRecommendations(recs)
         uow.Save()
-        Assert.Equal({"Exposed wiring"}, Notes(id, JobNoteTypes.Dangers_On_Site))
+        Assert.Equal({"Suspicion of Asbestos", "Exposed wiring"}, Notes(id, JobNoteTypes.Dangers_On_Site))
         Assert.Equal({"Replace hot water unit", "Check the roof"}, Notes(id, JobNoteTypes.Recommendations))
 
         ' Again with no danger text and one recommendation: the dangers go, the list is replaced.
