@@ -152,10 +152,6 @@ CREATE TABLE DALDEFENJobViewInvoice (
 )
 GO
 
--- JobInvoice.GetInvoiceStatus reads the job table under this name.
-CREATE VIEW ehajobview AS SELECT * FROM DALDEFENJobView
-GO
-
 CREATE PROCEDURE prINS_DALDEFENJobInvoice @InvoiceNumber varchar(20) = NULL, @AddedBy varchar(20) = NULL,
     @InvoiceID varchar(50) = NULL OUTPUT AS
 INSERT INTO DALDEFENJobViewInvoice (InvoiceNumber, InvoiceDate, TotalInvoiced, TotalGST, AddedBy, AddedDate)

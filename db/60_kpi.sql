@@ -204,9 +204,10 @@ ORDER BY ID
 GO
 
 CREATE PROCEDURE prUPD_MenuDALDEFENVendorKPI @ID int, @Name nvarchar(100), @Status bit, @Weight decimal(18,4),
-    @Target decimal(18,4), @Sensitivity decimal(18,4), @ModifiedByID int AS
+    @Target decimal(18,4), @Sensitivity decimal(18,4), @Inverted bit, @IsPercentage bit, @ModifiedByID int AS
 UPDATE MenuDALDEFENVendorKPI SET Name = @Name, Status = @Status, Weight = @Weight, Target = @Target,
-    Sensitivity = @Sensitivity, ModifiedByID = @ModifiedByID, ModifiedDate = GETDATE()
+    Sensitivity = @Sensitivity, Inverted = @Inverted, IsPercentage = @IsPercentage, ModifiedByID = @ModifiedByID,
+    ModifiedDate = GETDATE()
 WHERE ID = @ID
 GO
 

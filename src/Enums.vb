@@ -59,7 +59,7 @@ Public Class Enums
 	''' <summary>
 	''' The doubled quotes are how VB writes a literal quote, so the HTML gets color="red".
 	''' </summary>
-	Public Const NoAccessMessage As String = "<font color=""red""><b>You do not have access to view this page! Please see IT.<b></font>"
+	Public Const NoAccessMessage As String = "<font color=""red""><b>You do not have access to view this page! Please see IT.</b></font>"
 
 #Region "KPI Constants"
 	Public Const VendorKPITrendBuffer As Integer = 10

@@ -1919,8 +1919,8 @@ Namespace JobData
         ''' The steps run in a fixed order: price, markup, user and client-contact lookups, then the
         ''' inserts, then a reload. Every write shares cn and tr, so a throw anywhere lets the
         ''' caller roll back the whole new job. A failed price lookup is not fatal: the price
-        ''' becomes 0. strError is then overwritten by the markup lookup, so on return it holds only
-        ''' the markup result.
+        ''' becomes 0. strError is then overwritten by the markup lookup, so on return it holds the
+        ''' markup result, or the reload's error when the new job fails to load.
         ''' </summary>
         Public Shared Function FactoryCreateJob(ByVal cn As SqlConnection, ByVal tr As SqlTransaction, ByVal info As NewJobData, ByRef strError As String, ByVal jobSource As JobCreationSource, Optional ByVal newJobNo As String = "") As JobDetails
             Dim jobPrice As Double = 0
@@ -1961,8 +1961,9 @@ Namespace JobData
             Dim newJob = New JobDetails(newJobID)
 
             ' The reload must use the same connection and transaction. The new rows are not
-            ' committed yet, so other connections cannot see them.
-            newJob.Load(cn, tr)
+            ' committed yet, so other connections cannot see them. Its error, if any, is returned.
+            Dim loadError As String = newJob.Load(cn, tr)
+            If loadError <> "" Then strError = loadError
 
             Return newJob
 

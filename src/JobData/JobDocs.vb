@@ -138,7 +138,8 @@ Public Class JobDocs
 
         ' VB declares the upper bound, not the count, so the bound is fileLength - 1.
         Dim fileAtt(fileLength - 1) As Byte
-        fileStream.Read(fileAtt, 0, fileLength)
+        ' A stream may hand out fewer bytes a read than asked, so reading goes on to fileLength.
+        fileStream.ReadAtLeast(fileAtt, fileLength, False)
 
         Using cmd = cn.CreateCommand
             If cmd.Connection.State <> ConnectionState.Open Then

@@ -138,8 +138,8 @@ Public Class JobGlassPricing
                             If filteredDataRows(loopIterator)("GlassItemSizeID") = filteredDataRowsAfterHours(arrayIterator)("GlassItemSizeID") Then
                                 ' The amount is added to the row inside dt, so the returned table
                                 ' holds the summed price. For example, 120 base plus 30 surcharge
-                                ' gives 150.
-                                If Not IsDBNull(filteredDataRows(loopIterator)("VendorCompanyAmount")) Then filteredDataRows(loopIterator)("VendorCompanyAmount") += filteredDataRowsAfterHours(arrayIterator)("VendorCompanyAmount")
+                                ' gives 150. An empty amount on either row leaves the price as is.
+                                If Not IsDBNull(filteredDataRows(loopIterator)("VendorCompanyAmount")) AndAlso Not IsDBNull(filteredDataRowsAfterHours(arrayIterator)("VendorCompanyAmount")) Then filteredDataRows(loopIterator)("VendorCompanyAmount") += filteredDataRowsAfterHours(arrayIterator)("VendorCompanyAmount")
                             End If
                         Next
                     End If
@@ -199,7 +199,7 @@ Public Class JobGlassPricing
                                 Next
                             End If
                             If filteredDataRows(loopIterator)("GlassItemSizeID") = filteredDataRowsAfterHours(arrayIterator)("GlassItemSizeID") Then
-                                If Not IsDBNull(filteredDataRows(loopIterator)("ClientCompanyAmount")) Then filteredDataRows(loopIterator)("ClientCompanyAmount") += filteredDataRowsAfterHours(arrayIterator)("ClientCompanyAmount")
+                                If Not IsDBNull(filteredDataRows(loopIterator)("ClientCompanyAmount")) AndAlso Not IsDBNull(filteredDataRowsAfterHours(arrayIterator)("ClientCompanyAmount")) Then filteredDataRows(loopIterator)("ClientCompanyAmount") += filteredDataRowsAfterHours(arrayIterator)("ClientCompanyAmount")
                             End If
                         Next
                     End If

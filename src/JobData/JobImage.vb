@@ -61,8 +61,8 @@ Public Class JobImage
             errMsg = "Error retrieving Job Image. Description = " & ex.Message
         Finally
 
-            cmd.Connection.Close()
-            cmd.Connection.Dispose()
+            cmd.Connection?.Close()
+            cmd.Connection?.Dispose()
             cmd.Dispose()
             If sdr IsNot Nothing Then sdr.Close()
         End Try

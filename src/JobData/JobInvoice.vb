@@ -324,7 +324,7 @@ Public Class JobInvoice
         Dim status As Integer
         ' Only one attached job is read, so this reflects a single job's status rather than a
         ' combined one.
-        Dim SQL As String = "SELECT TOP 1 status FROM ehajobview WHERE invoiceid = @InvoiceID"
+        Dim SQL As String = "SELECT TOP 1 status FROM DALDEFENJobView WHERE invoiceid = @InvoiceID"
         Using cn As New SqlConnection(EasyServiceConn)
             Using cmd = New SqlCommand(SQL, cn)
                 cmd.Parameters.AddWithValue("@InvoiceID", InvoiceID)

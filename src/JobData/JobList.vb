@@ -227,8 +227,9 @@ Public Class JobList
 
     Private Shared Sub JoinDataTables(ByRef jobData As DataTable, Statuses As DataTable)
         For Each dr As DataRow In jobData.Rows
-            ' Only the first matching pivot row is copied. Jobs with no match keep null status
-            ' times.
+            ' Only the first matching pivot row is copied. Jobs with no match, and rows without a
+            ' job ID, keep null status times.
+            If IsDBNull(dr("ID")) Then Continue For
             Dim sdr() As DataRow = Statuses.Select("JobID = " & CInt(dr("ID")))
             If sdr.Count > 0 Then
                 dr("Reg_DT") = sdr(0)("Reg_DT")

@@ -40,7 +40,7 @@ Public Class JobVendor
 
                 ' This overload opens the connection itself, so cn is passed unopened here, unlike
                 ' in Save.
-                Load(cn, Nothing)
+                errMessage = Load(cn, Nothing)
 
             End Using
 
@@ -113,7 +113,7 @@ Public Class JobVendor
 
             Using cn As New SqlConnection(EasyServiceConn)
                 cn.Open()
-                Save(cn, Nothing, ClearJobRejectedTime)
+                errMessage = Save(cn, Nothing, ClearJobRejectedTime)
             End Using
 
         Catch ex As Exception

@@ -172,6 +172,8 @@ Namespace KPIData
         cmd.Parameters.AddWithValue("@Weight", mWeight)
         cmd.Parameters.AddWithValue("@Target", mTarget)
         cmd.Parameters.AddWithValue("@Sensitivity", mSensitivity)
+        cmd.Parameters.AddWithValue("@Inverted", mInverted)
+        cmd.Parameters.AddWithValue("@IsPercentage", mPercentage)
         cmd.Parameters.AddWithValue("@ModifiedByID", mUserID)
 
         cmd.ExecuteNonQuery()
@@ -392,14 +394,17 @@ Namespace KPIData
         If achievedRating < tempCount Then fullBandsScore += scorePerBand Else Exit For
       Next
 
-      ' The bottom band's start was forced to 0, so it is measured as if it were one Sensitivity
-      ' wide.
+      ' The bottom band's start was forced to 0 (for an inverted KPI, the worst band's start was
+      ' raised to maxVal), so it is measured as if it were one Sensitivity wide.
       Dim rangeStart As Decimal = IIf(rating.RangeStart = 0D, rating.RangeEnd - Sensitivity, rating.RangeStart)
+      If mInverted AndAlso rating.RangeStart = mExpandedRatings.Max(Function(x) x.RangeStart) Then rangeStart = rating.RangeEnd + Sensitivity
       Dim rangeEnd As Decimal
       If mPercentage Then rangeEnd = IIf(rating.RangeEnd = 1D, rating.RangeStart + Sensitivity, rating.RangeEnd)
 
-      Dim tempVal As Decimal = kpiValue - rangeStart
-      ' Values below rangeStart earn no partial credit.
+      ' Credit grows from the band's start towards the better band: upwards, or for an inverted
+      ' KPI (start above end) downwards.
+      Dim tempVal As Decimal = IIf(mInverted, rangeStart - kpiValue, kpiValue - rangeStart)
+      ' Values beyond rangeStart, on the worse side, earn no partial credit.
       If tempVal < 0 Then tempVal = 0D
       Dim sens As Decimal = mSensitivity
       If mPercentage Then

@@ -483,7 +483,7 @@ Namespace VendorData
 
             Try
 
-                Dim InsertedDate As Date = CDate(Format(System.DateTime.Now, "yyyy-MM-dd hh:mm:ss tt"))
+                Dim InsertedDate As Date = CDate(Format(System.DateTime.Now, "yyyy-MM-dd HH:mm:ss"))
                 Dim easybuildUserID As Integer = EasyServiceBusiness.UserData.AdminUser.GetEasyBuildUserID(InsertedBy)
                 If easybuildUserID Then
 
@@ -643,7 +643,7 @@ Namespace VendorData
         ''' <param name="priorityID">The ID of the Priority of the SuburbPriority to be added and validated</param>
         ''' <returns>True if the SuburbPriority may be added, else False</returns>
         ''' <remarks></remarks>
-        Public Shared Function CheckAddSuburb(ByVal vendorID As Integer, ByVal suburbID As Integer, ByVal priorityID As Integer, ByVal companyID As Integer, ByVal VendorName As String) As Boolean
+        Public Shared Function CheckAddSuburb(ByVal vendorID As Integer, ByVal suburbID As Integer, ByVal priorityID As Integer, ByVal companyID As Integer, ByRef VendorName As String) As Boolean
             Dim ret As Boolean = True
             Try
                 VendorName = ""

@@ -24,6 +24,17 @@ Public Class JobPartsTests
         Return v
     End Function
 
+    ''' <summary>Hands out at most two bytes a read, as an upload or network stream may.</summary>
+    Private Class TrickleStream
+        Inherits MemoryStream
+        Public Sub New(bytes As Byte())
+            MyBase.New(bytes)
+        End Sub
+        Public Overrides Function Read(buffer As Byte(), offset As Integer, count As Integer) As Integer
+            Return MyBase.Read(buffer, offset, Math.Min(count, 2))
+        End Function
+    End Class
+
     ' ---------- Notes (J25-J30, J8) ----------
 
     ' J25, J26, J29: add, read, edit (type decides Internal), flip the flag.
@@ -242,7 +253,7 @@ Public Class JobPartsTests
         Dim photo As Byte() = {9, 8, 7}
         Dim pdf As Byte() = {1, 2, 0, 255, 3}
         InTx(Sub(cn, tr) Call New JobDocs(id, userID, JobAttachmentTypes.Photos).SaveDoc(cn, tr, "site/photo.jpeg", photo.Length, New MemoryStream(photo)))
-        Call New JobDocs(id, userID, JobAttachmentTypes.Quote).SaveDoc("scans/quote.pdf", pdf.Length, New MemoryStream(pdf), "Signed quote")
+        Call New JobDocs(id, userID, JobAttachmentTypes.Quote).SaveDoc("scans/quote.pdf", pdf.Length, New TrickleStream(pdf), "Signed quote")
         InTx(Sub(cn, tr) Call New JobDocs(id, userID, JobAttachmentTypes.Other).SaveDoc(cn, tr, "gone.txt", 1, New MemoryStream(New Byte() {1})), commit:=False)
 
         Dim grid = JobDocs.GetDocGridDT(id)
@@ -339,6 +350,19 @@ Public Class JobPartsTests
         Assert.Equal(vendor, CInt(DbFixture.Scalar("SELECT VendorID FROM DALDEFENJobView WHERE ID = @p0", id)))
         InTx(Sub(cn, tr) Assert.Equal("", New JobVendor(id, 0, 0, 0D).Save(cn, tr, True)))
         Assert.Equal(1, Count("DALDEFENJobView WHERE ID = @p0 AND VendorID IS NULL AND UserID IS NULL AND JR_DateTime IS NULL", id))
+
+        ' With the database out of reach, Load and Save report the failure.
+        Dim conn = DatabaseCore.EasyServiceConn
+        Dim closed As New System.Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        closed.Start()
+        DatabaseCore.EasyServiceConn = $"Data Source=127.0.0.1,{CType(closed.LocalEndpoint, Net.IPEndPoint).Port};Connect Timeout=1"
+        closed.Stop()
+        Try
+            Assert.StartsWith("Error occurred while retrieving Vendor Details. ", New JobVendor(id).Load())
+            Assert.StartsWith("Error occurred while saving Vendor Details. ", New JobVendor(id, vendor, userID, 1D).Save())
+        Finally
+            DatabaseCore.EasyServiceConn = conn
+        End Try
     End Sub
 
     ' J31, J32: amount rounded, material spend only with the 5-argument form, price-change note.

@@ -338,6 +338,8 @@ Public Class KpiTests
             r.Target = 0.85D
             r.Sensitivity = 0.1D
             r.ModifiedByID = 9
+            r.IsInverted = True
+            r.IsPercentage = False
             r.Save()
             Dim back As New VendorKPI(2)
             back.Load()
@@ -345,7 +347,8 @@ Public Class KpiTests
             Assert.Equal(0.85D, back.Target)
             Assert.Equal(0.1D, back.Sensitivity)
             Assert.Equal(9, back.ModifiedByID)
-            Assert.True(back.IsPercentage)                        ' not sent by Save: kept
+            Assert.True(back.IsInverted)
+            Assert.False(back.IsPercentage)
             Assert.False(VendorKPI.DetermineCorrectWeight(VendorKPI.GetVendorKPIList(False), msg))
             Assert.Contains("greater than 100%", msg)
 
@@ -356,7 +359,7 @@ Public Class KpiTests
             Assert.False(VendorKPI.DetermineCorrectWeight(VendorKPI.GetVendorKPIList(False), msg))
             Assert.Contains("less than 100%", msg)
         Finally
-            DbFixture.Exec("UPDATE MenuDALDEFENVendorKPI SET Status = 1, Weight = 0.5, Target = 0.8, Sensitivity = 0.05 WHERE ID = 2")
+            DbFixture.Exec("UPDATE MenuDALDEFENVendorKPI SET Status = 1, Weight = 0.5, Target = 0.8, Sensitivity = 0.05, Inverted = 0, IsPercentage = 1 WHERE ID = 2")
         End Try
     End Sub
 
@@ -490,6 +493,19 @@ Public Class KpiTests
         Assert.Equal(1, arrival.Vendors.Rows.Count)
         Assert.Equal(1D, CDec(arrival.Vendors.Rows(0)("Score1")))
         Assert.False(CBool(arrival.Vendors.Rows(0)("JaggedWarning")))
+
+        ' Repairs as an inverted KPI (low is good): month 1's 50% lies in the best band, below the target.
+        Dim repairs As New VendorKPI(Enums.VendorKPIs.RepairRate)
+        repairs.Load()
+        repairs.IsInverted = True
+        repairs.Save()
+        Try
+            Dim inverted As New VendorPerformance(Enums.VendorKPIs.RepairRate, 0, "EHFR", 60, v(0))
+            inverted.Load()
+            Assert.Equal(1D, CDec(inverted.Vendors.Rows(0)("Score1")))
+        Finally
+            DbFixture.Exec("UPDATE MenuDALDEFENVendorKPI SET Inverted = 0 WHERE ID = 2")
+        End Try
 
         ' A 20-minute target: nobody arrives in time, so month 1 is 0 and the trend falls further.
         Dim strict As New VendorPerformance(0, 0, "EHFR", 20, v(0))

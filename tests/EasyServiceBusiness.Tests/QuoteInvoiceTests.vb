@@ -466,5 +466,12 @@ Public Class QuoteInvoiceTests
         ' The surcharge rows themselves stay in the table.
         Dim full = JobGlassPricing.GetVendorCompanyReferenceDatePriceList(vendorID, clientID, saturday, stateID, New List(Of Integer) From {a})
         Assert.Equal(2, full.Select("GlassItemTypeID = 5").Length)
+
+        ' A size whose surcharge amount is empty keeps its base price.
+        Dim c = DbFixture.Insert("INSERT INTO AttachGlassItem (Description, GlassItemTypeID) VALUES ('Toughened 5mm', 3)")
+        DbFixture.Exec("INSERT INTO AttachVendorCompanyGlassPrice (VendorCompanyID, GlassItemID, GlassItemSizeID, Amount) VALUES (@p0, @p1, 3, 70), (@p0, @p2, 3, NULL)", vendorID, c, afterHours)
+        DbFixture.Exec("INSERT INTO AttachClientCompanyGlassPrice (ClientCompanyID, GlassItemID, GlassItemSizeID, Amount) VALUES (@p0, @p1, 3, 60), (@p0, @p2, 3, NULL)", clientID, c, afterHours)
+        Assert.Equal("70", vendor(saturday, c, "VendorCompanyAmount"))
+        Assert.Equal("60", client(saturday, c))
     End Sub
 End Class

@@ -402,7 +402,9 @@ Public Class UserVendorTests
         Dim holder = MakeVendor("Holder" & u), rival = MakeVendor("Rival" & u), other = MakeVendor("Other" & u)
         Cover(holder, suburb, jt, 1)
         DbFixture.Exec("INSERT INTO DALDEFENVendorJobType (VendorID, JobTypeID, CompanyID) VALUES (@p0, @p1, @p2)", rival, jt, Company)
-        Assert.False(Vendor.CheckAddSuburb(rival, suburb, PriorityRow(1), Company, ""))
+        Dim holders = "x"
+        Assert.False(Vendor.CheckAddSuburb(rival, suburb, PriorityRow(1), Company, holders))
+        Assert.Equal("Holder" & u, holders)
         Assert.True(Vendor.CheckAddSuburb(rival, suburb, PriorityRow(2), Company, ""))
         Assert.True(Vendor.CheckAddSuburb(holder, suburb, PriorityRow(1), Company, ""))
         DbFixture.Exec("INSERT INTO DALDEFENVendorSuburb (VendorID, SuburbID, PriorityID, CompanyID) VALUES (@p0, @p1, @p2, @p3)", other, suburb, PriorityRow(1), Company)
