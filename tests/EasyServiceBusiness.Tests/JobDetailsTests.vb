@@ -135,6 +135,7 @@ Public Class JobDetailsTests
         Dim again = Loaded(id)
         Assert.Equal("1 New Rd|Freetown|0||True|Carl", String.Join("|", {again.Address, again.Suburb, again.SuburbID, again.CallerPhone, again.Certificate, again.CallerName}))
         Assert.Null(Col(id, "CallerPhone"))
+        Offline(Sub() Assert.StartsWith("Error occurred while retrieving Job Details. ", New JobDetails(id).Load()))
     End Sub
 
     ' J4-J12: stage times written as SQL text literals are read back as dates; clears reset them.

@@ -352,17 +352,10 @@ Public Class JobPartsTests
         Assert.Equal(1, Count("DALDEFENJobView WHERE ID = @p0 AND VendorID IS NULL AND UserID IS NULL AND JR_DateTime IS NULL", id))
 
         ' With the database out of reach, Load and Save report the failure.
-        Dim conn = DatabaseCore.EasyServiceConn
-        Dim closed As New System.Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        closed.Start()
-        DatabaseCore.EasyServiceConn = $"Data Source=127.0.0.1,{CType(closed.LocalEndpoint, Net.IPEndPoint).Port};Connect Timeout=1"
-        closed.Stop()
-        Try
-            Assert.StartsWith("Error occurred while retrieving Vendor Details. ", New JobVendor(id).Load())
-            Assert.StartsWith("Error occurred while saving Vendor Details. ", New JobVendor(id, vendor, userID, 1D).Save())
-        Finally
-            DatabaseCore.EasyServiceConn = conn
-        End Try
+        Offline(Sub()
+                    Assert.StartsWith("Error occurred while retrieving Vendor Details. ", New JobVendor(id).Load())
+                    Assert.StartsWith("Error occurred while saving Vendor Details. ", New JobVendor(id, vendor, userID, 1D).Save())
+                End Sub)
     End Sub
 
     ' J31, J32: amount rounded, material spend only with the 5-argument form, price-change note.

@@ -100,4 +100,18 @@ Public Module TestJobs
             End Using
         End Using
     End Sub
+
+    ''' <summary>Runs work with the library pointed at a loopback port where nothing listens.</summary>
+    Public Sub Offline(work As Action)
+        Dim conn = DatabaseCore.EasyServiceConn
+        Dim closed As New System.Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        closed.Start()
+        DatabaseCore.EasyServiceConn = $"Data Source=127.0.0.1,{CType(closed.LocalEndpoint, Net.IPEndPoint).Port};Connect Timeout=1"
+        closed.Stop()
+        Try
+            work()
+        Finally
+            DatabaseCore.EasyServiceConn = conn
+        End Try
+    End Sub
 End Module
