@@ -19,7 +19,7 @@ Public Class JobDetailsTests
         Assert.True(Math.Abs((DateTime.Now - d).TotalMinutes) < 2, "not now: " & d.ToString("s"))
     End Sub
 
-    ' J32 (emergency): job number, EB job, budget, contacts, job row, WIP history, creation note.
+    ' Job number, EB job, budget, contacts, job row, WIP history, creation note.
     <Fact>
     Public Sub FactoryCreateJob_CreatesEmergencyJobWithEasyBuildJobContactsHistoryAndNote()
         Dim r = TestJobs.Refs()
@@ -53,7 +53,7 @@ Public Class JobDetailsTests
         Assert.Equal(0, Count("DALDEFENJobViewScheduled WHERE JobID = @p0", job.JobID))
     End Sub
 
-    ' J32 (scheduled work type 2): Registered, unpriced, vendor and tradesman stored, scheduled row.
+    ' Registered, unpriced, vendor and tradesman stored, scheduled row.
     <Fact>
     Public Sub FactoryCreateJob_ScheduledWorkTypeIsRegisteredWithVendorAndScheduledRow()
         Dim vendorID = DbFixture.Insert("INSERT INTO AttachVendorCompany (Name) VALUES ('Sched Plumbing')")
@@ -71,7 +71,7 @@ Public Class JobDetailsTests
         Assert.Equal(0, Count("DALDEFENJobViewStatus WHERE JobID = @p0 AND StatusID = 1", job.JobID))
     End Sub
 
-    ' J32 rules and error paths: numbering runs on, a price lookup failure is not fatal, a client
+    ' Rules and error paths: numbering runs on, a price lookup failure is not fatal, a client
     ' without a nominated contact stops creation before anything is written, the caller's own
     ' address goes on the caller contact, and a site contact equal to the caller is not added twice.
     <Fact>
@@ -103,7 +103,7 @@ Public Class JobDetailsTests
         Assert.Equal(0, Count("DALDEFENJobView WHERE ClientCompanyID = @p0", noContact))
     End Sub
 
-    ' J1-J3: load every field, the site address line, and save edits.
+    ' Load every field, the site address line, and save edits.
     <Fact>
     Public Sub LoadSiteAddressAndSave()
         Dim r = TestJobs.Refs()
@@ -116,7 +116,7 @@ Public Class JobDetailsTests
         Assert.Equal(CDate(Col(id, "JRCVD_DateTime")), job.JRCVD)
         Assert.Equal(job.JRCVD, job.JREF)
         Assert.Matches("^\d{2}/\d{2}/\d{4} \d{1,2}:\d{2} (AM|PM)$", job.CreateDateTime)
-        ' (no vendor reads as vendor 1, G36)
+        ' (no vendor reads as vendor 1)
         Assert.Equal(String.Join("|", {"M-100", "0411000000", r.ClientID, r.JobTypeID, r.SuburbID, JobRefs.StateID, 1, 1}),
                      String.Join("|", {job.MemberNo, job.CallerMobile, job.ClientCompanyID, job.JobTypeID, job.SuburbID, job.StateID, job.PriorityID, job.vendorID}))
         Assert.Equal(CDec(job.JobAmount) * CDec(gst), job.JobAmountGST)
@@ -138,7 +138,7 @@ Public Class JobDetailsTests
         Offline(Sub() Assert.StartsWith("Error occurred while retrieving Job Details. ", New JobDetails(id).Load()))
     End Sub
 
-    ' J4-J12: stage times written as SQL text literals are read back as dates; clears reset them.
+    ' Stage times written as SQL text literals are read back as dates; clears reset them.
     <Fact>
     Public Sub StageTimes_AreStampedReadBackAndCleared()
         Dim id = TestJobs.CreateJob().JobID
@@ -189,7 +189,7 @@ Public Class JobDetailsTests
         Assert.False(job.AsbestosFound)
     End Sub
 
-    ' J13-J15, J17, J22, J25-J28: completion, invoicing, cancel and single-column updates.
+    ' Completion, invoicing, cancel and single-column updates.
     <Fact>
     Public Sub CompletionInvoicingAndSingleColumnUpdates()
         Dim id = TestJobs.CreateJob().JobID
@@ -235,7 +235,7 @@ Public Class JobDetailsTests
         Assert.Equal(16, CInt(Col(id, "Status")))
     End Sub
 
-    ' J16: resolve a job alone, and a re-allocated child together with its parent when it is the last one open.
+    ' Resolve a job alone, and a re-allocated child together with its parent when it is the last one open.
     <Fact>
     Public Sub UpdateResolve_CompletesJobAndItsParentWhenAllSiblingsAreDone()
         Dim r = TestJobs.Refs()
@@ -262,7 +262,7 @@ Public Class JobDetailsTests
         Assert.Equal(1, Count("DALDEFENJobViewStatus WHERE JobID = @p0 AND StatusID = 2", parent))
     End Sub
 
-    ' J18, J23, J24: lost with its EB job; a status transition; a back-dated Registered row.
+    ' Lost with its EB job; a status transition; a back-dated Registered row.
     <Fact>
     Public Sub StatusChanges_LostTransitionAndBackDatedRegistered()
         Dim r = TestJobs.Refs()
@@ -287,7 +287,7 @@ Public Class JobDetailsTests
         Assert.Equal(JobStatus.Arrived, Loaded(other.JobID).StatusID)
     End Sub
 
-    ' J19-J21, J38-J40: EasyBuild job status, budget, dates, extra fields, notes, documents and reads.
+    ' EasyBuild job status, budget, dates, extra fields, notes, documents and reads.
     <Fact>
     Public Sub EasyBuildJobData_WritesAndReads()
         Dim r = TestJobs.Refs()
@@ -333,7 +333,7 @@ Public Class JobDetailsTests
         Assert.Equal("", JobDetails.GetEasyBuildGlassDetailsText(TestJobs.CreateJob().EasyBuildID))
     End Sub
 
-    ' J29-J31: look-ups by job ID / number and the re-allocate completion-code rule.
+    ' Look-ups by job ID / number and the re-allocate completion-code rule.
     <Fact>
     Public Sub LookupsByJob()
         Dim r = TestJobs.Refs()
@@ -366,7 +366,7 @@ Public Class JobDetailsTests
         Assert.False(JobDetails.CheckAddReallocateCompletionCode(id))
     End Sub
 
-    ' J33, J41, J37: copy a job into a new one with overrides, and relate the two.
+    ' Copy a job into a new one with overrides, and relate the two.
     <Fact>
     Public Sub CopyJob_MakesRNumberedCopyWithOverridesAndRelation()
         Dim r = TestJobs.Refs()
@@ -398,7 +398,7 @@ Public Class JobDetailsTests
         JobDetails.RelateJobs(parent.JobID, copy.JobID, JobRelationshipTypes.FollowOnScheduledWork, r.UserID)
         Assert.Equal(1, Count("DALDEFENRelatedJobs WHERE ParentJobID = @p0 AND RelatedJobID = @p1 AND RelationshipTypeID = 2", parent.JobID, copy.JobID))
 
-        ' J41: an override JobTypeID of -1 clears the job type; zero and empty values never win.
+        ' An override JobTypeID of -1 clears the job type; zero and empty values never win.
         Dim merged = parent.CollateJobInfoDTO()
         merged.JobTypeID = r.JobTypeID
         merged.OverrideJobData(New NewJobData With {.JobTypeID = -1, .ETA = 0, .Address = ""})
@@ -408,7 +408,7 @@ Public Class JobDetailsTests
         Assert.Equal("Ann", merged.CallerFirstName)
     End Sub
 
-    ' J33: a linked job with no key contact, only a nominated site contact, keeps the job's own caller.
+    ' A linked job with no key contact, only a nominated site contact, keeps the job's own caller.
     <Fact>
     Public Sub CopyJob_WithoutKeyContactUsesTheJobsCaller()
         Dim parent = TestJobs.CreateJob()
@@ -420,7 +420,7 @@ Public Class JobDetailsTests
         Assert.Equal("Bob Site", copy.SiteContactName)
     End Sub
 
-    ' J34: a direct-works EasyBuild job from a job (no new EasyService job).
+    ' A direct-works EasyBuild job from a job (no new EasyService job).
     <Fact>
     Public Sub CreateDirectWorksJob_MakesEasyBuildJobWithContacts()
         Dim job = TestJobs.CreateJob()
@@ -437,7 +437,7 @@ Public Class JobDetailsTests
         Assert.Equal(0, Count("DALDEFENJobView WHERE EasyBuildID = @p0", ebID))
     End Sub
 
-    ' J35: all three forms make (at most) one scheduled row.
+    ' All three forms make (at most) one scheduled row.
     <Fact>
     Public Sub InsertJobScheduled_AllFormsMakeOneRow()
         Dim r = TestJobs.Refs()
@@ -452,7 +452,7 @@ Public Class JobDetailsTests
         Assert.Equal(r.UserID, CInt(DbFixture.Scalar("SELECT InsertedByID FROM DALDEFENJobViewScheduled WHERE JobID = @p0", b)))
     End Sub
 
-    ' jobdata J49-J50: drop-down lists and single look-ups, seeded with the Enums.vb IDs.
+    ' Drop-down lists and single look-ups, seeded with the Enums.vb IDs.
     <Fact>
     Public Sub LookupLists_DropDownsAndSingleRows()
         Dim notes = JobNoteType.GetJobNoteTypesForDDL(True)

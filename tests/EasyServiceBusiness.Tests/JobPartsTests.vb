@@ -6,7 +6,7 @@ Imports EasyServiceBusiness.JobBusiness
 
 ''' <summary>
 ''' The parts hung on a job: notes, job lists, attachments, images, e-mail contacts, survey,
-''' vendor, pricing and related jobs (catalog jobdata.md J1-J8, J19-J32, J41-J44).
+''' vendor, pricing and related jobs.
 ''' </summary>
 <Collection("Db")>
 Public Class JobPartsTests
@@ -35,9 +35,9 @@ Public Class JobPartsTests
         End Function
     End Class
 
-    ' ---------- Notes (J25-J30, J8) ----------
+    ' ---------- Notes ----------
 
-    ' J25, J26, J29: add, read, edit (type decides Internal), flip the flag.
+    ' Add, read, edit (type decides Internal), flip the flag.
     <Fact>
     Public Sub Note_IsAddedReadEditedAndFlipped()
         Dim id = TestJobs.CreateJob().JobID
@@ -61,7 +61,7 @@ Public Class JobPartsTests
         Assert.True(internal)
     End Sub
 
-    ' J25 rules: caller's transaction (rolled back / committed), 1000-character cut, unknown type is internal, missing note.
+    ' Note rules: caller's transaction (rolled back / committed), 1000-character cut, unknown type is internal, missing note.
     <Fact>
     Public Sub Note_TransactionCutAndUnknownType()
         Dim id = TestJobs.CreateJob().JobID
@@ -79,7 +79,7 @@ Public Class JobPartsTests
         Assert.False(internal)
     End Sub
 
-    ' J27: count and delete the notes of one type.
+    ' Count and delete the notes of one type.
     <Fact>
     Public Sub Notes_OfOneTypeAreCountedAndDeleted()
         Dim id = TestJobs.CreateJob().JobID
@@ -95,7 +95,7 @@ Public Class JobPartsTests
         Assert.Equal(0, Count("DALDEFENJobViewNote WHERE JobViewID = @p0 AND NoteTypeID = 42", id))
     End Sub
 
-    ' J28: the grid honours the internal / cost / vendor permissions and the type list.
+    ' The grid honours the internal / cost / vendor permissions and the type list.
     <Fact>
     Public Sub NoteGrid_FiltersByPermissionAndType()
         Dim id = TestJobs.CreateJob().JobID
@@ -118,7 +118,7 @@ Public Class JobPartsTests
         Assert.Equal("17", types(JobNotes.GetNoteGridSource(id, True, True, False, False, False, 17)))
     End Sub
 
-    ' J8: e-mail subject and title; "" for a missing job.
+    ' E-mail subject and title; "" for a missing job.
     <Fact>
     Public Sub EmailSubjectAndTitle_AreBuiltFromTheJob()
         Dim job = TestJobs.CreateJob()
@@ -129,7 +129,7 @@ Public Class JobPartsTests
         Assert.Equal("", JobNotes.GetTitle(-1))
     End Sub
 
-    ' J30: EasyBuild status and sub-status history rows, by the user's EasyBuild ID or 515.
+    ' EasyBuild status and sub-status history rows, by the user's EasyBuild ID or 515.
     <Fact>
     Public Sub EasyBuildStatusHistory_RowsAreAdded()
         Dim job = TestJobs.CreateJob()
@@ -140,9 +140,9 @@ Public Class JobPartsTests
         Assert.Equal(1, Count("AttachJobSubStatus WHERE JobID = @p0 AND SubStatusID = 22 AND InsertedByID = 515", eb))
     End Sub
 
-    ' ---------- Job lists (J19-J24) ----------
+    ' ---------- Job lists ----------
 
-    ' J19: status drop-down, all or active and viewable only.
+    ' Status drop-down, all or active and viewable only.
     <Fact>
     Public Sub StatusMenu_ListsStatuses()
         Dim viewable = JobList.GetJobListStatus(True, True)
@@ -151,7 +151,7 @@ Public Class JobPartsTests
         Assert.Contains(JobList.GetJobListStatus(False, False), Function(i) i.Value = "12")
     End Sub
 
-    ' J20: search by keyword, client, status, vendor, scheduled or not, with a sort.
+    ' Search by keyword, client, status, vendor, scheduled or not, with a sort.
     <Fact>
     Public Sub JobSearch_FiltersAndSorts()
         Dim t = Tag()
@@ -170,7 +170,7 @@ Public Class JobPartsTests
         Assert.Equal(0, JobList.GetJobList(NewVendor(t), Nothing, Nothing, t, Nothing, Nothing).Rows.Count)
     End Sub
 
-    ' J21, J23: scheduled lists by status / day / timeslot carry the time each status was reached.
+    ' Scheduled lists by status / day / timeslot carry the time each status was reached.
     <Fact>
     Public Sub ScheduledList_CarriesStatusTimes()
         Dim job = TestJobs.CreateJob(2)
@@ -194,7 +194,7 @@ Public Class JobPartsTests
         Assert.Empty(mine(JobList.GetScheduledJobList(New List(Of Integer) From {9}, True)))
         Assert.Empty(mine(JobList.GetScheduledJobList(New List(Of Integer) From {5}, False)))
 
-        ' J23: one time per status reached (through EmergencyJob, its caller).
+        ' One time per status reached (through EmergencyJob, its caller).
         JobDetails.UpdateJobStatus(id, JobStatus.Scheduled, TestJobs.Refs().UserID)
         Dim events = EmergencyJob.GetJobStatusEventList(id)
         Assert.True(events.ContainsKey(JobStatus.Registered))
@@ -202,7 +202,7 @@ Public Class JobPartsTests
         Assert.Equal(2, events.Count)
     End Sub
 
-    ' J22: the weekly grid counts appointments per timeslot and weekday.
+    ' The weekly grid counts appointments per timeslot and weekday.
     <Fact>
     Public Sub WeeklyGrid_CountsAppointmentsPerSlotAndDay()
         Dim slot = DbFixture.Insert("INSERT INTO DALDEFENTimeslot (StartTime, EndTime, Status) VALUES (@p0, @p1, 1)",
@@ -222,7 +222,7 @@ Public Class JobPartsTests
         End Try
     End Sub
 
-    ' J24: the export procedure named by GetExportSelect lists the jobs received in the range.
+    ' The export procedure named by GetExportSelect lists the jobs received in the range.
     <Fact>
     Public Sub Export_ListsJobsReceivedInRange()
         Dim job = TestJobs.CreateJob()
@@ -243,9 +243,9 @@ Public Class JobPartsTests
         Assert.Empty(run(job.JRCVD.Date.AddDays(1), job.JRCVD.Date.AddDays(2)))
     End Sub
 
-    ' ---------- Attachments, image, e-mail contacts (J1-J7) ----------
+    ' ---------- Attachments, image, e-mail contacts ----------
 
-    ' J1-J5: save (alone and in a transaction), grid, comment, open, delete with its note.
+    ' Save (alone and in a transaction), grid, comment, open, delete with its note.
     <Fact>
     Public Sub Attachment_IsSavedListedOpenedAndDeleted()
         Dim id = TestJobs.CreateJob().JobID
@@ -276,7 +276,7 @@ Public Class JobPartsTests
         Assert.Equal("Job Audit note failed. Couldn't find job ID.", New JobDocs(docID, "tester", id).DeleteDoc())
     End Sub
 
-    ' J6: a job image by its ID.
+    ' A job image by its ID.
     <Fact>
     Public Sub JobImage_IsLoaded()
         Dim id = TestJobs.CreateJob().JobID
@@ -288,7 +288,7 @@ Public Class JobPartsTests
         Assert.Equal(New Byte() {4, 5, 6}, ji.JobImagePhoto)
     End Sub
 
-    ' J7: the caller, site contact and contractor e-mail addresses of a job.
+    ' The caller, site contact and contractor e-mail addresses of a job.
     <Fact>
     Public Sub EmailContacts_AreListed()
         Dim t = Tag()
@@ -299,9 +299,9 @@ Public Class JobPartsTests
         Assert.Equal(0, JobEmail.GetEmailContacts(-1).Rows.Count)
     End Sub
 
-    ' ---------- Survey, vendor, pricing (J41, J42, J31-J32) ----------
+    ' ---------- Survey, vendor, pricing ----------
 
-    ' J41: questions of a company's survey type; a survey response and its answers in a transaction.
+    ' Questions of a company's survey type; a survey response and its answers in a transaction.
     <Fact>
     Public Sub Survey_QuestionsAndAnswers()
         Dim type = 700000 + New Random().Next(99999)
@@ -324,7 +324,7 @@ Public Class JobPartsTests
         Assert.Equal(8, CInt(DbFixture.Scalar("SELECT SUM(Answer) FROM SurveyJobQuestionAnswer WHERE SurveyJobID = @p0", sj)))
     End Sub
 
-    ' J42: vendor, tradesman and price saved and loaded, alone and in a caller's transaction.
+    ' Vendor, tradesman and price saved and loaded, alone and in a caller's transaction.
     <Fact>
     Public Sub JobVendor_IsSavedAndLoaded()
         Dim t = Tag()
@@ -358,7 +358,7 @@ Public Class JobPartsTests
                 End Sub)
     End Sub
 
-    ' J31, J32: amount rounded, material spend only with the 5-argument form, price-change note.
+    ' Amount rounded, material spend only with the 5-argument form, price-change note.
     <Fact>
     Public Sub JobPricing_AmountChangeWithNote()
         Dim job = TestJobs.CreateJob()
@@ -382,7 +382,7 @@ Public Class JobPartsTests
         Assert.Equal(220D, p.JobAmount)
     End Sub
 
-    ' ---------- Related jobs (J43, J44) ----------
+    ' ---------- Related jobs ----------
 
     <Fact>
     Public Sub RelatedJobs_ParentSiblingsAndReallocationList()

@@ -120,7 +120,6 @@ Public Class KpiTests
         End SyncLock
     End Function
 
-    ' J1
     <Fact>
     Public Sub KpiDefinitions_LoadSaveAndList()
         Dim k As New KPI(2)
@@ -163,7 +162,6 @@ Public Class KpiTests
         End Try
     End Sub
 
-    ' J2
     <Fact>
     Public Sub Dashboard_CountsAndRatiosForClientAndGroup()
         Dim d = DashData()
@@ -212,7 +210,6 @@ Public Class KpiTests
         Assert.NotNull(KpiRow(sc, 10))
     End Sub
 
-    ' J3
     <Fact>
     Public Sub DashboardDates_AreThePeriodBoundaries()
         Dim d As New Dashboard.Dates
@@ -259,7 +256,6 @@ Public Class KpiTests
         Next
     End Sub
 
-    ' J4
     <Fact>
     Public Sub Operations_SummarisesJobsCompletedInRange()
         Dim g As Integer
@@ -311,7 +307,6 @@ Public Class KpiTests
         Assert.Equal(0D, CDec(ops.SalesDT.Rows(0)("Value")))
     End Sub
 
-    ' J5
     <Fact>
     Public Sub VendorKpi_LoadSaveListAndWeightCheck()
         Dim k As New VendorKPI(1)
@@ -363,7 +358,6 @@ Public Class KpiTests
         End Try
     End Sub
 
-    ' J6
     <Fact>
     Public Sub VendorKpi_RatingPreviews()
         Dim bands = Ratings()
@@ -385,7 +379,6 @@ Public Class KpiTests
         Assert.Equal({0D, 8D, 10D, 12D, 14D}, inverted.AsEnumerable().Select(Function(r) CDec(r("EndRange"))).ToArray())
     End Sub
 
-    ' J7
     <Fact>
     Public Sub VendorKpiRating_SaveNewSaveListAndValidate()
         Dim before = Ratings().Rows.Count
@@ -443,7 +436,6 @@ Public Class KpiTests
         Assert.Contains("At least 3 vendor ratings", VendorKPIRating.ValidateRatings(all.Clone()))
     End Sub
 
-    ' J8
     <Fact>
     Public Sub VendorPerformance_RanksVendorsWithTrendAndJaggedWarning()
         Dim v = VendorData()
@@ -515,7 +507,6 @@ Public Class KpiTests
         Assert.Equal("Fail", CStr(strict.Vendors.Rows(0)("Month1RatingName")))
     End Sub
 
-    ' J9
     <Fact>
     Public Sub VendorPerformanceHistory_MonthlyRatingsAndDetail()
         Dim v = VendorData()

@@ -4,7 +4,7 @@ Imports EasyServiceBusiness.JobData
 Imports QH = EasyServiceBusiness.JobData.JobQuote.QuoteHeader
 Imports QI = EasyServiceBusiness.JobData.JobQuote.QuoteItem
 
-' Quotes, invoices, scheduled-works details, glass pricing (jobdata.md J9-J18, J33-J40, J45-J48). The Friend
+' Quotes, invoices, scheduled-works details, glass pricing. The Friend
 ' save members of the scheduled-works classes are reached as a derived class reaches them.
 <Collection("Db")>
 Public Class QuoteInvoiceTests
@@ -29,7 +29,7 @@ Public Class QuoteInvoiceTests
         Return New QI(type.ToString, client, vendor, qty, type, TestJobs.Refs.UserID)
     End Function
 
-    ' ---------------------------------------------------------------------------------- J33
+    ' ----------------------------------------------------------------------------------
     <Fact>
     Public Sub JobQuote_SavesLoadsAndReportsAdditionalWork()
         Dim id = TestJobs.CreateJob().JobID
@@ -55,7 +55,7 @@ Public Class QuoteInvoiceTests
         Assert.Equal(1, CInt(DbFixture.Scalar("SELECT COUNT(*) FROM DALDEFENJobQuoteDetail WHERE JobViewID = @p0", id)))
     End Sub
 
-    ' ---------------------------------------------------------------------------------- J34, J35, J40
+    ' ----------------------------------------------------------------------------------
     <Fact>
     Public Sub QuoteHeader_SavesWithLinesThenLoadsAndLists()
         Dim id = TestJobs.CreateJob().JobID
@@ -100,7 +100,7 @@ Public Class QuoteInvoiceTests
         Assert.Equal(3D, CDec(glassRows.Rows(1)("VendorMultiplePanelDiscount")))
     End Sub
 
-    ' J34: a line that fails rolls the header back too.
+    ' A line that fails rolls the header back too.
     <Fact>
     Public Sub QuoteHeader_Save_IsAllOrNothing()
         Dim id = TestJobs.CreateJob().JobID
@@ -111,7 +111,7 @@ Public Class QuoteInvoiceTests
         Assert.Equal(0, CInt(DbFixture.Scalar("SELECT COUNT(*) FROM DALDEFENJobQuoteItem WHERE QuoteHeaderID = @p0", h.QuoteHeaderID)))
     End Sub
 
-    ' ---------------------------------------------------------------------------------- J36, J37
+    ' ----------------------------------------------------------------------------------
     <Fact>
     Public Sub IntegrateQuote_AddsOnceThenRevertsWithNotes()
         Dim id = TestJobs.CreateJob().JobID
@@ -146,7 +146,7 @@ Public Class QuoteInvoiceTests
         Assert.False(QH.IntegrateQuoteInToJobPrices(id, h.QuoteHeaderID, r.UserName, r.UserID, QuoteIntegrationMode.Revert))
     End Sub
 
-    ' ---------------------------------------------------------------------------------- J38
+    ' ----------------------------------------------------------------------------------
     <Fact>
     Public Sub UpdateVendorCosts_RecostsAcceptedLinesPerHeader()
         Dim id = TestJobs.CreateJob().JobID
@@ -173,7 +173,7 @@ Public Class QuoteInvoiceTests
                      costs.Rows.Cast(Of DataRow).Select(Function(r) $"{r(0)}:{CDec(r(1)):0.##}:{CDec(r(2)):0.##}").ToArray())
     End Sub
 
-    ' ---------------------------------------------------------------------------------- J39, J35 (in a transaction), J40 (line cost)
+    ' ----------------------------------------------------------------------------------
     <Fact>
     Public Sub DeleteQuoteAndVendorCostUpdates_InCallersTransaction()
         Dim id = TestJobs.CreateJob().JobID
@@ -203,7 +203,7 @@ Public Class QuoteInvoiceTests
         Assert.True(IsDBNull(QI.GetQuoteItemsByJobDT(id, True).Rows(0)("VendorMultiplePanelDiscountAmount")))
     End Sub
 
-    ' ---------------------------------------------------------------------------------- J12-J18
+    ' ----------------------------------------------------------------------------------
     <Fact>
     Public Sub Invoice_CreateAttachTotalRemoveAndState()
         Dim r = TestJobs.Refs
@@ -270,7 +270,7 @@ Public Class QuoteInvoiceTests
         Assert.False(loaded.InvoiceStatus)
     End Sub
 
-    ' ---------------------------------------------------------------------------------- J45, J46
+    ' ----------------------------------------------------------------------------------
     Private Class Scheduled
         Inherits ScheduledJobDetails
         Public Sub New(jobID As Integer)
@@ -343,7 +343,7 @@ Public Class QuoteInvoiceTests
         Assert.False(IsDBNull(hist.Rows(6)("StatusChange")))
     End Sub
 
-    ' ---------------------------------------------------------------------------------- J47, J48
+    ' ----------------------------------------------------------------------------------
     Private Class Inclusions
         Inherits ScheduledJobInclusions
         Public Shared Sub Link(cn As SqlConnection, tr As SqlTransaction, jobID As Integer, add As List(Of Integer), remove As List(Of Integer))
@@ -392,7 +392,7 @@ Public Class QuoteInvoiceTests
         Assert.Equal({$"{p1}:5"}, ScheduledJobSetPriceList.GetJobSetPriceProducts(id).Select(Function(kv) $"{kv.Key}:{kv.Value}").ToArray())
     End Sub
 
-    ' ---------------------------------------------------------------------------------- J9-J11
+    ' ----------------------------------------------------------------------------------
     <Fact>
     Public Sub GlassPrices_ListsAndRecommendations()
         Dim t = Tag()
@@ -406,17 +406,16 @@ Public Class QuoteInvoiceTests
             DbFixture.Exec("INSERT INTO AttachClientCompanyGlassPrice (ClientCompanyID, GlassItemID, GlassItemSizeID, Amount) VALUES (@p0, @p1, @p2, @p3)", clientID, row.Item1, row.Item2, row.Item4)
         Next
 
-        ' J9: the listed items, every size, plus the rows of the listed types.
+        ' The listed items, every size, plus the rows of the listed types.
         Dim raw = JobGlassPricing.GetVendorCompanyPriceList(vendorID, New List(Of Integer) From {a}, New List(Of Integer) From {7})
         Assert.Equal({$"{a}:1:100", $"{a}:2:200", $"{mpd}:1:5"}, raw.Rows.Cast(Of DataRow).Select(Function(r) $"{r("GlassItemID")}:{r("GlassItemSizeID")}:{CDec(r("VendorCompanyAmount")):0}").ToArray())
         Assert.Equal(2, JobGlassPricing.GetClientCompanyPriceList(clientID, New List(Of Integer) From {b}, New List(Of Integer) From {7}).Rows.Count)
 
-        ' J11
         Dim recID = DbFixture.Insert("INSERT INTO MenuGlassRecommendation (Description, Status, ListOrder) VALUES (@p0, 1, 1)", "Use safety glass " & t)
         Assert.Single(JobGlassPricing.SelectMenuGlassRecommedations().Select("ID = " & recID))
     End Sub
 
-    ' J10: surcharge per size by date; a base size with no surcharge row keeps its price, and a
+    ' Surcharge per size by date; a base size with no surcharge row keeps its price, and a
     ' price list with no surcharge rows of the day's type still prices.
     <Fact>
     Public Sub GlassPrices_ReferenceDateAddsTheDaysSurcharge()

@@ -6,8 +6,7 @@ Imports QH = EasyServiceBusiness.JobData.JobQuote.QuoteHeader
 Imports QI = EasyServiceBusiness.JobData.JobQuote.QuoteItem
 
 ''' <summary>
-''' Glass invoicing, completion and the scheduled-works pipeline (catalog jobbusiness.md J15-J19,
-''' J22-J24, J26-J30), each run from its public calls on a job made by FactoryCreateJob.
+''' Glass invoicing, completion and the scheduled-works pipeline, each run from its public calls on a job made by FactoryCreateJob.
 ''' </summary>
 <Collection("Db")>
 Public Class ScheduledWorkflowTests
@@ -87,7 +86,6 @@ Public Class ScheduledWorkflowTests
         Return Rows("SELECT Description, printf('%.2f|%.2f', Amount, ExcessDeduction) FROM AttachARInvoice WHERE JobID = @p0 AND ReportTemplateID = 5 ORDER BY ID", job.EasyBuildID)
     End Function
 
-    ' J15
     <Fact>
     Public Sub InvoiceJob_Quotation_LeavesOneAcceptedGlassQuoteAndTheReferenceDate()
         Dim job = TestJobs.CreateJob()
@@ -102,7 +100,7 @@ Public Class ScheduledWorkflowTests
         Assert.Equal(RefDate, CDate(Col(job.JobID, "JREF_DateTime")))
     End Sub
 
-    ' J16 with an excess already collected: two excess invoices (template 3) on the job's project.
+    ' Invoicing with an excess already collected: two excess invoices (template 3) on the job's project.
     <Fact>
     Public Sub InvoiceJob_GenerateInvoice_CostsTheQuoteAndInvoicesNetOfTheCollectedExcess()
         Dim job = TestJobs.CreateJob()
@@ -121,7 +119,7 @@ Public Class ScheduledWorkflowTests
         Assert.Equal(0.7778D, CDec(DbFixture.Scalar("SELECT ExpectedMarkup FROM AttachJobDetailsBudget WHERE JobID = @p0", job.EasyBuildID)))
     End Sub
 
-    ' J16 branches: no excess invoices falls back to the job's own excess, no excess at all posts a
+    ' Invoicing branches: no excess invoices falls back to the job's own excess, no excess at all posts a
     ' plain invoice; a missing quote or an unpriced glass item fails the whole Save.
     <Fact>
     Public Sub InvoiceJob_GenerateInvoice_ExcessFallbackPlainInvoiceAndFailures()
@@ -170,7 +168,6 @@ Public Class ScheduledWorkflowTests
         Assert.Equal(received, Col(unpriced.JobID, "JREF_DateTime"))
     End Sub
 
-    ' J17
     <Fact>
     Public Sub InvoiceJob_InvoicedStatus_SetsInvoicedHereAndInEasyBuild()
         Dim job = TestJobs.CreateJob()
@@ -184,7 +181,6 @@ Public Class ScheduledWorkflowTests
         Assert.Equal(1, CInt(DbFixture.Scalar("SELECT COUNT(*) FROM AttachJobStatus WHERE JobID = @p0 AND StatusID = 9 AND InsertedByID = @p1", job.EasyBuildID, JobRefs.EasyBuildUserID)))
     End Sub
 
-    ' J18
     <Fact>
     Public Sub InvoiceJob_WarrantyReport_AttachesThePdf()
         Dim job = TestJobs.CreateJob()
@@ -198,7 +194,6 @@ Public Class ScheduledWorkflowTests
         Assert.Equal(report.ToArray, CType(DbFixture.Scalar("SELECT FileAttachment FROM DALDEFENJobViewDoc WHERE JobViewID = @p0", job.JobID), Byte()))
     End Sub
 
-    ' J19
     <Fact>
     Public Sub InvoiceJob_SurveyResponses_StoresFlagsNoteAndAnswersUnderTheEasyBuildJob()
         Dim job = TestJobs.CreateJob()
@@ -234,7 +229,7 @@ Public Class ScheduledWorkflowTests
 
     ' ------------------------------------------------------------------------------ completion
 
-    ' J22: saving tasks again replaces the earlier task and comment notes.
+    ' Saving tasks again replaces the earlier task and comment notes.
     <Fact>
     Public Sub JobCompletion_Tasks_ReplaceTheTaskAndCommentNotes()
         Dim job = TestJobs.CreateJob()
@@ -249,7 +244,6 @@ Public Class ScheduledWorkflowTests
         Assert.Equal({"Replaced pipe", "Tested"}, Notes(job.JobID, JobNoteTypes.Task_Items))
     End Sub
 
-    ' J23
     <Fact>
     Public Sub JobCompletion_Recommendations_RaiseARelatedScheduledWorksJobNeedingAQuoteDecision()
         Dim job = TestJobs.CreateJob()
@@ -269,7 +263,6 @@ Public Class ScheduledWorkflowTests
         Assert.Contains($"Job {job.JobNo} recommendations: Replace gutters" & vbCrLf & "Paint fence" & vbCrLf, Notes(newID, JobNoteTypes.Status_Change))
     End Sub
 
-    ' J24
     <Fact>
     Public Sub JobCompletion_CompletedStatus_CompletesWithTheCodeHereAndInEasyBuild()
         Dim job = TestJobs.CreateJob()
@@ -295,7 +288,6 @@ Public Class ScheduledWorkflowTests
         Return Rows("SELECT " & columns & " FROM DALDEFENJobViewScheduled WHERE JobID = @p0", jobID).Single
     End Function
 
-    ' J26
     <Fact>
     Public Sub AwaitQuote_ChangesJobTypeLogsTheRequestAndAwaitsTheQuote()
         Dim job = Scheduled()
@@ -316,7 +308,6 @@ Public Class ScheduledWorkflowTests
         Assert.EndsWith(",6", History(job.JobID))
     End Sub
 
-    ' J27
     <Fact>
     Public Sub ReceiveQuote_StoresTheVendorQuoteTextAndRecordsReceived()
         Dim job = Scheduled()
@@ -331,7 +322,6 @@ Public Class ScheduledWorkflowTests
         Assert.EndsWith(",7", History(job.JobID))
     End Sub
 
-    ' J28
     <Fact>
     Public Sub ProvideQuote_StoresScopePricesInclusionsSetPricesAndTheQuoteWithItsPdf()
         Dim t = Tag()
@@ -377,7 +367,7 @@ Public Class ScheduledWorkflowTests
         Assert.EndsWith(",8", History(job.JobID))
     End Sub
 
-    ' J28 rule: without a recovery hourly rate the scope step stops the Save before any write.
+    ' Scope rule: without a recovery hourly rate the scope step stops the Save before any write.
     <Fact>
     Public Sub ProvideQuote_UserWithoutHourlyRate_WritesNothing()
         Dim job = Scheduled()
@@ -393,7 +383,6 @@ Public Class ScheduledWorkflowTests
         Return DbFixture.Insert("INSERT INTO DALDEFENTimeslot (StartTime, EndTime, Status) VALUES (@p0, @p1, 1)", TimeSpan.FromHours(fromHour).Ticks, TimeSpan.FromHours(toHour).Ticks)
     End Function
 
-    ' J29
     <Fact>
     Public Sub Schedule_ApprovesTheQuoteBooksTheAppointmentAttachesTheScopeAndSchedules()
         Dim job = Scheduled()
@@ -424,7 +413,7 @@ Public Class ScheduledWorkflowTests
         Assert.Equal(CInt(EasyBuildJobStatus.WIP), EbStatus(job))
     End Sub
 
-    ' J29 rules: a quote already approved stops the Save; a new appointment leaves a change note;
+    ' Schedule rules: a quote already approved stops the Save; a new appointment leaves a change note;
     ' a scope alone marks the scope attached; an emergency job moves to scheduled works.
     <Fact>
     Public Sub Schedule_RepeatApprovalAppointmentChangeScopeAloneAndWorkTypeChange()
@@ -465,7 +454,6 @@ Public Class ScheduledWorkflowTests
         Assert.Equal(1, CInt(DbFixture.Scalar("SELECT COUNT(*) FROM DALDEFENJobViewScheduled WHERE JobID = @p0", emergency.JobID)))
     End Sub
 
-    ' J30
     <Fact>
     Public Sub UpdateNotes_AttachesTheSelectedInclusionsAndDetachesTheRest()
         Dim t = Tag()

@@ -60,7 +60,7 @@ Public Class WorkflowTests
     ' ArrivedUoW
     ' ---------------------------------------------------------------------------------------------
 
-    ' J1, J2: arrival and investigation are stamped; only a call-out-only job gets the Arrived status.
+    ' Arrival and investigation are stamped; only a call-out-only job gets the Arrived status.
     <Fact>
     Public Sub Arrived_StampsArrivalAndInvestigation_CallOutOnlyGetsArrivedStatus()
         Dim job = NewJob()
@@ -83,7 +83,7 @@ Public Class WorkflowTests
         Assert.Equal(CInt(JobStatus.Arrived), CInt(Col(callOut.JobID, "Status")))
     End Sub
 
-    ' J3: a visit not completed clears the visit times and moves an Estimated priority on.
+    ' A visit not completed clears the visit times and moves an Estimated priority on.
     <Fact>
     Public Sub ArrivalNotCompleted_ClearsVisitTimesAndUpdatesEstimatedPriority()
         Dim job = NewJob(priorityID:=JobPriority.Estimated)
@@ -97,7 +97,7 @@ Public Class WorkflowTests
         Assert.Equal(0, Count("DALDEFENJobViewScheduled WHERE JobID = @p0", job.JobID))
     End Sub
 
-    ' J3 rules: Urgent moves only to Arrange, other priorities stay; a wait-and-see job becomes
+    ' Visit rules: Urgent moves only to Arrange, other priorities stay; a wait-and-see job becomes
     ' call-out only with a scheduled row and a Registered row dated when the job was received.
     <Fact>
     Public Sub ArrivalNotCompleted_PriorityRulesAndWaitAndSeeBecomesCallOutOnly()
@@ -125,7 +125,7 @@ Public Class WorkflowTests
         Assert.Equal(job.JRCVD, CDate(DbFixture.Scalar("SELECT InsertedDate FROM DALDEFENJobViewStatus WHERE JobID = @p0 AND StatusID = 5", job.JobID)))
     End Sub
 
-    ' J4, J5: OHS, asbestos, dangers and recommendations notes replace the earlier ones; the
+    ' OHS, asbestos, dangers and recommendations notes replace the earlier ones; the
     ' asbestos step stamps the report request, clears the received time and records AwaitingTest.
     <Fact>
     Public Sub Hazards_NotesAreReplacedAndStatusesRecorded()
@@ -166,7 +166,7 @@ Public Class WorkflowTests
         Assert.Equal({"Check the roof"}, Notes(id, JobNoteTypes.Recommendations))
     End Sub
 
-    ' J6: one history row per follow-up flag, in Save order; the last one is the current status.
+    ' One history row per follow-up flag, in Save order; the last one is the current status.
     <Fact>
     Public Sub FollowUpStatuses_AreRecordedInSaveOrder()
         Dim job = NewJob()
@@ -184,7 +184,7 @@ Public Class WorkflowTests
     ' AsbestosResultsUoW
     ' ---------------------------------------------------------------------------------------------
 
-    ' J7: result flag, received time and note stored, visit cleared; a call-out job is Registered again.
+    ' Result flag, received time and note stored, visit cleared; a call-out job is Registered again.
     <Fact>
     Public Sub AsbestosResults_StoreResultClearVisitAndReRegisterCallOutJob()
         Dim job = NewJob(WorkType.CallOutOnly)
@@ -214,7 +214,7 @@ Public Class WorkflowTests
     ' CollectExcessUoW
     ' ---------------------------------------------------------------------------------------------
 
-    ' J8, J10: a card excess posts an excess invoice (template 3) paid by card, logs the payment
+    ' A card excess posts an excess invoice (template 3) paid by card, logs the payment
     ' type, stamps the collection time and stores the caller's e-mail on this job.
     <Fact>
     Public Sub CollectExcess_ByCard_PostsPaidExcessInvoiceNoteTimeAndEmail()
@@ -238,7 +238,7 @@ Public Class WorkflowTests
         Assert.Equal("paid@example.com", CStr(Col(job.JobID, "CallerEmail")))
     End Sub
 
-    ' J8, J10 branches: cash posts nothing, a cheque posts an unpaid invoice; any other method name
+    ' Excess branches: cash posts nothing, a cheque posts an unpaid invoice; any other method name
     ' only changes the caller's e-mail.
     <Fact>
     Public Sub CollectExcess_CashPostsNothing_ChequePostsInvoiceOnly_OtherNameOnlyEmail()
@@ -262,7 +262,7 @@ Public Class WorkflowTests
         Assert.Equal({1}, History(other.JobID))
     End Sub
 
-    ' J9: the customer declines: job cancelled and lost (amount 0), EasyBuild job Lost as cancelled.
+    ' The customer declines: job cancelled and lost (amount 0), EasyBuild job Lost as cancelled.
     <Fact>
     Public Sub CollectExcess_Cancel_CancelsAndLosesJob()
         Dim job = NewJob()
@@ -282,7 +282,7 @@ Public Class WorkflowTests
     ' LostJobUoW and EmergencyJob
     ' ---------------------------------------------------------------------------------------------
 
-    ' J25: lost with a reason: job and EasyBuild job Lost with that sub-status, reason on the
+    ' Lost with a reason: job and EasyBuild job Lost with that sub-status, reason on the
     ' scheduled row, and a note naming the reason and comment.
     <Fact>
     Public Sub LostJob_MarksJobLostWithReason()
@@ -297,7 +297,7 @@ Public Class WorkflowTests
         Assert.Equal({"Dispatcher moved job to lost. Reason: Unsuccessful - Price. Comment: Too high"}, Notes(job.JobID, JobNoteTypes.Lost_Reason))
     End Sub
 
-    ' J11: one entry per status reached, at the latest time it was reached (Lost is written twice).
+    ' One entry per status reached, at the latest time it was reached (Lost is written twice).
     <Fact>
     Public Sub StatusEventList_OneEntryPerStatusReached()
         Dim job = NewJob()
@@ -308,7 +308,7 @@ Public Class WorkflowTests
         Assert.Equal(CDate(DbFixture.Scalar("SELECT MAX(InsertedDate) FROM DALDEFENJobViewStatus WHERE JobID = @p0 AND StatusID = 4", job.JobID)), events(JobStatus.Lost))
     End Sub
 
-    ' J12: a lost job moved to complete: status 2 with a history row and a status-change note.
+    ' A lost job moved to complete: status 2 with a history row and a status-change note.
     <Fact>
     Public Sub LostToComplete_CompletesJobWithHistoryAndNote()
         Dim job = NewJob()
@@ -345,7 +345,7 @@ Public Class WorkflowTests
         Return job
     End Function
 
-    ' J13, J14: the in-hours fee is invoiced to the client (AR) and the vendor (AP), the practical
+    ' The in-hours fee is invoiced to the client (AR) and the vendor (AP), the practical
     ' completion date and markup are stored, and the job is lost as call-out only.
     <Fact>
     Public Sub InvoiceCallOutFee_InvoicesClientAndVendorAndLosesJob()
@@ -370,7 +370,7 @@ Public Class WorkflowTests
         Assert.Equal(1, Count("AttachJobSubStatus WHERE JobID = @p0 AND SubStatusID = 40", job.EasyBuildID))
     End Sub
 
-    ' J13 rules: the end of normal hours still counts as in hours; after hours or a weekend takes
+    ' Call-out fee rules: the end of normal hours still counts as in hours; after hours or a weekend takes
     ' the after-hours fee; a weekday holiday the holiday fee. The vendor fee follows the same name.
     <Fact>
     Public Sub InvoiceCallOutFee_FeeNameFollowsHoursWeekendAndHoliday()
@@ -390,7 +390,7 @@ Public Class WorkflowTests
         Next
     End Sub
 
-    ' J13 error paths: no client fee, no vendor fee (the client invoice is rolled back), or a client
+    ' Call-out fee error paths: no client fee, no vendor fee (the client invoice is rolled back), or a client
     ' without normal hours: Save throws and nothing is posted or lost.
     <Fact>
     Public Sub InvoiceCallOutFee_MissingFeeOrHoursThrowsAndPostsNothing()
@@ -426,7 +426,7 @@ Public Class WorkflowTests
         Return job
     End Function
 
-    ' J20: the vendor accepts: accepted and en route now, no rejection, a note naming the vendor.
+    ' The vendor accepts: accepted and en route now, no rejection, a note naming the vendor.
     ' A second response is refused and changes nothing.
     <Fact>
     Public Sub JobAcceptance_VendorAccepts_SecondResponseRefused()
@@ -447,7 +447,7 @@ Public Class WorkflowTests
         Assert.NotNull(Col(job.JobID, "VendorID"))
     End Sub
 
-    ' J21: the vendor declines: rejection stamped, acceptance and en route cleared, vendor and
+    ' The vendor declines: rejection stamped, acceptance and en route cleared, vendor and
     ' tradesman taken off the job (price kept), a note naming the vendor.
     <Fact>
     Public Sub JobAcceptance_VendorDeclines_ClearsVendor()
