@@ -567,7 +567,6 @@ Namespace JobData
         ''' feeds Load, which reads ArrivalTime, so its result must carry both column names.
         ''' </summary>
         Public Shared Function GetArrivalTime(ByVal JobViewID As Integer) As Nullable(Of Date)
-            Dim ReadString As String = String.Empty
             Dim tmpTime As Nullable(Of Date) = Nothing
 
             Try
@@ -961,8 +960,8 @@ Namespace JobData
                         If relatedJobList.DoIHaveAParent() Then
 
                             If relatedJobList.CanParentComplete() Then
-                                ' The parent must be completed first so that related job 
-                                ' will be allowed to completed, followed by the parent
+                                ' This job must be completed first so that the parent
+                                ' will be allowed to complete, followed by the parent
                                 Resolve(JobViewID, cn, tr)
                                 InsertJobNote(cn, tr, noteJobInfo, DateTime.Now, JobViewID, noteText)
                                 InsertJobStatusChange(cn, tr, JobViewID, JobStatus.Completed, userID)
@@ -1707,13 +1706,13 @@ Namespace JobData
             Dim jobNoParameter As New SqlParameter("@JobNo", SqlDbType.VarChar, 40)
             jobNoParameter.Value = JobNo
             Dim intSource As Integer = 0
-            Dim tmpVal As Integer = LookupClientCompany(strSQL, jobNoParameter, intSource)
+            Dim clientID As Integer = LookupClientCompany(strSQL, jobNoParameter, intSource)
             ' A stored source of 0 or null leaves the caller's value unchanged.
             If Not intSource = 0 Then
                 jobSource = intSource
             End If
 
-            Return tmpVal
+            Return clientID
 
         End Function
 
@@ -1721,12 +1720,12 @@ Namespace JobData
 
             Dim strSQL As String = "SELECT ClientCompanyID, JobSource FROM DALDEFENJobView WHERE ID = @JobID"
 
-            Dim jobNoParameter As New SqlParameter("@JobID", SqlDbType.Int)
-            jobNoParameter.Value = JobID
+            Dim jobIDParameter As New SqlParameter("@JobID", SqlDbType.Int)
+            jobIDParameter.Value = JobID
 
             ' The literal 0 is passed ByRef through a temporary copy, so the source that is read
             ' is discarded.
-            Return LookupClientCompany(strSQL, jobNoParameter, 0)
+            Return LookupClientCompany(strSQL, jobIDParameter, 0)
         End Function
 
         ''' <summary>
@@ -1736,14 +1735,14 @@ Namespace JobData
         Public Shared Function CheckAddReallocateCompletionCode(ByVal jobID As Integer) As Boolean
             Dim strSQL As String = "SELECT ClientCompanyID, JobSource FROM DALDEFENJobView WHERE ID = @JobID"
 
-            Dim jobNoParameter As New SqlParameter("@JobID", SqlDbType.Int)
-            jobNoParameter.Value = jobID
+            Dim jobIDParameter As New SqlParameter("@JobID", SqlDbType.Int)
+            jobIDParameter.Value = jobID
 
             Dim jobSource = 0
-            Dim clientID = LookupClientCompany(strSQL, jobNoParameter, jobSource)
+            Dim clientID = LookupClientCompany(strSQL, jobIDParameter, jobSource)
             If jobSource <> 0 Then
                 Dim source = CType(jobSource, JobCreationSource)
-                If clientID = 314 And source <> JobCreationSource.ReallocateTradeWizard Then
+                If clientID = JALREBEX_Client And source <> JobCreationSource.ReallocateTradeWizard Then
                     Return True
                 End If
             End If
@@ -1757,7 +1756,7 @@ Namespace JobData
         ''' JobSource is left unchanged; with several rows, the last wins.
         ''' </summary>
         Private Shared Function LookupClientCompany(ByVal strSQL As String, ByVal p As SqlParameter, ByRef JobSource As Integer) As Integer
-            Dim tmpVal As Integer = 0
+            Dim clientID As Integer = 0
 
             Using cn As New SqlClient.SqlConnection(EasyServiceConn)
                 Using cm As New SqlClient.SqlCommand(strSQL, cn)
@@ -1767,7 +1766,7 @@ Namespace JobData
 
                     Using rdr As SqlClient.SqlDataReader = cm.ExecuteReader(CommandBehavior.CloseConnection)
                         While rdr.Read
-                            tmpVal = IIf(IsDBNull(rdr("ClientCompanyID")), 0, rdr("ClientCompanyID"))
+                            clientID = IIf(IsDBNull(rdr("ClientCompanyID")), 0, rdr("ClientCompanyID"))
                             JobSource = IIf(IsDBNull(rdr("JobSource")), 0, rdr("JobSource"))
                         End While
                     End Using
@@ -1775,7 +1774,7 @@ Namespace JobData
                 End Using
             End Using
 
-            Return tmpVal
+            Return clientID
 
         End Function
 
@@ -1817,9 +1816,7 @@ Namespace JobData
 
             Dim newJobNo = JobNo & "R"
 
-            Dim newJob = FactoryCreateJob(cn, tr, newJobInfo, strError, source, newJobNo)
-
-            Return newJob
+            Return FactoryCreateJob(cn, tr, newJobInfo, strError, source, newJobNo)
 
         End Function
 
@@ -1946,7 +1943,7 @@ Namespace JobData
 
             Dim addedBy = ApplicationServices.Permission.GetEasyBuildUserID(info.UserID)
             If addedBy = 0 Then
-                addedBy = 1077
+                addedBy = NewJobConsts.AddedByDefault
             End If
 
             ' A missing nominated client contact stops creation here, before any row is written,
@@ -1997,8 +1994,8 @@ Namespace JobData
             newJobID = InsertJob(cn, tr, info, price, jobCreationDT, EasyBuildJobID, newJobNo, jobSource)
 
             ' Work type 2 gets a scheduled row and a Registered history entry; every other type
-            ' gets a WIP entry. The Status column itself is set separately by InsertJob (5 or 1),
-            ' so the column and the first history entry come from different values.
+            ' gets a WIP entry. The Status column itself is set separately by InsertJob, to the
+            ' same status.
             If info.WorkTypeID = 2 Then
 
                 InsertJobScheduled(cn, tr, info, newJobID)
@@ -2045,9 +2042,9 @@ Namespace JobData
 
                 ' A Structured parameter needs a matching table type on the server. The column
                 ' layout comes from CreateKeyList and holds a single ID column.
-                Dim jobSourceType = New SqlParameter("@JobSources", SqlDbType.Structured)
-                jobSourceType.Value = jobSources
-                cm.Parameters.Add(jobSourceType)
+                Dim jobSourcesParam = New SqlParameter("@JobSources", SqlDbType.Structured)
+                jobSourcesParam.Value = jobSources
+                cm.Parameters.Add(jobSourcesParam)
 
                 Dim newJobNoOutput = New SqlParameter("@NewJobNo", SqlDbType.VarChar)
                 newJobNoOutput.Direction = ParameterDirection.Output
@@ -2104,11 +2101,11 @@ Namespace JobData
 
                 cm.Parameters.AddWithValue("@StatusID", EasyBuildJobStatus.Registered)
 
-                cm.Parameters.AddWithValue("@ScopeID", 39)
-                cm.Parameters.AddWithValue("@ProductTypeID", 3)
-                cm.Parameters.AddWithValue("@CoverTypeID", 3)
-                cm.Parameters.AddWithValue("@BuildingTypeID", 4)
-                cm.Parameters.AddWithValue("@OriginatorID", 6)
+                cm.Parameters.AddWithValue("@ScopeID", NewJobConsts.ScopeID)
+                cm.Parameters.AddWithValue("@ProductTypeID", NewJobConsts.ProductTypeID)
+                cm.Parameters.AddWithValue("@CoverTypeID", NewJobConsts.CoverTypeID)
+                cm.Parameters.AddWithValue("@BuildingTypeID", NewJobConsts.BuildingTypeID)
+                cm.Parameters.AddWithValue("@OriginatorID", NewJobConsts.OriginatorID)
                 cm.Parameters.AddWithValue("@OnSellToID", DBNull.Value)
                 cm.Parameters.AddWithValue("@ReportFee", 0)
 
@@ -2131,7 +2128,7 @@ Namespace JobData
                 cm.Parameters.AddWithValue("@SuburbID", info.SuburbID)
                 cm.Parameters.AddWithValue("@StateID", info.StateID)
                 cm.Parameters.AddWithValue("@PostCode", info.Postcode)
-                cm.Parameters.AddWithValue("@CountryID", 1)
+                cm.Parameters.AddWithValue("@CountryID", NewJobConsts.CountryID)
 
                 cm.Parameters.AddWithValue("@CoOrdinatorID", GetCoordinatorID(info.WorkTypeID))
                 cm.Parameters.AddWithValue("@EstimatorID", 0)
@@ -2169,7 +2166,7 @@ Namespace JobData
         ''' </summary>
         Public Function CreateDirectWorksJob(ByVal cn As SqlConnection, ByVal tr As SqlTransaction, ByVal addedBy As Integer) As Integer
             Dim ebJobDT = GetEasyBuildJobDetails(cn, tr, Me.EasyBuildID)
-            Dim ebSiteDT = GetEasyBuildJobDetailsImportantDates(cn, tr, Me.EasyBuildID)
+            Dim ebDatesDT = GetEasyBuildJobDetailsImportantDates(cn, tr, Me.EasyBuildID)
             Dim DateOfLoss As Nullable(Of DateTime)
 
             Dim info As New NewJobData
@@ -2180,8 +2177,8 @@ Namespace JobData
             newJobInfo.OverrideJobData(info)
 
             ' A null date of loss is passed on as DB null.
-            DateOfLoss = IIf(IsDBNull(ebSiteDT.Rows(0)("DateOfLoss")), Nothing, ebSiteDT.Rows(0)("DateOfLoss"))
-            Dim ebJobID = InsertEasyBuildDirectWorksJob(cn, tr, newJobInfo, DateOfLoss, addedBy, 1163)
+            DateOfLoss = IIf(IsDBNull(ebDatesDT.Rows(0)("DateOfLoss")), Nothing, ebDatesDT.Rows(0)("DateOfLoss"))
+            Dim ebJobID = InsertEasyBuildDirectWorksJob(cn, tr, newJobInfo, DateOfLoss, addedBy, NewJobConsts.DirectWorksClientContact)
 
             ' Make the caller a contact
             InsertEasyBuildJobContact(cn, tr, ebJobID, newJobInfo, addedBy, False, IsCallerAddress(newJobInfo))
@@ -2213,10 +2210,10 @@ Namespace JobData
                     cm.Parameters.AddWithValue("@StatusID", EasyBuildJobStatus.ReadyToQuote)
                 End If
 
-                cm.Parameters.AddWithValue("@ScopeID", 39)
-                cm.Parameters.AddWithValue("@ProductTypeID", 3)
-                cm.Parameters.AddWithValue("@CoverTypeID", 3)
-                cm.Parameters.AddWithValue("@BuildingTypeID", 4)
+                cm.Parameters.AddWithValue("@ScopeID", NewJobConsts.ScopeID)
+                cm.Parameters.AddWithValue("@ProductTypeID", NewJobConsts.ProductTypeID)
+                cm.Parameters.AddWithValue("@CoverTypeID", NewJobConsts.CoverTypeID)
+                cm.Parameters.AddWithValue("@BuildingTypeID", NewJobConsts.BuildingTypeID)
                 cm.Parameters.AddWithValue("@OriginatorID", DBNull.Value)
                 cm.Parameters.AddWithValue("@OnSellToID", DBNull.Value)
                 cm.Parameters.AddWithValue("@ReportFee", 0)
@@ -2239,7 +2236,7 @@ Namespace JobData
                 cm.Parameters.AddWithValue("@SuburbID", info.SuburbID)
                 cm.Parameters.AddWithValue("@StateID", info.StateID)
                 cm.Parameters.AddWithValue("@PostCode", info.Postcode)
-                cm.Parameters.AddWithValue("@CountryID", 1)
+                cm.Parameters.AddWithValue("@CountryID", NewJobConsts.CountryID)
 
                 cm.Parameters.AddWithValue("@CoOrdinatorID", 0)
                 cm.Parameters.AddWithValue("@EstimatorID", 0)
@@ -2601,9 +2598,9 @@ Namespace JobData
 
                 Dim statusID As Integer = 0
                 If info.WorkTypeID = 2 Then
-                    statusID = 5 ' To be confirmed for Direct Works
+                    statusID = JobStatus.Registered ' To be confirmed for Direct Works
                 Else
-                    statusID = 1 ' Registered
+                    statusID = JobStatus.WIP
                 End If
 
                 Using cm As SqlCommand = cn.CreateCommand
@@ -2758,13 +2755,13 @@ Namespace JobData
         ''' <param name="jobID">Unique Job reference to add note to</param>
         Protected Friend Shared Sub InsertJobNote(ByVal cn As SqlClient.SqlConnection, ByVal tr As SqlClient.SqlTransaction, ByVal info As NewJobData, ByVal jobCreated As DateTime, ByVal jobID As Integer, Optional ByVal noteText As String = "")
             ' Determine the text for the job creation note (if not passed in)
-            Dim noteText2 As String
+            Dim noteToInsert As String
             ' The default text uses the current culture: weekday, day without a leading zero, full
             ' month name and four-digit year, then a 12-hour time with its AM/PM marker.
             If noteText = String.Empty Then
-                noteText2 = String.Format("Job created on {0} at {1} by {2}. Description: {3}", jobCreated.ToString("dddd, d MMMM yyyy"), jobCreated.ToString("h:mm tt"), info.UserName, info.Description)
+                noteToInsert = String.Format("Job created on {0} at {1} by {2}. Description: {3}", jobCreated.ToString("dddd, d MMMM yyyy"), jobCreated.ToString("h:mm tt"), info.UserName, info.Description)
             Else
-                noteText2 = noteText
+                noteToInsert = noteText
             End If
 
             ' Add the details to the note
@@ -2775,7 +2772,7 @@ Namespace JobData
 
                 cm.CommandText = "prINS_DALDEFENJobViewNote"
                 cm.Parameters.AddWithValue("@JobViewID", jobID)
-                cm.Parameters.AddWithValue("@Notes", noteText2)
+                cm.Parameters.AddWithValue("@Notes", noteToInsert)
                 cm.Parameters.AddWithValue("@Internal", False)
                 ' Every note, including the resolve notes, is stored as a Status_Change note that
                 ' is not internal.
@@ -2858,9 +2855,9 @@ Namespace JobData
         Private Shared Function GetSupervisorID(ByVal clientID As Integer) As Integer
 
             Select Case clientID
-                Case 314
+                Case JALREBEX_Client
                     Return 0
-                Case 278
+                Case DALDEFENDirect_Client
                     Return 0
                 Case Else
                     Return 0
@@ -2870,9 +2867,9 @@ Namespace JobData
 
         Private Shared Function GetManagerID(ByVal workTypeID As Integer) As Integer
             If workTypeID = 2 Then
-                Return 58
+                Return NewJobConsts.ManagerID
             Else
-                Return 58
+                Return NewJobConsts.ManagerID
             End If
         End Function
         Private Shared Function GetCoordinatorID(ByVal workTypeID As Integer) As Integer
@@ -2885,8 +2882,8 @@ Namespace JobData
 
         Private Shared Sub CollateVendorInfo(ByRef info As NewJobData, ByVal jobID As Integer)
             info.Vendor = New JobVendor(jobID)
-            Dim error1 = info.Vendor.Load()
-            If Not error1.Equals(String.Empty) Then Throw New Data.DataException(error1)
+            Dim vendorLoadError = info.Vendor.Load()
+            If Not vendorLoadError.Equals(String.Empty) Then Throw New Data.DataException(vendorLoadError)
         End Sub
 
         ''' <summary>
@@ -2993,19 +2990,19 @@ Namespace JobData
                     ' "Smith" gives last name Smith. "Ann Lee" gives first Ann and last Lee. "Mary
                     ' Ann Lee" gives first Mary and last "Ann Lee", because everything after the
                     ' first word goes into the last name.
-                    Dim caseSplit() As String = Split(fullCallerName, " ")
-                    If caseSplit.Count = 1 Then
-                        info.CallerLastName = caseSplit(0)
-                    ElseIf caseSplit.Count = 2 Then
-                        info.CallerFirstName = caseSplit(0)
-                        info.CallerLastName = caseSplit(1)
+                    Dim nameParts() As String = Split(fullCallerName, " ")
+                    If nameParts.Count = 1 Then
+                        info.CallerLastName = nameParts(0)
+                    ElseIf nameParts.Count = 2 Then
+                        info.CallerFirstName = nameParts(0)
+                        info.CallerLastName = nameParts(1)
                     Else
-                        info.CallerFirstName = caseSplit(0)
-                        For i = 1 To caseSplit.Count - 1
+                        info.CallerFirstName = nameParts(0)
+                        For i = 1 To nameParts.Count - 1
                             ' CallerLastName starts empty here, because the outer test required
                             ' it. The trailing space added on each pass is removed by the RTrim
                             ' below.
-                            info.CallerLastName &= caseSplit(i) & " "
+                            info.CallerLastName &= nameParts(i) & " "
                         Next
                         info.CallerLastName = RTrim(info.CallerLastName)
                     End If
@@ -3080,27 +3077,27 @@ Namespace JobData
             dtJobSources = CreateKeyList()
 
             Dim row = dtJobSources.NewRow
-            row("ID") = 2
+            row("ID") = CInt(JobCreationSource.EasyLinkWizard)
             dtJobSources.Rows.Add(row)
 
             row = dtJobSources.NewRow
-            row("ID") = 4
+            row("ID") = CInt(JobCreationSource.EasyLinkWizardCopy)
             dtJobSources.Rows.Add(row)
 
             row = dtJobSources.NewRow
-            row("ID") = 5
+            row("ID") = CInt(JobCreationSource.EasyLinkCompleteAutoCreate)
             dtJobSources.Rows.Add(row)
 
             row = dtJobSources.NewRow
-            row("ID") = 6
+            row("ID") = CInt(JobCreationSource.EasyLinkPlusCompleteAutoCreate)
             dtJobSources.Rows.Add(row)
 
             row = dtJobSources.NewRow
-            row("ID") = 7
+            row("ID") = CInt(JobCreationSource.JobDetailsCopyJob)
             dtJobSources.Rows.Add(row)
 
             row = dtJobSources.NewRow
-            row("ID") = 8
+            row("ID") = CInt(JobCreationSource.EasyServiceIAGEmailImporter)
             dtJobSources.Rows.Add(row)
 
             dtJobSources.AcceptChanges()

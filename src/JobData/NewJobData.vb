@@ -41,7 +41,7 @@ Public Class NewJobData
     ''' <summary>
     ''' Kept unless an override supplies a nonzero CompanyID.
     ''' </summary>
-    Public CompanyID As Integer = 66 'Default CompanyID
+    Public CompanyID As Integer = Enums.ZaldenixCompanyID 'Default CompanyID
     Public ExcessAmount As Decimal
     Public FlashNotes As String
     Public CallerStreetNo As String
