@@ -69,7 +69,7 @@ Public Class JobDocs
 
 #Region "Functions"
     Public Function DeleteDoc() As String
-        Dim success As String = String.Empty
+        Dim result As String = String.Empty
         ' The name must be read before the delete, because the audit note needs it once the row is
         ' gone.
         Dim docName As String = GetDocName(DocID, JobViewID)
@@ -95,12 +95,12 @@ Public Class JobDocs
         ' not throw.
         If JobViewID <> 0 Then
             'Add an audit note with description 'User +deleted attachment+attachment name'
-            Dim upNotes As New JobNotes(JobViewID, auditNote, User, Enums.JobNoteTypes.Document)
-            success = upNotes.SaveNotes
+            Dim jobNote As New JobNotes(JobViewID, auditNote, User, Enums.JobNoteTypes.Document)
+            result = jobNote.SaveNotes
         Else
-            success = "Job Audit note failed. Couldn't find job ID."
+            result = "Job Audit note failed. Couldn't find job ID."
         End If
-        Return success
+        Return result
     End Function
 
     Private Function GetDocName(ByVal DocID As Integer, ByVal jobID As Integer) As String

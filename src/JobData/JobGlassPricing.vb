@@ -79,11 +79,11 @@ Public Class JobGlassPricing
         Try
             ' This starts as a weekend flag. Below, it is also set for weekday times outside
             ' normal hours, so it ends up meaning "not normal hours".
-            Dim publicHolidayOrNormallyClosedDay As Boolean = (ReferenceDate.DayOfWeek = DayOfWeek.Saturday) Or (ReferenceDate.DayOfWeek = DayOfWeek.Sunday)
+            Dim weekendOrAfterHours As Boolean = (ReferenceDate.DayOfWeek = DayOfWeek.Saturday) Or (ReferenceDate.DayOfWeek = DayOfWeek.Sunday)
             Dim isPublicHoliday As Boolean = ApplicationServices.PublicHoliday.IsDatePublicHoliday(ReferenceDate, StateID)
             ' Normal hours are only checked on weekdays that are not public holidays, since the
             ' other cases already carry a surcharge.
-            If Not publicHolidayOrNormallyClosedDay And Not isPublicHoliday Then
+            If Not weekendOrAfterHours And Not isPublicHoliday Then
                 Dim startNormalHours As TimeSpan
                 Dim endNormalHours As TimeSpan
                 ' The hours come from the client company, even for vendor prices. A non-empty
@@ -93,11 +93,11 @@ Public Class JobGlassPricing
                 Dim referenceTime As TimeSpan = ReferenceDate.TimeOfDay
                 ' Both bounds are inclusive. With hours of 08:00 to 17:00, a job at 17:00 is
                 ' normal and one at 17:00:01 is after hours.
-                If referenceTime < startNormalHours Or referenceTime > endNormalHours Then publicHolidayOrNormallyClosedDay = True
+                If referenceTime < startNormalHours Or referenceTime > endNormalHours Then weekendOrAfterHours = True
             End If
             Const NormalGlassItemTypeID As Integer = 7
-            Const WeekendGlassItemTypeID As Integer = 5
-            Const PublicHolidayGlassItemTypeID As Integer = 6
+            Const WeekendGlassItemTypeID As Integer = Enums.GlassItemType.AfterHours
+            Const PublicHolidayGlassItemTypeID As Integer = Enums.GlassItemType.PublicHolidays
             Dim GlassItemTypeIDs As New List(Of Integer)
             Dim AfterHoursGlassItemTypeID As Integer = 0
             Dim arrayIterator As Integer = 0
@@ -107,7 +107,7 @@ Public Class JobGlassPricing
             ' uses type 6, not 5.
             If isPublicHoliday Then
                 AfterHoursGlassItemTypeID = PublicHolidayGlassItemTypeID
-            ElseIf publicHolidayOrNormallyClosedDay Then
+            ElseIf weekendOrAfterHours Then
                 AfterHoursGlassItemTypeID = WeekendGlassItemTypeID
             End If
             ' Within normal hours only type 7 is requested, and no surcharge is applied.
@@ -159,26 +159,26 @@ Public Class JobGlassPricing
     ''' </summary>
     Public Shared Function GetClientCompanyReferenceDatePriceList(ClientCompanyID As Integer, ReferenceDate As Date, StateID As Integer, GlassItemIDs As List(Of Integer)) As DataTable
         Try
-            Dim publicHolidayOrNormallyClosedDay As Boolean = (ReferenceDate.DayOfWeek = DayOfWeek.Saturday) Or (ReferenceDate.DayOfWeek = DayOfWeek.Sunday)
+            Dim weekendOrAfterHours As Boolean = (ReferenceDate.DayOfWeek = DayOfWeek.Saturday) Or (ReferenceDate.DayOfWeek = DayOfWeek.Sunday)
             Dim isPublicHoliday As Boolean = ApplicationServices.PublicHoliday.IsDatePublicHoliday(ReferenceDate, StateID)
-            If Not publicHolidayOrNormallyClosedDay And Not isPublicHoliday Then
+            If Not weekendOrAfterHours And Not isPublicHoliday Then
                 Dim startNormalHours As TimeSpan
                 Dim endNormalHours As TimeSpan
                 Dim errorString As String = ApplicationServices.ClientCompany.GetNormalHours(ClientCompanyID, startNormalHours, endNormalHours)
                 If errorString <> String.Empty Then Throw New Exception(errorString)
                 Dim referenceTime As TimeSpan = ReferenceDate.TimeOfDay
-                If referenceTime < startNormalHours Or referenceTime > endNormalHours Then publicHolidayOrNormallyClosedDay = True
+                If referenceTime < startNormalHours Or referenceTime > endNormalHours Then weekendOrAfterHours = True
             End If
             Const NormalGlassItemTypeID As Integer = 7
-            Const WeekendGlassItemTypeID As Integer = 5
-            Const PublicHolidayGlassItemTypeID As Integer = 6
+            Const WeekendGlassItemTypeID As Integer = Enums.GlassItemType.AfterHours
+            Const PublicHolidayGlassItemTypeID As Integer = Enums.GlassItemType.PublicHolidays
             Dim GlassItemTypeIDs As New List(Of Integer)
             Dim AfterHoursGlassItemTypeID As Integer = 0
             Dim arrayIterator As Integer = 0
             GlassItemTypeIDs.Add(NormalGlassItemTypeID)
             If isPublicHoliday Then
                 AfterHoursGlassItemTypeID = PublicHolidayGlassItemTypeID
-            ElseIf publicHolidayOrNormallyClosedDay Then
+            ElseIf weekendOrAfterHours Then
                 AfterHoursGlassItemTypeID = WeekendGlassItemTypeID
             End If
             If Not AfterHoursGlassItemTypeID = 0 Then GlassItemTypeIDs.Add(AfterHoursGlassItemTypeID)
@@ -232,8 +232,7 @@ Public Class JobGlassPricing
     ''' </summary>
     Private Shared Function CreateKeyList() As DataTable
         Dim dt As New DataTable
-        Dim ID As New DataColumn("ID", Type.GetType("System.Int32"))
-        dt.Columns.Add(ID)
+        dt.Columns.Add(New DataColumn("ID", Type.GetType("System.Int32")))
         Return dt
     End Function
 

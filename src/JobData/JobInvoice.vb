@@ -199,7 +199,7 @@ Public Class JobInvoice
     End Sub
 
     Public Shared Function GetInvoicedGSTValue(InvoiceID As String) As Decimal
-        Dim percentage As Decimal
+        Dim gstRatio As Decimal
         Dim invoicedGST As Decimal
         Dim invoicedTotal As Decimal
 
@@ -231,15 +231,15 @@ Public Class JobInvoice
         ' A zero or null total returns 0 rather than dividing by zero. An invoice ID with no row
         ' also returns 0.
         If invoicedTotal = 0 Then
-            percentage = 0
+            gstRatio = 0
         Else
             ' The result is a ratio, not an amount. For example, TotalGST 10 and TotalInvoiced 110
             ' give about 0.0909, which a caller can multiply by an invoiced amount to get its tax
             ' share.
-            percentage = invoicedGST / invoicedTotal
+            gstRatio = invoicedGST / invoicedTotal
         End If
 
-        Return percentage
+        Return gstRatio
     End Function
 
     ''' <summary>

@@ -113,7 +113,7 @@ Public Class JobList
     Private Shared Function GetAllActiveStatusKeyList() As DataTable
         Dim dt As DataTable = Functions.CreateKeyList()
         ' These six IDs are the same range PivotStatusData reads as n + 4 for n = 1 to 6.
-        For Each status As Int32 In {5, 6, 7, 8, 9, 10}
+        For Each status As Int32 In {Enums.JobStatus.Registered, Enums.JobStatus.AwaitingQuote, Enums.JobStatus.ReceivedQuote, Enums.JobStatus.ProvidedQuote, Enums.JobStatus.Scheduled, Enums.JobStatus.Arrived}
             Dim dr As DataRow = dt.NewRow()
             dr("ID") = status
             dt.Rows.Add(dr)
@@ -322,8 +322,7 @@ Public Class JobList
     Private Shared Function BuildPivotDTSchema() As DataTable
         Dim pivotTable As New DataTable
         pivotTable.Columns.Add(New DataColumn("ID", GetType(Int32)))
-        Dim slot As New DataColumn("TimeSlot", GetType(String))
-        pivotTable.Columns.Add(slot)
+        pivotTable.Columns.Add(New DataColumn("TimeSlot", GetType(String)))
         For i As Integer = 1 To 7
             pivotTable.Columns.Add(New DataColumn(ScheduledColumns(i), GetType(Int32)))
         Next

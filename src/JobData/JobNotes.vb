@@ -234,15 +234,15 @@ Namespace JobData
                 ' type.
                 Dim src() As Integer = CType([System].Enum.GetValues(GetType(JobNoteTypes)), Integer())
                 For Each v In src
-                    ' Values 6 and 17 are sent only when viewEmails is set. The ten values listed
+                    ' The two email types are sent only when viewEmails is set. The ten types listed
                     ' below are sent only when viewSystem is set. Every other enum value is always
                     ' sent.
                     Select Case v
-                        Case 6, 17
+                        Case JobNoteTypes.Internal_Email_Sent, JobNoteTypes.Email_Sent
                             If viewEmails Then
                                 out.Add(v)
                             End If
-                        Case 1, 2, 3, 5, 7, 8, 9, 30, 33, 39
+                        Case JobNoteTypes.ETA_Change, JobNoteTypes.Price_Change, JobNoteTypes.Call_Script, JobNoteTypes.Document, JobNoteTypes.Note_Access_Change, JobNoteTypes.Cost_Change, JobNoteTypes.Lost_Reason, JobNoteTypes.Data_Change, JobNoteTypes.Status_Change, JobNoteTypes.SMS_Sent
                             If viewSystem Then
                                 out.Add(v)
                             End If
@@ -302,7 +302,7 @@ Namespace JobData
         End Function
 
         Public Shared Function GetTitle(ByVal ID As Integer) As String
-            Dim t As String = ""
+            Dim title As String = ""
             ' Only Address is guarded against NULL. A NULL Job_No makes the title NULL, and
             ' ToString then turns it into an empty string.
             Dim sql As String = "SELECT Job_No + ' - ' + ISNULL(Address,'') JobTitle FROM DaldeFenJobView WHERE ID = @ID"
@@ -313,12 +313,12 @@ Namespace JobData
                     sm.Connection.Open()
                     Using dr As SqlDataReader = sm.ExecuteReader(CommandBehavior.CloseConnection)
                         While dr.Read
-                            t = dr("JobTitle").ToString
+                            title = dr("JobTitle").ToString
                         End While
                     End Using
                 End Using
             End Using
-            Return t
+            Return title
         End Function
 
         Public Shared Function AddEasyBuildJobStatus(ByVal EasyBuildJobID As Integer, ByVal jobStatus As Integer, ByVal userID As Integer) As String

@@ -106,8 +106,8 @@ Namespace JobData
                     ' In VB a Nothing string equals String.Empty, so a missing user also ends in
                     ' "No username supplied." By this point the amount has already been saved.
                     If user <> String.Empty Then
-                        Dim n As JobNotes = New JobNotes(JobViewID, note, user, Enums.JobNoteTypes.Price_Change)
-                        sErr = n.SaveNotes()
+                        Dim priceNote As JobNotes = New JobNotes(JobViewID, note, user, Enums.JobNoteTypes.Price_Change)
+                        sErr = priceNote.SaveNotes()
                     Else
                         sErr = "No username supplied."
                     End If

@@ -377,17 +377,17 @@ Namespace JobData
             ''' when that ID parses.
             ''' </summary>
             Public Shared Function HasAcceptedQuotes(ByVal quoteHeaders As DataTable, ByRef quoteItems As DataTable) As Boolean
-                Dim hasAccpetedQuoteItems As Boolean = False
+                Dim hasAcceptedQuoteItems As Boolean = False
 
                 If quoteHeaders.Rows.Count > 0 Then
                     Dim JobID As Integer = 0
                     If Integer.TryParse(quoteHeaders.Rows(0).Item("JobID"), JobID) Then
                         quoteItems = JobData.JobQuote.QuoteItem.GetQuoteItemsByJobDT(JobID, True)
-                        hasAccpetedQuoteItems = JobData.JobQuote.QuoteItem.HasAcceptedQuotes(quoteItems)
+                        hasAcceptedQuoteItems = JobData.JobQuote.QuoteItem.HasAcceptedQuotes(quoteItems)
                     End If
                 End If
 
-                Return hasAccpetedQuoteItems
+                Return hasAcceptedQuoteItems
             End Function
 
             Public Shared Function IntegrateQuoteInToJobPrices(jobID As Integer, quoteHeaderID As Integer, uName As String, userID As Integer, integrationMode As Enums.QuoteIntegrationMode, Optional usedOverride As Boolean = False) As Boolean
@@ -417,7 +417,7 @@ Namespace JobData
                         If header.Accepted Then
                             integrationsuccessful = False
                         Else
-                            ' For Automatic mode, an unaccepted header is the case that gets
+                            ' For Add mode, an unaccepted header is the case that gets
                             ' integrated, so True here means proceed.
                             integrationsuccessful = True 'This is not a mistake
                         End If
@@ -487,8 +487,8 @@ Namespace JobData
                         ' JobPrice and JobVendor still hold the values from before the update, so
                         ' they provide the "from" side of each message.
                         Dim priceMessage As String = String.Format(priceChangeMsgFormat, integrationType, FormatCurrency(JobPrice.JobAmount), FormatCurrency(newJobAmount), FormatCurrency(JobPrice.MaterialSpend), FormatCurrency(newMaterials), overrideFormat)
-                        Dim noteResp As New JobNotes(jobID, priceMessage, uName, Enums.JobNoteTypes.Price_Change)
-                        response = noteResp.SaveNotes
+                        Dim jobNote As New JobNotes(jobID, priceMessage, uName, Enums.JobNoteTypes.Price_Change)
+                        response = jobNote.SaveNotes
                         If Not response.Equals(String.Empty) Then
                             Throw New Exception(response)
                         Else
@@ -497,8 +497,8 @@ Namespace JobData
                             ' price note above is always written, even if neither amount moved.
                             If Not JobVendor.VendorPrice = newVendorAmount Then
                                 Dim costMessage As String = String.Format(costChangeMsgFormat, integrationType, FormatCurrency(JobVendor.VendorPrice), FormatCurrency(newVendorAmount), overrideFormat)
-                                noteResp = New JobNotes(jobID, costMessage, uName, Enums.JobNoteTypes.Cost_Change)
-                                response = noteResp.SaveNotes
+                                jobNote = New JobNotes(jobID, costMessage, uName, Enums.JobNoteTypes.Cost_Change)
+                                response = jobNote.SaveNotes
                                 If Not response.Equals(String.Empty) Then
                                     Throw New Exception(response)
                                 End If
@@ -550,13 +550,13 @@ Namespace JobData
                                         HeaderTotal = 0D
                                     End If
 
-                                    'don't update glass item costs
-                                    If CInt(dr.Item("QuoteItemTypeID")) <> 3 Then
+                                    'don't update materials item costs
+                                    If CInt(dr.Item("QuoteItemTypeID")) <> Enums.QuoteItemType.Materials Then
                                         ' Type 1 items are costed at the callout cost and all
                                         ' other types at the vendor rate. Example: rate 25 ×
                                         ' quantity 3 = 75, plus callout 60 × quantity 1 = 60,
                                         ' gives a header total of 135.
-                                        If CInt(dr.Item("QuoteItemTypeID")) <> 1 Then
+                                        If CInt(dr.Item("QuoteItemTypeID")) <> Enums.QuoteItemType.OriginalCallout Then
                                             'update any other type of vendor
                                             JobData.JobQuote.QuoteItem.UpdateVendorCost(cn, tr, CInt(dr.Item("ID")), vendorRate, 0D)
                                             HeaderTotal += vendorRate * CDec(dr.Item("Quantity"))
@@ -871,7 +871,7 @@ Namespace JobData
                 For Each dr As DataRow In quoteItems.Rows
                     Dim itemType As Integer = 0
                     If Integer.TryParse(dr.Item("QuoteItemTypeID"), itemType) Then
-                        If Not itemType = 1 Then
+                        If Not itemType = Enums.QuoteItemType.OriginalCallout Then
                             acceptedQuotes = True
                             Exit For
                         End If
