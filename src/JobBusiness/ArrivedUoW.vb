@@ -141,7 +141,7 @@ Public Class ArrivedUoW
                     ' Marking asbestos sets the report requested time, clears any received time
                     ' and moves the job to AwaitingTest.
                     If mAddAsbestos Then
-                        JobNotes.DeleteNotes(mJobViewID, 42, conn, trans)
+                        JobNotes.DeleteNotes(mJobViewID, Enums.JobNoteTypes.Dangers_On_Site, conn, trans)
                         Dim Note As New JobData.JobNotes(mJobViewID, "Suspicion of Asbestos", user.LoginName, Enums.JobNoteTypes.Dangers_On_Site)
                         Note.SaveNotes(conn, trans)
                         JobDetails.UpdateAsbestosReportRequestedTime(mJobViewID, conn, trans)
@@ -152,7 +152,7 @@ Public Class ArrivedUoW
                     If mAddDangers Then
                         ' This step runs after the asbestos step, which has already deleted these
                         ' notes; deleting again would lose its asbestos note.
-                        If Not mAddAsbestos Then JobNotes.DeleteNotes(mJobViewID, 42, conn, trans)
+                        If Not mAddAsbestos Then JobNotes.DeleteNotes(mJobViewID, Enums.JobNoteTypes.Dangers_On_Site, conn, trans)
                         ' Prefixing "" makes Nothing behave as empty. A null or empty description
                         ' therefore deletes the notes and adds none.
                         If "" + mDangersDescription <> "" Then
@@ -164,7 +164,7 @@ Public Class ArrivedUoW
                     If mAddRecommendations Then
                         ' Existing notes are removed before the rows are added, so an empty table
                         ' leaves no notes. Each row needs a Description column.
-                        JobNotes.DeleteNotes(mJobViewID, 43, conn, trans)
+                        JobNotes.DeleteNotes(mJobViewID, Enums.JobNoteTypes.Recommendations, conn, trans)
                         For i As Integer = 0 To mdtRecommendations.Rows.Count - 1
                             Dim Note As New JobData.JobNotes(mJobViewID, mdtRecommendations.Rows(i)("Description"), user.LoginName, Enums.JobNoteTypes.Recommendations)
                             Note.SaveNotes(conn, trans)

@@ -24,8 +24,8 @@ Public Class AsbestosResultsUoW
     End Sub
 
     ''' <summary>
-    ''' The untyped argument is converted by CType to Boolean. Values such as "True" or a nonzero
-    ''' number convert, and anything else throws here, before Save runs.
+    ''' The untyped argument is converted by CType to Boolean. Numbers, Nothing and text such as
+    ''' "True" or "False" convert; anything else throws here, before Save runs.
     ''' </summary>
     Public Sub AddAsbestos(ByVal AsbestosFound)
         mAddAsbestos = True

@@ -61,9 +61,9 @@ Public Class CollectExcessUoW
                             ' Method 1 posts nothing. Method 4 posts the excess invoice and a card
                             ' payment against it. Every other method posts the invoice alone.
                             Select Case mPaymentMethodID
-                                Case 1
+                                Case Enums.PaymentType.Cash
 
-                                Case 4
+                                Case Enums.PaymentType.CreditCard
                                     ' Takes characters 2 to 7 of the 8-digit yyyyMMdd string,
                                     ' giving yyMMdd. The reference is therefore CC followed by six
                                     ' digits.

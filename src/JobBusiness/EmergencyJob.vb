@@ -15,8 +15,7 @@ Public Class EmergencyJob
         row("ID") = jobID
         keys.Rows.Add(row)
         Dim dt As DataTable = JobData.JobList.GetJobStatusValues(keys)
-        Dim dict As Dictionary(Of JobStatus, DateTime) = ConvertToDict(dt)
-        Return dict
+        Return ConvertToDict(dt)
     End Function
 
     Private Shared Function ConvertToDict(ByVal dt As DataTable) As Dictionary(Of JobStatus, DateTime)

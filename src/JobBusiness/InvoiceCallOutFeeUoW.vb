@@ -66,19 +66,19 @@ Public Class InvoiceCallOutFeeUoW
                     If mAddCalloutInvoicing Then
                         Dim ClientFeeName As String = "Zaldenix Call Out Fee"
                         Dim ClientAmount As Double
-                        Dim dt As DataTable
+                        Dim clientFees As DataTable
 
-                        Dim dt2 As DataTable
+                        Dim vendorFees As DataTable
                         Dim VendorAmount As Double
 
-                        Dim Callorgate As DateTime = job.JREF
+                        Dim callDate As DateTime = job.JREF
                         ' Weekends, public holidays and weekday calls outside the client's normal
                         ' hours each pick a different fee name. That fee name must be set up for
                         ' both the client and the vendor.
-                        Dim IsSatOrSun As Boolean = Callorgate.DayOfWeek = DayOfWeek.Saturday Or Callorgate.DayOfWeek = DayOfWeek.Sunday
-                        Dim IsHoliday As Boolean = ApplicationServices.PublicHoliday.IsDatePublicHoliday(Callorgate, Convert.ToInt32(job.StateID))
+                        Dim IsAfterHours As Boolean = callDate.DayOfWeek = DayOfWeek.Saturday Or callDate.DayOfWeek = DayOfWeek.Sunday
+                        Dim IsHoliday As Boolean = ApplicationServices.PublicHoliday.IsDatePublicHoliday(callDate, job.StateID)
 
-                        If (Not IsSatOrSun) And (Not IsHoliday) Then
+                        If (Not IsAfterHours) And (Not IsHoliday) Then
                             Dim NormalHoursStart As New TimeSpan
                             Dim NormalHoursEnd As New TimeSpan
                             ErrMsg = ApplicationServices.ClientCompany.GetNormalHours(mClientCompanyID, NormalHoursStart, NormalHoursEnd)
@@ -87,33 +87,33 @@ Public Class InvoiceCallOutFeeUoW
                                 Throw New Exception(ErrMsg)
                             End If
 
-                            Dim CallorgateTime As TimeSpan = Callorgate.TimeOfDay
+                            Dim callTimeOfDay As TimeSpan = callDate.TimeOfDay
 
                             ' A call exactly at the start or end of normal hours counts as normal.
-                            ' An out-of-hours weekday reuses the weekend flag, so it gets the
+                            ' An out-of-hours weekday sets the after-hours flag, so it gets the
                             ' after-hours fee.
-                            If CallorgateTime < NormalHoursStart Or CallorgateTime > NormalHoursEnd Then
-                                IsSatOrSun = True
+                            If callTimeOfDay < NormalHoursStart Or callTimeOfDay > NormalHoursEnd Then
+                                IsAfterHours = True
                             End If
 
                         End If
 
-                        ' The weekend test comes first, so a holiday that falls on a weekend takes
+                        ' The after-hours test comes first, so a holiday that falls on a weekend takes
                         ' the after-hours fee.
-                        If IsSatOrSun Then
+                        If IsAfterHours Then
                             ClientFeeName = "Zaldenix Call Out Fee After Hours"
                         ElseIf IsHoliday Then
                             ClientFeeName = "Zaldenix Call Out Fee Public Holidays"
                         End If
 
-                        dt = EBInvoiceBase.SelectClientCompanyFeeByClientAndFeeName(mClientCompanyID, ClientFeeName, conn, trans)
+                        clientFees = EBInvoiceBase.SelectClientCompanyFeeByClientAndFeeName(mClientCompanyID, ClientFeeName, conn, trans)
 
-                        If dt.Rows.Count = 0 Then
+                        If clientFees.Rows.Count = 0 Then
                             Throw New Exception("Client company does not have a call out fee set up")
                         End If
 
 
-                        ClientAmount = CDbl(dt.Rows(0)("Amount"))
+                        ClientAmount = CDbl(clientFees.Rows(0)("Amount"))
 
                         EBInvoiceBase.CreateAndPostARInvoiceClientCompanyCallOutFee(easyBuildID, ClientAmount, 5, easyBuildUserID, conn, trans)
                         JobDetails.UpdateEasyBuildJobDetailsImportantDatesPracticalCompletionDate(conn, trans, easyBuildID, Today)
@@ -121,14 +121,14 @@ Public Class InvoiceCallOutFeeUoW
                         ' The vendor fee is looked up under the client's fee name. If it is
                         ' missing, the exception rolls back the client invoice already posted in
                         ' this transaction.
-                        dt2 = EBInvoiceBase.SelectVendorCompanyFeeByVendorAndFeeName(mVendorCompanyID, ClientFeeName, conn, trans)
+                        vendorFees = EBInvoiceBase.SelectVendorCompanyFeeByVendorAndFeeName(mVendorCompanyID, ClientFeeName, conn, trans)
 
-                        If dt2.Rows.Count = 0 Then
+                        If vendorFees.Rows.Count = 0 Then
                             Throw New Exception("Vendor company does not have a call out fee set up")
                         End If
 
 
-                        VendorAmount = CDbl(dt2.Rows(0)("Amount"))
+                        VendorAmount = CDbl(vendorFees.Rows(0)("Amount"))
 
                         newAPDocumentHeaderID = EBInvoiceBase.CreateAndPostAPInvoiceVendorCompanyCallOutFee(easyBuildID, mVendorCompanyID, VendorAmount, easyBuildUserID, conn, trans)
                         ' Markup is the client margin over vendor cost, rounded to four places. A

@@ -120,7 +120,7 @@ Namespace JobBusiness
                             ' Sums the AR invoices already raised on this project with report
                             ' template 3. Single quotes in the job number are doubled so the value
                             ' stays inside the SQL literal.
-                            Dim dtARD As DataTable = EasyBuildFinanceBusinessServices.Invoicing.EBInvoiceBase.SelectARInvoiceListDS("WHERE Attachvw_ARInvoiceList.ProjectID = '" & Replace(CStr(jd.EasyBuildNo), "'", "''") & "' AND Attachvw_ARInvoiceList.ReportTemplateID = 3", cn, tr)
+                            Dim dtARD As DataTable = EasyBuildFinanceBusinessServices.Invoicing.EBInvoiceBase.SelectARInvoiceListDS("WHERE Attachvw_ARInvoiceList.ProjectID = '" & Replace(jd.EasyBuildNo, "'", "''") & "' AND Attachvw_ARInvoiceList.ReportTemplateID = 3", cn, tr)
                             If dtARD.Rows.Count > 0 Then
                                 GlassInvoiceTotal = dtARD.Compute("Sum(Amount)", "")
                             End If
@@ -215,7 +215,7 @@ Namespace JobBusiness
             Dim iLoop As Integer
             Dim sError As String = String.Empty
             Dim Q As JobData.JobQuote.QuoteHeader
-            Dim i As JobData.JobQuote.QuoteItem
+            Dim item As JobData.JobQuote.QuoteItem
             Dim liQ As New List(Of JobData.JobQuote.QuoteItem)
             Dim TotalPrice As Decimal = 0
             Dim dMultiplePanelDiscount As Decimal = 0
@@ -227,7 +227,7 @@ Namespace JobBusiness
                     ' This key identifies a size and item pair, so repeated panels of the same
                     ' glass can be spotted.
                     sGlassUnit = "~" & mdtQuotationItems.Rows(iLoop)("GlassItemSizeID") & "~" & mdtQuotationItems.Rows(iLoop)("GlassItemID") & "~"
-                    i = New JobData.JobQuote.QuoteItem(mdtQuotationItems.Rows(iLoop)("GlassItemDesc"), mdtQuotationItems.Rows(iLoop)("ClientCompanyUnitPrice"), mdtQuotationItems.Rows(iLoop)("VendorUnitPrice"), mdtQuotationItems.Rows(iLoop)("Quantity"), Enums.QuoteItemType.GlassQuotedPrice, mUserID, mdtQuotationItems.Rows(iLoop)("GlassItemID"), mdtQuotationItems.Rows(iLoop)("GlassItemSizeID"), mdtQuotationItems.Rows(iLoop)("Height"), mdtQuotationItems.Rows(iLoop)("Width"), mdtQuotationItems.Rows(iLoop)("MultiplePanelDiscount"), 0)
+                    item = New JobData.JobQuote.QuoteItem(mdtQuotationItems.Rows(iLoop)("GlassItemDesc"), mdtQuotationItems.Rows(iLoop)("ClientCompanyUnitPrice"), mdtQuotationItems.Rows(iLoop)("VendorUnitPrice"), mdtQuotationItems.Rows(iLoop)("Quantity"), Enums.QuoteItemType.GlassQuotedPrice, mUserID, mdtQuotationItems.Rows(iLoop)("GlassItemID"), mdtQuotationItems.Rows(iLoop)("GlassItemSizeID"), mdtQuotationItems.Rows(iLoop)("Height"), mdtQuotationItems.Rows(iLoop)("Width"), mdtQuotationItems.Rows(iLoop)("MultiplePanelDiscount"), 0)
                     'We need to remove the multi panel discount for calculating the quotation (Otherwise deductible will default to trigger below value)
                     'Note: Quotation and AR Invoice total will not match after removing MPD
                     TotalPrice += Math.Round(CDec(mdtQuotationItems.Rows(iLoop)("Quantity")) * (CDec(mdtQuotationItems.Rows(iLoop)("ClientCompanyUnitPrice")) - CDec(mdtQuotationItems.Rows(iLoop)("MultiplePanelDiscount"))), 2)
@@ -243,11 +243,11 @@ Namespace JobBusiness
                     End If
                 Else
                     'Other charges
-                    i = New JobData.JobQuote.QuoteItem(mdtQuotationItems.Rows(iLoop)("GlassItemDesc"), mdtQuotationItems.Rows(iLoop)("ClientCompanyUnitPrice"), mdtQuotationItems.Rows(iLoop)("VendorUnitPrice"), mdtQuotationItems.Rows(iLoop)("Quantity"), Enums.QuoteItemType.GlassQuotedPrice, mUserID, 0, 0, 0, 0, 0, 0)
+                    item = New JobData.JobQuote.QuoteItem(mdtQuotationItems.Rows(iLoop)("GlassItemDesc"), mdtQuotationItems.Rows(iLoop)("ClientCompanyUnitPrice"), mdtQuotationItems.Rows(iLoop)("VendorUnitPrice"), mdtQuotationItems.Rows(iLoop)("Quantity"), Enums.QuoteItemType.GlassQuotedPrice, mUserID, 0, 0, 0, 0, 0, 0)
                     ' Other charges count at quantity times client price, rounded to 2 places.
                     TotalPrice += Math.Round(CDec(mdtQuotationItems.Rows(iLoop)("Quantity")) * CDec(mdtQuotationItems.Rows(iLoop)("ClientCompanyUnitPrice")), 2)
                 End If
-                liQ.Add(i)
+                liQ.Add(item)
             Next
 
             'Create the Quote object and save the quote to the database
@@ -287,9 +287,9 @@ Namespace JobBusiness
                 Dim iLoop As Integer
                 Dim dtG As DataTable
                 Dim dtS As DataTable
-                Dim iQ As Object
+                Dim quoteHeaderID As Object
                 Dim VendorCostAmount As Double
-                Dim liVendorPrice As List(Of Integer)
+                Dim glassItemIDs As List(Of Integer)
                 Dim rowPrice() As DataRow
                 Dim LineAmount As Double
                 Dim Quantity As Double
@@ -302,16 +302,16 @@ Namespace JobBusiness
 
                 If dt.Rows.Count > 0 Then
                     ' All items are assumed to belong to the header of the first row.
-                    iQ = dt.Rows(0)("QuoteHeaderID")
+                    quoteHeaderID = dt.Rows(0)("QuoteHeaderID")
 
                     'Load glass pricing by date.
-                    liVendorPrice = New List(Of Integer)
+                    glassItemIDs = New List(Of Integer)
                     For iLoop = 0 To dt.Rows.Count - 1
                         If IsDBNull(dt.Rows(iLoop)("GlassItemID")) = False Then
-                            liVendorPrice.Add(dt.Rows(iLoop)("GlassItemID"))
+                            glassItemIDs.Add(dt.Rows(iLoop)("GlassItemID"))
                         End If
                     Next
-                    dtG = JobData.JobGlassPricing.GetVendorCompanyReferenceDatePriceList(mVendorCompanyID, mClientCompanyID, ReferenceDate, StateID, liVendorPrice)
+                    dtG = JobData.JobGlassPricing.GetVendorCompanyReferenceDatePriceList(mVendorCompanyID, mClientCompanyID, ReferenceDate, StateID, glassItemIDs)
                     lDeductions = New List(Of String)
                     For iLoop = 0 To dt.Rows.Count - 1
                         If IsDBNull(dt.Rows(iLoop)("GlassItemID")) = False Then
@@ -354,7 +354,7 @@ Namespace JobBusiness
                             VendorCostAmount += dt.Rows(iLoop)("VendorUnitAmount") * dt.Rows(iLoop)("Quantity")
                         End If
                     Next
-                    JobData.JobQuote.QuoteHeader.UpdateVendorCost(cn, tr, iQ, VendorCostAmount)
+                    JobData.JobQuote.QuoteHeader.UpdateVendorCost(cn, tr, quoteHeaderID, VendorCostAmount)
                 End If
                 Return VendorCostAmount
 

@@ -55,8 +55,8 @@ Public Class JobCompletionUoW
         Dim currentUser As New AdminUser(mUserID)
         currentUser.LoadUser()
 
-        Dim uow As New JobDetails(Me.mJobViewID)
-        uow.Load()
+        Dim job As New JobDetails(Me.mJobViewID)
+        job.Load()
 
         Using cn As New SqlConnection(DatabaseCore.EasyServiceConn)
             cn.Open()
@@ -66,8 +66,8 @@ Public Class JobCompletionUoW
                     If mAddTasks Then
                         ' Existing notes of types 45 and 46 are cleared first, so saving tasks
                         ' again replaces the earlier notes instead of adding to them.
-                        JobData.JobNotes.DeleteNotes(Me.mJobViewID, 45, cn, tr)
-                        JobData.JobNotes.DeleteNotes(Me.mJobViewID, 46, cn, tr)
+                        JobData.JobNotes.DeleteNotes(Me.mJobViewID, Enums.JobNoteTypes.Additional_Comments, cn, tr)
+                        JobData.JobNotes.DeleteNotes(Me.mJobViewID, Enums.JobNoteTypes.Task_Items, cn, tr)
 
                         ' Concatenating with "" turns Nothing into "", so a null comment and an
                         ' empty comment both skip the note.
@@ -104,8 +104,8 @@ Public Class JobCompletionUoW
                             Next
                             ' The follow-on job number is the parent job number with "F" appended.
                             ' For example, "1234" gives "1234F".
-                            Dim jobID As Integer = ScheduledJob.CreateScheduledWorksJob(cn, tr, Me.mJobViewID, uow.JobNo & "F", Me.mUserID, currentUser.LoginName,
-                                            Enums.JobCreationSource.EasyLinkCompleteAutoCreate, 66, recommendationTextCum)
+                            Dim jobID As Integer = ScheduledJob.CreateScheduledWorksJob(cn, tr, Me.mJobViewID, job.JobNo & "F", Me.mUserID, currentUser.LoginName,
+                                            Enums.JobCreationSource.EasyLinkCompleteAutoCreate, Enums.ZaldenixCompanyID, recommendationTextCum)
                             JobDetails.UpdateJobStatus(jobID, Enums.JobStatus.QuoteNeededDecision, mUserID, cn, tr)
                         End If
                     End If
@@ -114,7 +114,7 @@ Public Class JobCompletionUoW
                         ' Uses the EasyBuild job ID looked up before the transaction. Today is the
                         ' local machine's date.
                         JobData.JobDetails.UpdateEasyBuildJobDetailsImportantDatesPracticalCompletionDate(cn, tr, easyBuildJobID, Today)
-                        JobData.JobDetails.UpdateEasyBuildJobStatus(cn, tr, easyBuildJobID, 8, easyBuildUserID)
+                        JobData.JobDetails.UpdateEasyBuildJobStatus(cn, tr, easyBuildJobID, Enums.EasyBuildJobStatus.Completed, easyBuildUserID)
                         JobDetails.UpdateCompletedTime(Me.mJobViewID, Me.mRepairType, cn, tr)
                         'set practical completion date to today
                     End If

@@ -120,17 +120,17 @@ Public Class ScheduleJobAwaitQuoteUoW
 
 
     Private Function GetSaveJob() As JobDetails
-        Dim j As New JobDetails(mJobID)
-        Dim message As String = j.Load()
+        Dim job As New JobDetails(mJobID)
+        Dim message As String = job.Load()
         ' Load reports failure as a non-empty message rather than by throwing, so that message is
         ' checked here.
         If Not message.Equals(String.Empty) Then Throw New DataException("Could not load job data.")
 
         ' update the job type
-        mOldJobType = j.JobType
-        j.JobType = mJobType
-        j.JobTypeID = mJobTypeID
-        Return j
+        mOldJobType = job.JobType
+        job.JobType = mJobType
+        job.JobTypeID = mJobTypeID
+        Return job
     End Function
 
 End Class

@@ -39,10 +39,10 @@ Public Class ScheduledJob
                                                   ByVal jobID As Integer, ByVal jobNo As String, ByVal userID As Integer,
                                                   ByVal userName As String, ByVal source As Enums.JobCreationSource, ByVal companyID As Integer, ByVal additionalWorksText As String) As Integer
 
-        Dim uow As New JobDetails(jobID)
+        Dim sourceJob As New JobDetails(jobID)
 
         ' Load returns an error message. An empty string means the load succeeded.
-        Dim errorMsg As String = uow.Load()
+        Dim errorMsg As String = sourceJob.Load()
         Dim success As Boolean = True
         Dim newJobID As Integer = 0
 
@@ -53,7 +53,7 @@ Public Class ScheduledJob
 
             ' When the job type cannot be resolved, the copy still proceeds, with JobTypeID -1 and
             ' the name "Unknown".
-            If ApplicationServices.JobType.TryResolveJobType(uow.ClientCompanyID, uow.JobType, companyID, jobTypeID, jobTypeName) Then
+            If ApplicationServices.JobType.TryResolveJobType(sourceJob.ClientCompanyID, sourceJob.JobType, companyID, jobTypeID, jobTypeName) Then
                 newjobdata.JobTypeID = jobTypeID
                 newjobdata.JobType = jobTypeName
             Else
@@ -61,8 +61,8 @@ Public Class ScheduledJob
                 newjobdata.JobType = "Unknown"
             End If
 
-            newjobdata.ClientID = ApplicationServices.ClientCompany.GetMappedScheduledWorksClient(uow.ClientCompanyID)
-            newjobdata.Vendor = New JobVendor(uow.JobID)
+            newjobdata.ClientID = ApplicationServices.ClientCompany.GetMappedScheduledWorksClient(sourceJob.ClientCompanyID)
+            newjobdata.Vendor = New JobVendor(sourceJob.JobID)
             newjobdata.Vendor.Load()
             newjobdata.UserID = userID
             newjobdata.UserName = userName
@@ -72,13 +72,13 @@ Public Class ScheduledJob
             newjobdata.Description = String.Format("Scheduled job to manage recommendations from job {0}", jobNo)
 
             'Save the scheduled works job, copy worksHD elements.
-            Dim sjUow As JobDetails = uow.CopyJob(cn, tr, newjobdata, source, errorMsg)
+            Dim newJob As JobDetails = sourceJob.CopyJob(cn, tr, newjobdata, source, errorMsg)
 
             ' errorMsg is checked again after CopyJob. The relationship and notes are written only
             ' when it is still empty.
             If errorMsg.Equals(String.Empty) Then
-                success = SaveAuditTrail(cn, tr, sjUow, uow, userID, userName, additionalWorksText)
-                newJobID = sjUow.JobID
+                success = SaveAuditTrail(cn, tr, newJob, sourceJob, userID, userName, additionalWorksText)
+                newJobID = newJob.JobID
             Else
                 success = False
             End If

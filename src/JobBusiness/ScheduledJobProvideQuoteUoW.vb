@@ -146,8 +146,8 @@ Public Class ScheduledJobProvideQuoteUoW
 
                         ' Each removed inclusion leaves a job note with its text, kept in the same
                         ' transaction as the delete.
-                        For Each e In RemovedNoteItems
-                            Dim note As String = String.Format("{0} removed the note inclusion: ""{1}""", mUserName, e.ItemDescription)
+                        For Each removedItem In RemovedNoteItems
+                            Dim note As String = String.Format("{0} removed the note inclusion: ""{1}""", mUserName, removedItem.ItemDescription)
                             Dim jn As New JobNotes(mJobID, note, mUserName, Enums.JobNoteTypes.Data_Change)
                             jn.Save(SqlCon, Trans)
                         Next
@@ -176,8 +176,8 @@ Public Class ScheduledJobProvideQuoteUoW
                         ' after the caller wrote into it.
                         mQuoteStream.Position = 0
 
-                        Dim jd As New JobDocs(mJobID, mUserID, 3)
-                        jd.SaveDoc(SqlCon, Trans, mQuoteFilename, mQuoteStream.Length, mQuoteStream, Nothing)
+                        Dim doc As New JobDocs(mJobID, mUserID, Enums.JobAttachmentTypes.Quote)
+                        doc.SaveDoc(SqlCon, Trans, mQuoteFilename, mQuoteStream.Length, mQuoteStream, Nothing)
                     End If
 
                     ' Every write above commits together. Any exception rolls all of them back and
@@ -357,12 +357,12 @@ Public Class ScheduledJobProvideQuoteUoW
         For Each n In mNotes
             ' Find returns 0 when no element matches, so a zero result is treated as "not
             ' present".
-            Dim index As Integer = existingNotes.Find(Function(x) x = n)
-            If index = 0 Then addNotes.Add(n)
+            Dim match As Integer = existingNotes.Find(Function(x) x = n)
+            If match = 0 Then addNotes.Add(n)
         Next
         For Each n In existingNotes
-            Dim index As Integer = mNotes.Find(Function(x) x = n)
-            If index = 0 Then removeNotes.Add(n)
+            Dim match As Integer = mNotes.Find(Function(x) x = n)
+            If match = 0 Then removeNotes.Add(n)
         Next
 
         AddKeyList = BuildKeyList(addNotes)
@@ -397,9 +397,9 @@ Public Class ScheduledJobProvideQuoteUoW
             End If
         Next
         'If there are any set prices not in the new prices then mark them as to be deleted
-        For Each o In existingSetPrices
-            Dim existingQuantity As Integer = 0
-            If Not mSetPrices.TryGetValue(o.Key, existingQuantity) Then removeSetPrice.Add(o.Key)
+        For Each existingSetPrice In existingSetPrices
+            Dim newQuantity As Integer = 0
+            If Not mSetPrices.TryGetValue(existingSetPrice.Key, newQuantity) Then removeSetPrice.Add(existingSetPrice.Key)
         Next
         newSetPrices = BuildForeignKeyList(addSetPrice)
         alteredSetPrices = BuildForeignKeyList(alteredSetPrice)

@@ -166,7 +166,7 @@ Public Class ScheduledJobScheduleUoW
 
                         If mAddStatus Then
                             JobDetails.InsertJobStatusChange(cn, tr, mJobID, Enums.JobStatus.Scheduled, mUserID)
-                            JobDetails.UpdateEasyBuildJobStatus(cn, tr, easyBuildJobID, 6, easyBuildUserID)
+                            JobDetails.UpdateEasyBuildJobStatus(cn, tr, easyBuildJobID, Enums.EasyBuildJobStatus.WIP, easyBuildUserID)
                         End If
 
                         If mAddESScheduledStatusOnly Then

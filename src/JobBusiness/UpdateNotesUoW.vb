@@ -68,12 +68,12 @@ Public Class UpdateNotesUoW
         mToBeInserted = Functions.CreateKeyList()
 
         For Each n As Integer In mNewSelected
-            Dim temp As Integer = n
+            Dim inclusionID As Integer = n
             ' List.Find returns 0 when nothing matches, so an ID of 0 is always treated as absent.
             ' Example: new {3,5}, old {5,7} gives insert {3}.
-            If mOldSelected.Find(Function(x) x = temp) = 0 Then
+            If mOldSelected.Find(Function(x) x = inclusionID) = 0 Then
                 Dim r As DataRow = mToBeInserted.NewRow
-                r.Item("ID") = temp
+                r.Item("ID") = inclusionID
                 mToBeInserted.Rows.Add(r)
             End If
         Next
@@ -84,11 +84,11 @@ Public Class UpdateNotesUoW
         mToBeDeleted = Functions.CreateKeyList()
 
         For Each n As Integer In mOldSelected
-            Dim temp As Integer = n
+            Dim inclusionID As Integer = n
             ' Same 0-as-not-found rule as above. Example: old {5,7}, new {3,5} gives delete {7}.
-            If mNewSelected.Find(Function(x) x = temp) = 0 Then
+            If mNewSelected.Find(Function(x) x = inclusionID) = 0 Then
                 Dim r As DataRow = mToBeDeleted.NewRow
-                r.Item("ID") = temp
+                r.Item("ID") = inclusionID
                 mToBeDeleted.Rows.Add(r)
             End If
         Next

@@ -306,9 +306,9 @@ Public Class Priority
     ''' Loads the whole priority for one value. An unknown ID or a null ETA yields 0.
     ''' </summary>
     Public Shared Function GetPriorityETA(ByVal priorityID As Integer) As Decimal
-        Dim mPriority As New Priority(priorityID)
-        mPriority.Load()
-        Return mPriority.ETA
+        Dim loadedPriority As New Priority(priorityID)
+        loadedPriority.Load()
+        Return loadedPriority.ETA
     End Function
 End Class
 
