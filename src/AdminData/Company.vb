@@ -31,7 +31,7 @@ Namespace AdminData
                 Using cmd As New SqlClient.SqlCommand("prSEL_CompanyLogoByCompanyID", cn)
                     cmd.CommandType = CommandType.StoredProcedure
                     cmd.Connection.Open()
-                    cmd.Parameters.AddWithValue("@CompanyID", 66)
+                    cmd.Parameters.AddWithValue("@CompanyID", Enums.ZaldenixCompanyID)
                     Using dr As SqlClient.SqlDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
                         Do While dr.Read()
                             logo = CType(dr("Logo"), Byte())

@@ -291,7 +291,7 @@ Namespace AdminData
             Dim strErr As String = ""
             Dim zoneList As DataTable = Zones.GetZoneIDList()
             ' The Single default is converted implicitly to Integer, rounding halves to even (2.5
-            ' becomes 2, 3.5 becomes 4). A missing default leaves strError set, and nothing is
+            ' becomes 2, 3.5 becomes 4). A missing default leaves strErr set, and nothing is
             ' written.
             Dim ETA As Integer = Defaults.GetNumberFromDefaults(Defaults.defaultETAValue, strErr)
 
@@ -558,9 +558,9 @@ Namespace AdminData
                 ' are selected for insert.
                 If dr(colIndex) = NullETAValue Then
                     ' Add the zone to the table.
-                    Dim dr2 As DataRow = missingzones.NewRow
-                    dr2("ID") = dr("ID")
-                    missingzones.Rows.Add(dr2)
+                    Dim missingRow As DataRow = missingzones.NewRow
+                    missingRow("ID") = dr("ID")
+                    missingzones.Rows.Add(missingRow)
                 End If
             Next
 
@@ -569,7 +569,7 @@ Namespace AdminData
         End Function
 
         Private Shared Sub InsertETAByGroup(ByVal cn As SqlConnection, ByVal trans As SqlTransaction, ByVal ETAValue As Integer, ByVal groupID As Integer, ByVal zones As DataTable, ByVal userID As Integer)
-            ' ETAValue, groupID and zones table are all added by value to the DB i.e. @ETA, @Group and @Zones. The zones table is added as a Structured parameter.
+            ' ETAValue, groupID and zones table are all added by value to the DB i.e. @ETA, @GroupID and @Zones. The zones table is added as a Structured parameter.
 
             Using cmd As New SqlCommand("prINS_DALDEFENZoneGroupETAByGroup", cn, trans)
                 If cmd.Connection.State <> ConnectionState.Open Then cmd.Connection.Open()

@@ -73,7 +73,7 @@ Namespace AdminData
             ''' </summary>
             Public Function LoadJobType() As String
 
-                Dim objReturn As String = ""
+                Dim errorMsg As String = ""
                 Try
                     Using conn As New SqlConnection(DatabaseCore.EasyServiceConn)
                         Using objCmd As New SqlCommand("prSEL_MenuDALDEFENJobTypeALL", conn)
@@ -101,9 +101,9 @@ Namespace AdminData
                         End Using
                     End Using
                 Catch ex As Exception
-                    objReturn = "Error loading job type : " & ex.Message
+                    errorMsg = "Error loading job type : " & ex.Message
                 End Try
-                Return objReturn
+                Return errorMsg
             End Function
 
             ''' <summary>
@@ -139,7 +139,7 @@ Namespace AdminData
             ''' success or the error text.
             ''' </summary>
             Public Function SaveNew() As String
-                Dim objReturn As String = ""
+                Dim errorMsg As String = ""
 
                 Try
                     Using conn As New SqlConnection(DatabaseCore.EasyServiceConn)
@@ -154,8 +154,7 @@ Namespace AdminData
                             ' GroupID 0 stands for no group and is stored as null. LoadJobType
                             ' maps a null group back to 0.
                             If GroupID <> 0 Then
-                                ' ReSharper disable once RedundantCast
-                                objCmd.Parameters.AddWithValue("@GroupID", CType(GroupID, Integer))
+                                objCmd.Parameters.AddWithValue("@GroupID", GroupID)
                             Else
                                 objCmd.Parameters.AddWithValue("@GroupID", DBNull.Value)
                             End If
@@ -165,10 +164,10 @@ Namespace AdminData
                         End Using
                     End Using
                 Catch ex As Exception
-                    objReturn = "An error occurred inserting Menu Job Type : " & ex.Message
+                    errorMsg = "An error occurred inserting Menu Job Type : " & ex.Message
                 End Try
 
-                Return objReturn
+                Return errorMsg
             End Function
 
             ''' <summary>
@@ -176,7 +175,7 @@ Namespace AdminData
             ''' call. An empty string means success; otherwise the error text is returned.
             ''' </summary>
             Public Function Save() As String
-                Dim objReturn As String = ""
+                Dim errorMsg As String = ""
 
                 Try
                     Using conn As New SqlConnection(DatabaseCore.EasyServiceConn)
@@ -188,7 +187,7 @@ Namespace AdminData
                             objCmd.Parameters.AddWithValue("@ListOrder", ListOrder)
                             objCmd.Parameters.AddWithValue("@MaterialSpend", MaterialSpend)
                             If GroupID <> 0 Then
-                                objCmd.Parameters.AddWithValue("@GroupID", CType(GroupID, Integer))
+                                objCmd.Parameters.AddWithValue("@GroupID", GroupID)
                             Else
                                 objCmd.Parameters.AddWithValue("@GroupID", DBNull.Value)
                             End If
@@ -199,10 +198,10 @@ Namespace AdminData
                         End Using
                     End Using
                 Catch ex As Exception
-                    objReturn = "An error occurred updating Menu Job Type : " & ex.Message
+                    errorMsg = "An error occurred updating Menu Job Type : " & ex.Message
                 End Try
 
-                Return objReturn
+                Return errorMsg
             End Function
 
             Public Shared Function GetAllJobTypesByVendors(vendorList As DataTable, companyID As Integer) As DataTable
@@ -230,7 +229,7 @@ Namespace AdminData
             End Function
 
             Public Shared Function CheckConflictedPriority(suburbID As Integer, priorityID As Integer, jobTypeList As DataTable, companyID As Integer) As Boolean
-                Dim objReturn As Boolean = False
+                Dim isConflicted As Boolean = False
                 Try
 
                     'Return True if conflicted priority has been setting to different branch
@@ -250,21 +249,21 @@ Namespace AdminData
                             Using dr As SqlDataReader = objCmd.ExecuteReader(CommandBehavior.CloseConnection)
                                 ' Any row returned counts as a conflict.
                                 If dr.Read Then
-                                    objReturn = True
+                                    isConflicted = True
                                 End If
                             End Using
                         End Using
                     End Using
                 Catch ex As Exception
-                    objReturn = True
+                    isConflicted = True
                     Throw ex
                 End Try
 
-                Return objReturn
+                Return isConflicted
             End Function
 
             Public Shared Function IsMaterialSpend(JobTypeCode As String, companyID As Integer) As Boolean
-                Dim objReturn As Boolean = False
+                Dim result As Boolean = False
 
                 Try
 
@@ -282,18 +281,18 @@ Namespace AdminData
                                     ' because each side guards its own null check with AndAlso.
                                     If (Not IsDBNull(dr.Item("Status")) AndAlso CType(dr.Item("Status"), Boolean)) And
                                         (Not IsDBNull(dr.Item("MaterialSpend")) AndAlso CType(dr.Item("MaterialSpend"), Boolean)) Then
-                                        objReturn = True
+                                        result = True
                                     End If
                                 End While
                             End Using
                         End Using
                     End Using
                 Catch ex As Exception
-                    objReturn = True
+                    result = True
                     Throw ex
                 End Try
 
-                Return objReturn
+                Return result
             End Function
 
             Public Shared Function GetJobTypeID(jobType As String, companyID As Integer) As Integer
@@ -493,7 +492,7 @@ Namespace AdminData
             Sub New()
                 mID = 0
                 mUserID = 0
-                mCompanyID = 66
+                mCompanyID = Enums.ZaldenixCompanyID
             End Sub
 
             Sub New(groupID As Integer, companyID As Integer)
@@ -503,12 +502,12 @@ Namespace AdminData
             End Sub
 
             Function Load() As String
-                Dim objReturn As String = ""
+                Dim errorMsg As String = ""
 
                 ' A group built without an ID has nothing to look up, so no query is run.
                 If mID = 0 Then
-                    objReturn = "No group to load"
-                    Return objReturn
+                    errorMsg = "No group to load"
+                    Return errorMsg
                 End If
 
 
@@ -538,18 +537,18 @@ Namespace AdminData
 
                     End Using
                 End Using
-                Return objReturn
+                Return errorMsg
             End Function
 
             Function Save() As String
 
-                Dim objReturn As String = ""
+                Dim errorMsg As String = ""
 
                 ' The duplicate check runs before both insert and update, so renaming a group onto
                 ' another group's code is refused as well.
                 If CheckDuplicateCodes() Then
-                    objReturn = "Error. Duplicate job type group name"
-                    Return objReturn
+                    errorMsg = "Error. Duplicate job type group name"
+                    Return errorMsg
                 Else
 
                 End If
@@ -558,20 +557,20 @@ Namespace AdminData
                 ' user ID, and that ID is stored as InsertedByID.
                 If mID = 0 Then
                     If mUserID = 0 Then
-                        objReturn = "Error. No User ID supplied."
-                        Return objReturn
+                        errorMsg = "Error. No User ID supplied."
+                        Return errorMsg
                     Else
                         mInsertedByID = UserData.AdminUser.GetEasyBuildUserID(mUserID)
                         If mInsertedByID = 0 Then
-                            objReturn = "Error. You must have an EasyBuild user account to perform this action."
-                            Return objReturn
+                            errorMsg = "Error. You must have an EasyBuild user account to perform this action."
+                            Return errorMsg
                         End If
                     End If
                     Insert()
                 Else
                     Update()
                 End If
-                Return objReturn
+                Return errorMsg
             End Function
 
             Private Sub Insert()
@@ -628,7 +627,7 @@ Namespace AdminData
             ''' renaming it passes. For a new group (ID 0), any match counts.
             ''' </summary>
             Private Function CheckDuplicateCodes() As Boolean
-                Dim objreturn As Boolean = True
+                Dim isDuplicate As Boolean = True
 
                 Using conn As New SqlConnection(DatabaseCore.EasyServiceConn)
                     Using objCmd As New SqlCommand("prSEL_MenuJobTypeGroupByCode", conn)
@@ -636,22 +635,22 @@ Namespace AdminData
                         objCmd.Parameters.AddWithValue("@Code", Me.mCode)
                         objCmd.Parameters.AddWithValue("@CompanyID", Me.mCompanyID)
                         objCmd.Connection.Open()
-                        Dim sco As Object = objCmd.ExecuteScalar
+                        Dim scalarResult As Object = objCmd.ExecuteScalar
                         ' No row means the code is free.
-                        If sco Is Nothing Then
-                            objreturn = False
+                        If scalarResult Is Nothing Then
+                            isDuplicate = False
                         Else
-                            Dim retID As Integer = CType(sco, Integer)
+                            Dim retID As Integer = CType(scalarResult, Integer)
                             If retID = mID Then
-                                objreturn = False
+                                isDuplicate = False
                             Else
-                                objreturn = True
+                                isDuplicate = True
                             End If
                         End If
 
                     End Using
                 End Using
-                Return objreturn
+                Return isDuplicate
             End Function
 
             Public Shared Function GetGroupIDByJobTypeID(jobTypeID As Integer) As Integer
@@ -763,20 +762,20 @@ Namespace AdminData
 
         Private Function GetSorts() As String
 
-            Dim objReturn As String = ""
+            Dim sorts As String = ""
 
             If mSortColumn = "" Then
-                objReturn = ""
+                sorts = ""
             Else
                 If mSortOrder = "" Then
                     ' A blank order defaults to ascending and is stored back. For example, column
                     ' "Code" with no order gives "Code ASC".
                     mSortOrder = "ASC"
                 End If
-                objReturn = mSortColumn & " " & mSortOrder
+                sorts = mSortColumn & " " & mSortOrder
             End If
 
-            Return objReturn
+            Return sorts
 
         End Function
 
@@ -872,12 +871,12 @@ Namespace AdminData
             ' Rounds the highest list order up to the next multiple of 10, and always moves
             ' forward at least one step. Highest 37 gives 40. Highest 40 gives 50. No rows, or
             ' only null or negative orders, gives 10.
-            Dim divisor = finalListOrder Mod 10
-            If divisor = 0 Then
+            Dim remainder = finalListOrder Mod 10
+            If remainder = 0 Then
                 Return finalListOrder + 10
             Else
-                divisor = 10 - divisor
-                Return finalListOrder + divisor
+                remainder = 10 - remainder
+                Return finalListOrder + remainder
             End If
         End Function
 

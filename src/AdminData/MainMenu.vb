@@ -129,8 +129,7 @@ Namespace AdminData
             Public Sub AddCommaDelimitedPages(ByVal pages As String)
                 mPages = New List(Of String)
                 If Not pages.Equals(String.Empty) Then
-                    Dim arr As String() = Split(pages, ",")
-                    For Each s As String In arr
+                    For Each s As String In Split(pages, ",")
                         mPages.Add(s)
                     Next
 
@@ -144,9 +143,9 @@ Namespace AdminData
             Public Function ShowOnThisPage(ByVal pageName As String) As Boolean
                 Dim show As Boolean = True
                 If mPages.Count > 0 Then
-                    Dim o As String = mPages.Find(Function(x) UCase(x) = UCase(pageName))
+                    Dim match As String = mPages.Find(Function(x) UCase(x) = UCase(pageName))
                     ' Find returns Nothing when there is no match, which gives False.
-                    show = Not String.IsNullOrEmpty(o)
+                    show = Not String.IsNullOrEmpty(match)
                 End If
                 Return show
             End Function
@@ -184,7 +183,7 @@ Namespace AdminData
         Public Shared Function GetMainMenu(ByVal userID As Integer) As MenuData
             Dim data As New MenuData
             ' Starts at 0, so leading rows whose HeaderID is null or 0 add no header.
-            Dim theHeaderID As Integer = 0
+            Dim lastHeaderID As Integer = 0
             Using cn As New SqlConnection(DatabaseCore.EasyServiceConn)
                 Using cm As New SqlCommand("prSEL_MenuDALDEFENMenuByUserID", cn)
                     cm.Connection.Open()
@@ -194,13 +193,13 @@ Namespace AdminData
                     Using dr As SqlDataReader = cm.ExecuteReader(CommandBehavior.CloseConnection)
                         While dr.Read
                             Dim headerID As Integer = IIf(IsDBNull(dr("HeaderID")), 0, dr("HeaderID"))
-                            If headerID <> theHeaderID Then
+                            If headerID <> lastHeaderID Then
                                 Dim menuHeader As New MenuHeader
                                 menuHeader.ID = headerID
                                 menuHeader.Name = IIf(IsDBNull(dr("HeaderName")), String.Empty, dr("HeaderName"))
                                 ' A null header order is read as 999.
                                 menuHeader.ListOrder = IIf(IsDBNull(dr("HeaderListOrder")), 999, dr("HeaderListOrder"))
-                                theHeaderID = headerID
+                                lastHeaderID = headerID
                                 data.Headers.Add(menuHeader)
                             End If
                             Dim menuItem As New MenuItem

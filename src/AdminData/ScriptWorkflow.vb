@@ -60,7 +60,7 @@ Public Class ScriptWorkflow
         End Try
     End Function
     Public Function GetScriptStepResponseData() As DataTable
-        'Returns all scrip response data
+        'Returns all script response data
         Try
             Dim ds As New DataSet
             Using conn As New SqlConnection(DatabaseCore.EasyServiceConn)
@@ -328,7 +328,7 @@ Public Class ScriptWorkflow
 
         Public Function Save() As String
             Dim ret As String = ""
-            Dim DataID As Integer = 0
+            Dim nodeDataID As Integer = 0
             Try
                 Using conn As New SqlConnection(DatabaseCore.EasyServiceConn)
                     Using cmd As New SqlCommand("prSEL_DALDEFENWorkflowNodeByID", conn)
@@ -337,14 +337,14 @@ Public Class ScriptWorkflow
                         cmd.Connection.Open()
                         Using rs As SqlDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
                             Do While rs.Read
-                                DataID = IIf(IsDBNull(rs("NodeDataID")), 0, rs("NodeDataID"))
+                                nodeDataID = IIf(IsDBNull(rs("NodeDataID")), 0, rs("NodeDataID"))
                             Loop
                         End Using
                     End Using
                     '*** Update the data for this step
                     Using cmd As New SqlCommand("prUPD_DALDEFENWorkflowNodeData", conn)
                         cmd.CommandType = CommandType.StoredProcedure
-                        cmd.Parameters.AddWithValue("@ID", DataID)
+                        cmd.Parameters.AddWithValue("@ID", nodeDataID)
                         cmd.Parameters.AddWithValue("@IsDecision", IsDecision)
                         cmd.Parameters.AddWithValue("@IsDescription", IsDescription)
                         cmd.Parameters.AddWithValue("@IsQuestion", IsQuestion)
@@ -423,13 +423,13 @@ Public Class ScriptWorkflow
                         End If
                         cmd.Parameters.AddWithValue("@Status", True)
                         cmd.Parameters.AddWithValue("@InsertedBy", insertedByID)
-                        Dim PID As New SqlParameter("@NewDataID", SqlDbType.Int)
-                        PID.Direction = ParameterDirection.Output
-                        cmd.Parameters.Add(PID)
+                        Dim newDataIDParam As New SqlParameter("@NewDataID", SqlDbType.Int)
+                        newDataIDParam.Direction = ParameterDirection.Output
+                        cmd.Parameters.Add(newDataIDParam)
                         cmd.Connection.Open()
                         cmd.ExecuteNonQuery()
-                        Dim oid As Object = PID.Value
-                        workflowNodeDataID = IIf(IsDBNull(oid), 0, oid)
+                        Dim newDataID As Object = newDataIDParam.Value
+                        workflowNodeDataID = IIf(IsDBNull(newDataID), 0, newDataID)
                         ' The node insert runs only when the data insert reported an ID. Otherwise
                         ' no node is created and 0 is returned.
                         If workflowNodeDataID <> 0 Then
@@ -441,12 +441,12 @@ Public Class ScriptWorkflow
                             cmd.Parameters.AddWithValue("@RightID", DBNull.Value)
                             cmd.Parameters.AddWithValue("@InsertedBy", insertedByID)
                             cmd.Parameters.AddWithValue("@Status", True)
-                            Dim wfStepID As New SqlParameter("@NewNodeID", SqlDbType.Int)
-                            wfStepID.Direction = ParameterDirection.Output
-                            cmd.Parameters.Add(wfStepID)
+                            Dim newNodeIDParam As New SqlParameter("@NewNodeID", SqlDbType.Int)
+                            newNodeIDParam.Direction = ParameterDirection.Output
+                            cmd.Parameters.Add(newNodeIDParam)
                             cmd.ExecuteNonQuery()
-                            Dim oid2 As Object = wfStepID.Value
-                            workflowNodeID = IIf(IsDBNull(oid2), 0, oid2)
+                            Dim newNodeID As Object = newNodeIDParam.Value
+                            workflowNodeID = IIf(IsDBNull(newNodeID), 0, newNodeID)
                         End If
                     End Using
                 End Using
@@ -512,7 +512,7 @@ Public Class ScriptWorkflow
                         cmd.Connection.Close()
                     End Using
                     '*** Now mark all children and need to keep the keys for restructuring the workflow
-                    Dim safeKyes As New List(Of DataRow)
+                    Dim keptRows As New List(Of DataRow)
                     Using cmd As New SqlClient.SqlCommand("prSEL_DALDEFENWorkflowNodeDescendantsByID", conn)
                         cmd.CommandType = CommandType.StoredProcedure
                         cmd.Parameters.Add("@ID", SqlDbType.Int)
@@ -533,7 +533,7 @@ Public Class ScriptWorkflow
                                     Dim descendentsArray As DataRow() = orphansTable.Select("ID = " & rs("ID"))
                                     '*** Mark each for deletion, leave the ones that have been deleted before
                                     For Each row As DataRow In descendentsArray
-                                        If row.RowState <> DataRowState.Deleted Then safeKyes.Add(row)
+                                        If row.RowState <> DataRowState.Deleted Then keptRows.Add(row)
                                     Next
                                 Loop
                             End Using
@@ -542,7 +542,7 @@ Public Class ScriptWorkflow
                         orphansTable.AcceptChanges()
                     End Using
                     '*** Get rid of the data rows we are keeping 
-                    For Each idRow As DataRow In safeKyes
+                    For Each idRow As DataRow In keptRows
                         ' A row kept twice, or a kept parent already removed above, is detached.
                         If idRow.RowState <> DataRowState.Detached Then orphansTable.Rows.Remove(idRow)
                     Next

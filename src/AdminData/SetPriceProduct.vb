@@ -50,18 +50,18 @@ Namespace AdminData
         End Property
         Public Property Price() As Decimal
             Get
-                Return CDec(mPrice)
+                Return mPrice
             End Get
             Set(ByVal Value As Decimal)
-                mPrice = CDec(Value)
+                mPrice = Value
             End Set
         End Property
         Public Property Cost() As Decimal
             Get
-                Return CDec(mCost)
+                Return mCost
             End Get
             Set(ByVal Value As Decimal)
-                mCost = CDec(Value)
+                mCost = Value
             End Set
         End Property
         Public Property InsertedByID() As Integer

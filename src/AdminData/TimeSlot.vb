@@ -173,13 +173,13 @@ Namespace AdminData
         ''' </summary>
         Public Shared Function ValidateTimeslots(dt As DataTable) As String
             Dim WarningMsg As String = String.Empty
-            Dim checkTicks As Long = 0
+            Dim previousEndTicks As Long = 0
             For Each row As DataRow In dt.Rows
                 If CBool(row("Status")) Then
                     ' Zero stands for "no previous slot", so a slot ending at 0 ticks makes the
                     ' next active row count as the first again.
-                    If checkTicks = 0 Then
-                        checkTicks = CLng(row("EndTime"))
+                    If previousEndTicks = 0 Then
+                        previousEndTicks = CLng(row("EndTime"))
                     Else
                         Dim tickValue As Long = 0
                         ' This is the previous end minus this start. If the previous slot ends at
@@ -187,7 +187,7 @@ Namespace AdminData
                         ' gives a positive one (overlap). The subtraction on the Object from
                         ' row("StartTime") compiles only because this file leaves Option Strict
                         ' off.
-                        tickValue = CLng(checkTicks - row("StartTime"))
+                        tickValue = CLng(previousEndTicks - row("StartTime"))
                         If tickValue < 0 Then
                             WarningMsg = "Warning! There are gaps in your time slot definitions."
                             Exit For
@@ -196,7 +196,7 @@ Namespace AdminData
                             Exit For
                         End If
 
-                        checkTicks = CLng(row("EndTime"))
+                        previousEndTicks = CLng(row("EndTime"))
                     End If
                 End If
             Next
@@ -210,12 +210,12 @@ Namespace AdminData
         Public Shared Function GetThresholdRow(thresholdTime As DateTime) As Integer
             Dim rowNum As Integer = -1
             ' The date and seconds are dropped, so 9:05:59 AM compares as 9:05.
-            Dim rowTS As New TimeSpan(thresholdTime.Hour, thresholdTime.Minute, 0)
+            Dim thresholdTimeOfDay As New TimeSpan(thresholdTime.Hour, thresholdTime.Minute, 0)
             Dim dt As DataTable = GetTimeSlotDT(True)
             For i = 0 To dt.Rows.Count - 1
                 ' The start is inside the slot and the end is not. For a 9:00–10:00 slot, 9:00
                 ' matches but 10:00 does not (it belongs to a slot starting at 10:00).
-                If rowTS >= CType(dt.Rows.Item(i).Item("StartTimeSpan"), TimeSpan) And rowTS < CType(dt.Rows.Item(i).Item("EndTimeSpan"), TimeSpan) Then
+                If thresholdTimeOfDay >= CType(dt.Rows.Item(i).Item("StartTimeSpan"), TimeSpan) And thresholdTimeOfDay < CType(dt.Rows.Item(i).Item("EndTimeSpan"), TimeSpan) Then
                     rowNum = i
                     Exit For
                 End If

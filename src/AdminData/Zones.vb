@@ -21,14 +21,14 @@ Public Class Zones
             item.Text = String.Empty
             DTOReturn.Suburbs.Add(item)
 
-            Dim v As String
+            Dim procName As String
             If appendPostcodes = True Then
-                v = "prSEL_MenuCountryStateCitySuburbByStateID"
+                procName = "prSEL_MenuCountryStateCitySuburbByStateID"
             Else
-                v = "prSEL_MenuCountryStateCitySuburbByStateIDDS"
+                procName = "prSEL_MenuCountryStateCitySuburbByStateIDDS"
             End If
             Using conn As New SqlConnection(EasyServiceConn)
-                Using com As New SqlCommand(v, conn)
+                Using com As New SqlCommand(procName, conn)
                     com.CommandType = CommandType.StoredProcedure
                     com.Connection.Open()
                     com.Parameters.AddWithValue("@StateID", stateID)
@@ -152,13 +152,13 @@ Public Class Zones
             Using com As New SqlCommand(sql, conn)
                 com.CommandType = CommandType.Text
                 com.Parameters.AddWithValue("@ID", streetTypeID)
-                Dim o As Object
+                Dim codeValue As Object
                 com.Connection.Open()
-                o = com.ExecuteScalar
+                codeValue = com.ExecuteScalar
                 ' ExecuteScalar gives Nothing when no row matches and DBNull when Code is NULL.
                 ' Both cases return an empty string.
-                If IsDBNull(o) = False And o Is Nothing = False Then
-                    ret = o.ToString
+                If IsDBNull(codeValue) = False And codeValue Is Nothing = False Then
+                    ret = codeValue.ToString
                 End If
             End Using
         End Using
