@@ -247,8 +247,8 @@ Public Class ApplicationServices
             Dim u As New UserData.AdminUser(userID)
             u.LoadUser()
             vendorID = u.VendorID
-            ' Vendor 12171 is handled exactly as if the user had no vendor.
-            If vendorID = 12171 Then
+            ' Zaldenix's own vendor ID is handled exactly as if the user had no vendor.
+            If vendorID = Enums.Zaldenix_VendorID Then
                 vendorID = 0
             End If
             clientID = u.ClientCompanyID
@@ -275,11 +275,11 @@ Public Class ApplicationServices
             Return dt
         End Function
 
-        Private Shared Sub AddPermissionToList(ByVal dt As DataTable, ByVal p As Enums.UserPermissions)
-            Dim dro As DataRow
-            dro = dt.NewRow
-            dro("ID") = p
-            dt.Rows.Add(dro)
+        Private Shared Sub AddPermissionToList(ByVal dt As DataTable, ByVal permission As Enums.UserPermissions)
+            Dim newRow As DataRow
+            newRow = dt.NewRow
+            newRow("ID") = permission
+            dt.Rows.Add(newRow)
         End Sub
 
         Public Shared Function HasPermission(ByVal permissionList As List(Of Enums.UserPermissions), ByVal permission As Enums.UserPermissions) As Boolean

@@ -85,7 +85,7 @@ Public Class Enums
 
 #Region "Enumerations"
 	''' <summary>
-	''' These IDs are fixed and grouped loosely by screen, with gaps between the groups. Add new
+	''' These IDs are fixed, run from 1 to 80 without gaps and are grouped loosely by screen. Add new
 	''' permissions at the end rather than renumbering.
 	''' </summary>
 	Public Enum UserPermissions As Integer

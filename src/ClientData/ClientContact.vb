@@ -18,15 +18,15 @@ Namespace ClientData
 
                     myCmd.Connection.Open()
 
-                    Dim exeVal As Object = myCmd.ExecuteScalar()
+                    Dim result As Object = myCmd.ExecuteScalar()
 
                     ' No row gives Nothing and a null column gives DBNull. Both come back as 0
                     ' through the Integer return type, and the @ContactID output parameter is not
                     ' read.
-                    If IsDBNull(exeVal) Then
+                    If IsDBNull(result) Then
                         Return Nothing
                     Else
-                        Return exeVal
+                        Return result
                     End If
 
                 End Using

@@ -17,7 +17,7 @@ Namespace ClientData
                     myCmd.CommandType = CommandType.StoredProcedure
 
                     myCmd.Parameters.AddWithValue("@ClientID", clientCompanyID)
-                    myCmd.Parameters.AddWithValue("@CompanyID", 66)
+                    myCmd.Parameters.AddWithValue("@CompanyID", Enums.ZaldenixCompanyID)
 
                     myCmd.Connection.Open()
 

@@ -114,11 +114,11 @@ Namespace ClientData
         Public Shared Function DoesClientOperateJobType(ByVal clientID As Integer, ByVal companyID As Integer, ByVal jobTypeID As Integer) As Boolean
             Dim tmpClientJobTypeList As List(Of ClientJobType) = Load(clientID, companyID)
 
-            Dim returnVal As ClientJobType
+            Dim matchingJobType As ClientJobType
 
             ' determine whether client can use specific job type
-            returnVal = tmpClientJobTypeList.Find(Function(jt) jt.JobTypeID = jobTypeID)
-            If returnVal Is Nothing Then
+            matchingJobType = tmpClientJobTypeList.Find(Function(jt) jt.JobTypeID = jobTypeID)
+            If matchingJobType Is Nothing Then
                 Return False
             Else
                 Return True
@@ -141,11 +141,11 @@ Namespace ClientData
             If tmpClientJobTypesByGroupList.Count = 1 Then
                 ' With exactly one group match, this search over the full list finds that same
                 ' single row.
-                Dim returnVal As ClientJobType = tmpClientJobTypes.Find(Function(cjt) cjt.JobTypeGroupID = groupID)
-                If returnVal Is Nothing Then
+                Dim matchingJobType As ClientJobType = tmpClientJobTypes.Find(Function(cjt) cjt.JobTypeGroupID = groupID)
+                If matchingJobType Is Nothing Then
                     Return Nothing
                 Else
-                    Return returnVal.JobTypeID
+                    Return matchingJobType.JobTypeID
                 End If
             Else
                 Return Nothing

@@ -21,7 +21,7 @@ Namespace ClientData
 
                     myCmd.CommandType = CommandType.StoredProcedure
                     myCmd.Parameters.AddWithValue("@ClientCompanyID", clientID)
-                    myCmd.Parameters.AddWithValue("@CompanyID", 66)
+                    myCmd.Parameters.AddWithValue("@CompanyID", Enums.ZaldenixCompanyID)
                     myCmd.Parameters.AddWithValue("@GroupID", jobTypeGroupID)
 
                     myCmd.Connection.Open()
@@ -56,7 +56,7 @@ Namespace ClientData
         ''' and the last row wins. The rate is held as a Double and converted to Decimal on return.
         ''' </summary>
         Public Shared Function GetHourlyRate(ByVal clientID As Integer, ByVal jobTypeGroupID As Integer, ByVal jobPriceType As Enums.PriceTypes) As Decimal
-            Dim returnPrice As Double = 0
+            Dim hourlyRate As Double = 0
 
             Using myConn As New SqlConnection(DatabaseCore.EasyServiceConn)
 
@@ -65,7 +65,7 @@ Namespace ClientData
                     myCmd.CommandType = CommandType.StoredProcedure
 
                     myCmd.Parameters.AddWithValue("@ClientCompanyID", clientID)
-                    myCmd.Parameters.AddWithValue("@CompanyID", 66)
+                    myCmd.Parameters.AddWithValue("@CompanyID", Enums.ZaldenixCompanyID)
                     myCmd.Parameters.AddWithValue("@GroupID", jobTypeGroupID)
 
                     myCmd.Connection.Open()
@@ -75,13 +75,13 @@ Namespace ClientData
                             Select Case jobPriceType
 
                                 Case Enums.PriceTypes.InHours
-                                    returnPrice = IIf(IsDBNull(tmpReader("InHoursHourlyRate")), 0, tmpReader("InHoursHourlyRate"))
+                                    hourlyRate = IIf(IsDBNull(tmpReader("InHoursHourlyRate")), 0, tmpReader("InHoursHourlyRate"))
 
                                 Case Enums.PriceTypes.OutHours
-                                    returnPrice = IIf(IsDBNull(tmpReader("OutHoursHourlyRate")), 0, tmpReader("OutHoursHourlyRate"))
+                                    hourlyRate = IIf(IsDBNull(tmpReader("OutHoursHourlyRate")), 0, tmpReader("OutHoursHourlyRate"))
 
                                 Case Enums.PriceTypes.PublicHoliday
-                                    returnPrice = IIf(IsDBNull(tmpReader("PublicHolidayHourlyRate")), 0, tmpReader("PublicHolidayHourlyRate"))
+                                    hourlyRate = IIf(IsDBNull(tmpReader("PublicHolidayHourlyRate")), 0, tmpReader("PublicHolidayHourlyRate"))
 
                             End Select
                         End While
@@ -91,7 +91,7 @@ Namespace ClientData
 
             End Using
 
-            Return returnPrice
+            Return hourlyRate
 
         End Function
 

@@ -102,7 +102,7 @@ Public Class Dashboard
                     mStoredProcName = "prSEL_EHAKPIArrivalTimeCounts"
                     AddStandardParameters()
                     Dim p As New SqlParameter("@ArrivalTime", SqlDbType.Int)
-                    p.Value = 60
+                    p.Value = Enums.GHRArrivalTimeKPI
                     mSqlParams.Add(p)
                     mHasConfig = True
                     mIsJobTotals = False
@@ -116,7 +116,7 @@ Public Class Dashboard
                     mStoredProcName = "prSEL_EHAKPIArrivalTimeCounts"
                     AddStandardParameters()
                     Dim p As New SqlParameter("@ArrivalTime", SqlDbType.Int)
-                    p.Value = 90
+                    p.Value = Enums.GHRSecondArrivalTimeKPI
                     mSqlParams.Add(p)
                     mHasConfig = True
                     mIsJobTotals = False
@@ -157,7 +157,7 @@ Public Class Dashboard
                     mStoredProcName = "prSEL_EHAKPIDispatchTimeCounts"
                     AddStandardParameters()
                     Dim p As New SqlParameter("@DispatchTime", SqlDbType.Int)
-                    p.Value = 2
+                    p.Value = Enums.GHRDispatchTimeKPI
                     mSqlParams.Add(p)
                     mHasConfig = True
                     mIsJobTotals = False
@@ -341,9 +341,9 @@ Public Class Dashboard
                 Dim tomorrowParam As SqlParameter
                 Dim weekStartParam As SqlParameter
                 Dim prevWeekStartParam As SqlParameter
-                Dim mmonthStartParam As SqlParameter
+                Dim monthStartParam As SqlParameter
                 Dim prevMonthStartParam As SqlParameter
-                Dim ystartParam As SqlParameter
+                Dim yearStartParam As SqlParameter
 
                 cmd.Connection.Open()
                 cmd.CommandType = CommandType.StoredProcedure
@@ -368,17 +368,17 @@ Public Class Dashboard
                 prevWeekStartParam.Direction = ParameterDirection.Output
                 cmd.Parameters.Add(prevWeekStartParam)
 
-                mmonthStartParam = New SqlParameter("@MonthStart", SqlDbType.Date)
-                mmonthStartParam.Direction = ParameterDirection.Output
-                cmd.Parameters.Add(mmonthStartParam)
+                monthStartParam = New SqlParameter("@MonthStart", SqlDbType.Date)
+                monthStartParam.Direction = ParameterDirection.Output
+                cmd.Parameters.Add(monthStartParam)
 
                 prevMonthStartParam = New SqlParameter("@PreviousMonthStart", SqlDbType.Date)
                 prevMonthStartParam.Direction = ParameterDirection.Output
                 cmd.Parameters.Add(prevMonthStartParam)
 
-                ystartParam = New SqlParameter("@YearStart", SqlDbType.Date)
-                ystartParam.Direction = ParameterDirection.Output
-                cmd.Parameters.Add(ystartParam)
+                yearStartParam = New SqlParameter("@YearStart", SqlDbType.Date)
+                yearStartParam.Direction = ParameterDirection.Output
+                cmd.Parameters.Add(yearStartParam)
 
                 cmd.ExecuteNonQuery()
 
@@ -389,9 +389,9 @@ Public Class Dashboard
                 mTomorrow = CType(tomorrowParam.Value, Date)
                 mWeekStart = CType(weekStartParam.Value, Date)
                 mPrevWeekStart = CType(prevWeekStartParam.Value, Date)
-                mMonthStart = CType(mmonthStartParam.Value, Date)
+                mMonthStart = CType(monthStartParam.Value, Date)
                 mPreviousMonthStart = CType(prevMonthStartParam.Value, Date)
-                mYearStart = CType(ystartParam.Value, Date)
+                mYearStart = CType(yearStartParam.Value, Date)
             End Using
         End Sub
     End Class
@@ -422,17 +422,17 @@ Public Class Dashboard
             ' instead.
             Dim rowID As Integer = ParseRowID(CInt(tRow("ID")))
             Select Case rowID
-                Case 7 'JobCount_All
+                Case Enums.KPIs.JobCount_All
                     ' Throws KeyNotFoundException if the job-count procedure returned no row for
                     ' this measure.
                     LoadKPIIntoRow(tRow, mSourceRecords(Enums.KPIs.JobCount_All))
-                Case 71 'JobCount_Emerg_Arrived
+                Case Enums.KPIs.JobCount_Emerg_Arrived
                     LoadKPIIntoRow(tRow, mSourceRecords(Enums.KPIs.JobCount_Emerg_Arrived))
-                Case 72 'JobCount_Emerg_Dispatched
+                Case Enums.KPIs.JobCount_Emerg_Dispatched
                     LoadKPIIntoRow(tRow, mSourceRecords(Enums.KPIs.JobCount_Emerg_Dispatched))
-                Case 73 'JobCount_Emerg_All
+                Case Enums.KPIs.JobCount_Emerg_All
                     LoadKPIIntoRow(tRow, mSourceRecords(Enums.KPIs.JobCount_Emerg_All))
-                Case 74 'JobCount_Sched_All
+                Case Enums.KPIs.JobCount_Sched_All
                     LoadKPIIntoRow(tRow, mSourceRecords(Enums.KPIs.JobCount_Sched_All))
                 Case Else
                     Dim thisKPI As New KPIRecord(CInt(tRow("ID")), mClientID, mWorkType, mGroupID)
@@ -455,12 +455,12 @@ Public Class Dashboard
     ''' Only ID 7 is remapped. Every other ID is returned unchanged.
     ''' </summary>
     Private Function ParseRowID(ByVal rowID As Integer) As Integer
-        If rowID = 7 Then 'JobCounts_All
+        If rowID = Enums.KPIs.JobCount_All Then
             If mWorkType.HasValue Then
                 If mWorkType Then
-                    Return 73 'Emergency Jobs Only
+                    Return Enums.KPIs.JobCount_Emerg_All 'Emergency Jobs Only
                 Else
-                    Return 74 'Scheduled Jobs Only
+                    Return Enums.KPIs.JobCount_Sched_All 'Scheduled Jobs Only
                 End If
             Else
                 Return rowID
@@ -471,8 +471,7 @@ Public Class Dashboard
     End Function
 
     Private Sub LoadSourceKPIRecords()
-        Dim tmpRecords = KPIRecord.LoadJobCountRecords(mClientID, mWorkType, mGroupID)
-        For Each item In tmpRecords
+        For Each item In KPIRecord.LoadJobCountRecords(mClientID, mWorkType, mGroupID)
             mSourceRecords.Add(item.Key, item.Value)
         Next
     End Sub

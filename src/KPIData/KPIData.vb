@@ -332,8 +332,8 @@ Namespace KPIData
         Private mMarkup As Decimal?
         Private mAvgValue As Decimal?
         Private mAvgCost As Decimal?
-        Private mOnTime As Integer
-        Private mJcCode As String
+        Private mArrivalThreshold As Integer
+        Private mRepairCode As String
 
         ''' <summary>
         ''' Gets the underlying DataTable of completed jobs.
@@ -435,8 +435,8 @@ Namespace KPIData
         Public Sub New(ByVal startDate As Date, ByVal endDate As Date, ByVal arrivalThreshold As Integer, ByVal repairCode As String)
             Me.mStart = startDate
             Me.mEnd = endDate
-            Me.mOnTime = arrivalThreshold
-            Me.mJcCode = repairCode
+            Me.mArrivalThreshold = arrivalThreshold
+            Me.mRepairCode = repairCode
         End Sub
 
         ''' <summary>
@@ -455,8 +455,8 @@ Namespace KPIData
                         .Parameters.AddWithValue("@EndDate", Me.mEnd)
                         ' The constructor's arrival threshold is sent as @ArrivalThreshold, the
                         ' number the procedure uses to decide whether a job counts as on time.
-                        .Parameters.AddWithValue("@ArrivalThreshold", Me.mOnTime)
-                        .Parameters.AddWithValue("@RepairCode", Me.mJcCode)
+                        .Parameters.AddWithValue("@ArrivalThreshold", Me.mArrivalThreshold)
+                        .Parameters.AddWithValue("@RepairCode", Me.mRepairCode)
 
                         Using da As New SqlDataAdapter(cm)
                             da.Fill(ds)
@@ -684,7 +684,7 @@ Namespace KPIData
             ' (2,70), (3,90): ΣX 6, ΣY 210, ΣXY 460, ΣX² 14, n 3, so numerator 460 − 420 = 40,
             ' denominator 14 − 12 = 2, slope 20. The denominator is zero when every point has the
             ' same month ID, and Decimal division by zero throws DivideByZeroException.
-            Return CDec(numerator / denom)
+            Return numerator / denom
         End Function
 
         ''' <summary>

@@ -366,8 +366,7 @@ Namespace KPIData
       Dim ratings As New List(Of ExpandedKPIRatingsRange)
 
       For Each row As DataRow In dt.Rows
-        Dim rates As New ExpandedKPIRatingsRange(row)
-        ratings.Add(rates)
+        ratings.Add(New ExpandedKPIRatingsRange(row))
       Next
 
       Return ratings
@@ -390,8 +389,8 @@ Namespace KPIData
       Dim fullBandsScore As Decimal = 0D
       ' Full bands earned = number of bands - the rating's 1-based position, so row 0 earns all
       ' but one band.
-      For tempCount As Integer = numberOfBands To 1 Step -1
-        If achievedRating < tempCount Then fullBandsScore += scorePerBand Else Exit For
+      For band As Integer = numberOfBands To 1 Step -1
+        If achievedRating < band Then fullBandsScore += scorePerBand Else Exit For
       Next
 
       ' The bottom band's start was forced to 0 (for an inverted KPI, the worst band's start was
@@ -403,25 +402,23 @@ Namespace KPIData
 
       ' Credit grows from the band's start towards the better band: upwards, or for an inverted
       ' KPI (start above end) downwards.
-      Dim tempVal As Decimal = IIf(mInverted, rangeStart - kpiValue, kpiValue - rangeStart)
+      Dim distanceIntoBand As Decimal = IIf(mInverted, rangeStart - kpiValue, kpiValue - rangeStart)
       ' Values beyond rangeStart, on the worse side, earn no partial credit.
-      If tempVal < 0 Then tempVal = 0D
+      If distanceIntoBand < 0 Then distanceIntoBand = 0D
       Dim sens As Decimal = mSensitivity
       If mPercentage Then
-        tempVal *= 100
+        distanceIntoBand *= 100
         rangeStart *= 100
         rangeEnd *= 100
         sens *= 100
       End If
 
       ' Zero Sensitivity makes this Decimal divide throw.
-      Dim ratingFraction As Decimal = tempVal / sens
+      Dim ratingFraction As Decimal = distanceIntoBand / sens
       ' Capped because row 0 stretches to maxVal, beyond one Sensitivity width.
       If ratingFraction > 1 Then ratingFraction = 1
       Dim partialBandScore As Decimal = ratingFraction * scorePerBand
-      Dim finalScore As Decimal = (fullBandsScore + partialBandScore) / 100
-
-      Return finalScore
+      Return (fullBandsScore + partialBandScore) / 100
 
     End Function
 

@@ -15,7 +15,7 @@ Public Class VendorKPIRating
     Private mListOrder As Integer
     Private mColour As String
     Private mUserID As Integer
-    Private mCreated As Date
+    Private mModified As Date
 
     Public Property ID() As Integer
         Get
@@ -86,10 +86,10 @@ Public Class VendorKPIRating
 
     Public Property ModifiedDate() As Date
         Get
-            Return mCreated
+            Return mModified
         End Get
         Set(ByVal value As Date)
-            mCreated = value
+            mModified = value
         End Set
     End Property
 
@@ -134,7 +134,7 @@ Public Class VendorKPIRating
                         mStatus = IIf(IsDBNull(reader.Item("Status")), False, reader.Item("Status"))
                         mListOrder = IIf(IsDBNull(reader.Item("ListOrder")), 0, reader.Item("ListOrder"))
                         mUserID = IIf(IsDBNull(reader.Item("ModifiedByID")), 0, reader.Item("ModifiedByID"))
-                        mCreated = IIf(IsDBNull(reader.Item("ModifiedDate")), Date.MinValue, reader.Item("ModifiedDate"))
+                        mModified = IIf(IsDBNull(reader.Item("ModifiedDate")), Date.MinValue, reader.Item("ModifiedDate"))
                     End While
                 End Using
 
@@ -190,11 +190,11 @@ Public Class VendorKPIRating
             'Get highest current list order
             Dim maxOrder As Integer = dt.AsEnumerable().Max(Function(row As DataRow) row.Field(Of Integer)("ListOrder"))
 
-            'Round to nearest 10
-            Dim flooredOrder As Integer = maxOrder / 10
+            'Number of tens, rounded to the nearest whole number
+            Dim roundedTens As Integer = maxOrder / 10
 
             'New suggested order (add 10)
-            Return (flooredOrder * 10) + 10
+            Return (roundedTens * 10) + 10
         Else
             Return 10
         End If
@@ -225,19 +225,19 @@ Public Class VendorKPIRating
     End Function
 
     Public Shared Function GetRatingsForDDL() As List(Of EasyLinkListItem)
-        Dim l As New List(Of EasyLinkListItem)
+        Dim items As New List(Of EasyLinkListItem)
         ' The blank first item lets the dropdown start with nothing selected.
-        l.Add(New EasyLinkListItem("", ""))
+        items.Add(New EasyLinkListItem("", ""))
 
         'Get rating DT
         Dim dt As DataTable = GetRatingList(True)
 
         'Add them to the DDL
         For Each r As DataRow In dt.Rows
-            l.Add(New EasyLinkListItem(r("ID").ToString(), r("Name").ToString()))
+            items.Add(New EasyLinkListItem(r("ID").ToString(), r("Name").ToString()))
         Next
 
-        Return l
+        Return items
     End Function
 
     ''' <summary>

@@ -11,8 +11,8 @@ Public Class VendorPerformance
 
     Private mFilterKPIID As Integer
     Private mFilterRatingID As Integer
-    Private mJCCode As String
-    Private mOnTime As Integer
+    Private mCompletionCode As String
+    Private mArrivalTarget As Integer
     Private mIsValid As Boolean
     Private mDT As DataTable
     Private mVendorID As Integer
@@ -38,9 +38,9 @@ Public Class VendorPerformance
         mFilterKPIID = kpiID
         mFilterRatingID = ratingID
 
-        mJCCode = completionCode
+        mCompletionCode = completionCode
 
-        mOnTime = arrivalTarget
+        mArrivalTarget = arrivalTarget
 
         mVendorID = vendorID
     End Sub
@@ -85,8 +85,8 @@ Public Class VendorPerformance
                 cm.CommandType = CommandType.StoredProcedure
                 cm.Connection.Open()
 
-                cm.Parameters.AddWithValue("@ArrivalKPI", mOnTime)
-                cm.Parameters.AddWithValue("@CompleteCode", mJCCode)
+                cm.Parameters.AddWithValue("@ArrivalKPI", mArrivalTarget)
+                cm.Parameters.AddWithValue("@CompleteCode", mCompletionCode)
                 ' When vendorID is 0 the parameter is left out.
                 If mVendorID <> 0 Then
                     cm.Parameters.AddWithValue("@VendorID", mVendorID)

@@ -60,11 +60,11 @@ Namespace KPIData
             Dim range As Decimal = CDec(1) / number_ratings
             Dim current_range As Decimal = 1
 
-            For Each Rating As ExpandedKPIRatingsRange In mKPILookup.Item(Enums.VendorKPIs.ArrivalTime).Ratings
+            For Each arrivalRating As ExpandedKPIRatingsRange In mKPILookup.Item(Enums.VendorKPIs.ArrivalTime).Ratings
                 Dim r As New ExpandedKPIRatingsRange
-                r.ID = Rating.ID
-                r.Name = Rating.Name
-                r.Colour = Rating.Colour
+                r.ID = arrivalRating.ID
+                r.Name = arrivalRating.Name
+                r.Colour = arrivalRating.Colour
                 r.IsPercentage = True
                 ' Bands split 0 to 1 evenly from the top down. For example, four ratings give
                 ' 0.75-1, 0.5-0.75, 0.25-0.5 and 0-0.25.
