@@ -7,7 +7,7 @@ Public Class ContactAddress
     ''' <summary>
     ''' Gets the Post Code for a specified Contact
     ''' </summary>
-    ''' <param name="ID">Country, City or Suburb ID</param>
+    ''' <param name="ID">City or Suburb ID</param>
     ''' <param name="Type">Type of Contact</param>
     ''' <returns>Post Code</returns>
     ''' <remarks></remarks>

@@ -168,11 +168,11 @@ Namespace UserData
       ''' <returns>True if Valid, otherwise false</returns>
       ''' <remarks></remarks>
       Private Shared Function ValidateBySHA1(ByVal password As String, ByVal storedCredentials As Specialized.NameValueCollection) As Boolean
-         Dim src As New SHA1CryptoServiceProvider
-         Dim ary() As Byte = UTF8Encoding.UTF8.GetBytes(password)
-         ary = src.ComputeHash(ary)
+         Dim hasher As New SHA1CryptoServiceProvider
+         Dim bytes() As Byte = UTF8Encoding.UTF8.GetBytes(password)
+         bytes = hasher.ComputeHash(bytes)
          Dim hashedPassword As String = String.Empty
-         For Each b As Byte In ary
+         For Each b As Byte In bytes
             hashedPassword &= b.ToString("x2")
          Next
          If storedCredentials("Password").Equals(hashedPassword) Then
@@ -189,11 +189,11 @@ Namespace UserData
       ''' <returns>True if Valid, otherwise false</returns>
       ''' <remarks></remarks>
       Private Shared Function ValidateBySHA256(ByVal password As String, ByVal storedCredentials As Specialized.NameValueCollection) As Boolean
-         Dim src As New SHA256CryptoServiceProvider
-         Dim ary() As Byte = Encoding.UTF8.GetBytes(storedCredentials("Salt") & password)
-         ary = src.ComputeHash(ary)
+         Dim hasher As New SHA256CryptoServiceProvider
+         Dim bytes() As Byte = Encoding.UTF8.GetBytes(storedCredentials("Salt") & password)
+         bytes = hasher.ComputeHash(bytes)
          Dim hashedPassword As String = String.Empty
-         For Each b As Byte In ary
+         For Each b As Byte In bytes
             hashedPassword &= b.ToString("x2")
          Next
          If storedCredentials("Password").Equals(hashedPassword) Then

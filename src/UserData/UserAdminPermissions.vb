@@ -28,7 +28,7 @@ Namespace UserData
          Using cn As New SqlClient.SqlConnection(DatabaseCore.EasyServiceConn)
             Using cmd As New SqlClient.SqlCommand("prSEL_MenuDALDEFENUserPermission", cn)
                Dim heading As Integer
-               Dim value As Permission
+               Dim perm As Permission
                Dim permValue As Integer
 
                cmd.CommandType = CommandType.StoredProcedure
@@ -37,26 +37,26 @@ Namespace UserData
                cmd.Connection.Open()
                Using dr As SqlClient.SqlDataReader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
                   Do While dr.Read
-                     value = New Permission
+                     perm = New Permission
                      permValue = CInt(dr("ID"))
-                     value.PermissionName = CStr(dr("Name"))
+                     perm.PermissionName = CStr(dr("Name"))
                      heading = CInt(dr("HeaderID"))
-                     value.GroupName = CStr(dr("GroupName"))
-                     value.UserID = CInt(If(IsDBNull(dr("UserID")), 0, dr("UserID")))
+                     perm.GroupName = CStr(dr("GroupName"))
+                     perm.UserID = CInt(If(IsDBNull(dr("UserID")), 0, dr("UserID")))
 
                      If [Enum].IsDefined(GetType(Enums.UserPermissions), permValue) Then
-                        value.PermissionID = CType(permValue, Enums.UserPermissions)
+                        perm.PermissionID = CType(permValue, Enums.UserPermissions)
                      Else
                         Throw New TypeLoadException("User Permission loaded from database not in UserPermissions enum. Value : " & permValue.ToString)
                      End If
 
                      If [Enum].IsDefined(GetType(Enums.UserPermissionHeaders), heading) Then
-                        value.GroupID = CType(heading, Enums.UserPermissionHeaders)
+                        perm.GroupID = CType(heading, Enums.UserPermissionHeaders)
                      Else
                         Throw New TypeLoadException("User Permission Header loaded from database not in UserPermissionHeaders enum. Value : " & heading.ToString)
                      End If
 
-                     perms.Add(value)
+                     perms.Add(perm)
                   Loop
                End Using
             End Using

@@ -202,9 +202,9 @@ Public Class Allocation
         End Try
     End Function
     ''' <summary>
-    ''' Returns True only when certificates have not expired and the vendor has an inducted
-    ''' employee. For example, bypass True and not expired gives True, while no bypass and no
-    ''' inducted employee gives False.
+    ''' Returns True only when certificates have not expired and either bypassOHS is True or the
+    ''' vendor has an inducted employee. For example, bypass True and not expired gives True, while
+    ''' no bypass and no inducted employee gives False.
     ''' </summary>
     Public Shared Function CheckVendorCertsOHS(ByVal vendorID As Integer, ByVal bypassOHS As Boolean) As Boolean
         Dim oKInducted As Boolean = False
@@ -246,7 +246,7 @@ Public Class Allocation
     End Function
 
     Private Function GetEmployees(ByRef dataSource As DataSet) As String
-        Dim myList As New DataSet
+        Dim vendorEmployeeSet As New DataSet
         Dim retVendors As DataTable = New DataTable
         Dim retEmployees As DataTable = New DataTable
         Dim dC As DataColumn
@@ -296,17 +296,17 @@ Public Class Allocation
 
             ' Both tables must belong to the DataSet before the relation between their columns can
             ' be added.
-            myList.Tables.Add(retVendors)
-            myList.Tables.Add(retEmployees)
+            vendorEmployeeSet.Tables.Add(retVendors)
+            vendorEmployeeSet.Tables.Add(retEmployees)
 
             ' The relation puts a unique constraint on Vendors.ID, so a duplicate vendor ID throws
             ' and is reported as a data-set error. Every employee row uses an ID that is already
             ' in Vendors, so the foreign-key side holds.
-            myList.Relations.Add("VendorEmployees", _
-                                 myList.Tables("Vendors").Columns("ID"), _
-                                 myList.Tables("Employees").Columns("VendorID"))
+            vendorEmployeeSet.Relations.Add("VendorEmployees", _
+                                 vendorEmployeeSet.Tables("Vendors").Columns("ID"), _
+                                 vendorEmployeeSet.Tables("Employees").Columns("VendorID"))
 
-            dataSource = myList
+            dataSource = vendorEmployeeSet
 
             Return returnLog
         Catch ex As Exception

@@ -138,20 +138,20 @@ Namespace VendorData
                                 If excludeInValidOhsCert Then
                                     valid = Allocation.CheckVendorCertsOHS(dr.Item("RecordID"), dr.Item("OHS"))
                                     If valid Then
-                                        Dim dr1 As DataRow = dt.NewRow()
-                                        dr1.Item("RecordID") = CInt(dr.Item("RecordID"))
-                                        dr1.Item("Name") = IIf(IsDBNull(dr("Name")), "", dr("Name"))
-                                        dr1.Item("Suburb") = IIf(IsDBNull(dr("Suburb")), "", dr("Suburb"))
-                                        dr1.Item("State") = IIf(IsDBNull(dr("State")), "", dr("State"))
-                                        dt.Rows.Add(dr1)
+                                        Dim newRow As DataRow = dt.NewRow()
+                                        newRow.Item("RecordID") = CInt(dr.Item("RecordID"))
+                                        newRow.Item("Name") = IIf(IsDBNull(dr("Name")), "", dr("Name"))
+                                        newRow.Item("Suburb") = IIf(IsDBNull(dr("Suburb")), "", dr("Suburb"))
+                                        newRow.Item("State") = IIf(IsDBNull(dr("State")), "", dr("State"))
+                                        dt.Rows.Add(newRow)
                                     End If
                                 Else
-                                    Dim dr1 As DataRow = dt.NewRow()
-                                    dr1.Item("RecordID") = CInt(dr.Item("RecordID"))
-                                    dr1.Item("Name") = IIf(IsDBNull(dr("Name")), "", dr("Name"))
-                                    dr1.Item("Suburb") = IIf(IsDBNull(dr("Suburb")), "", dr("Suburb"))
-                                    dr1.Item("State") = IIf(IsDBNull(dr("State")), "", dr("State"))
-                                    dt.Rows.Add(dr1)
+                                    Dim newRow As DataRow = dt.NewRow()
+                                    newRow.Item("RecordID") = CInt(dr.Item("RecordID"))
+                                    newRow.Item("Name") = IIf(IsDBNull(dr("Name")), "", dr("Name"))
+                                    newRow.Item("Suburb") = IIf(IsDBNull(dr("Suburb")), "", dr("Suburb"))
+                                    newRow.Item("State") = IIf(IsDBNull(dr("State")), "", dr("State"))
+                                    dt.Rows.Add(newRow)
                                 End If
 
                             Loop
@@ -788,10 +788,10 @@ Namespace VendorData
                         Using (dr)
 
                             Do While dr.Read
-                                Dim dr1 As DataRow = suburbList.NewRow()
-                                dr1.Item("ID") = IIf(IsDBNull(dr("SuburbID")), 0, dr("SuburbID"))
-                                dr1.Item("ForeignID") = IIf(IsDBNull(dr("PriorityID")), 0, dr("PriorityID"))
-                                suburbList.Rows.Add(dr1)
+                                Dim newRow As DataRow = suburbList.NewRow()
+                                newRow.Item("ID") = IIf(IsDBNull(dr("SuburbID")), 0, dr("SuburbID"))
+                                newRow.Item("ForeignID") = IIf(IsDBNull(dr("PriorityID")), 0, dr("PriorityID"))
+                                suburbList.Rows.Add(newRow)
                             Loop
 
                         End Using
@@ -836,9 +836,9 @@ Namespace VendorData
                         Using (dr)
 
                             Do While dr.Read
-                                Dim dr1 As DataRow = jobTypeList.NewRow()
-                                dr1.Item("ID") = IIf(IsDBNull(dr("JobTypeID")), 0, dr("JobTypeID"))
-                                jobTypeList.Rows.Add(dr1)
+                                Dim newRow As DataRow = jobTypeList.NewRow()
+                                newRow.Item("ID") = IIf(IsDBNull(dr("JobTypeID")), 0, dr("JobTypeID"))
+                                jobTypeList.Rows.Add(newRow)
                             Loop
 
                         End Using
@@ -897,7 +897,7 @@ Namespace VendorData
         ''' Get the next available priority for the specified suburb
         ''' </summary>
         ''' <param name="suburbID">The ID of the suburb for which the next priority is required</param>
-        ''' <returns>The next availale pricority, else 0 if something went wrong</returns>
+        ''' <returns>The next available priority, else 0 if no priority row matches it</returns>
         ''' <remarks></remarks>
         Public Shared Function GetNextAvailableSuburbPriority(ByVal suburbID As Integer, ByVal companyID As Integer) As Integer
             Try
@@ -1060,7 +1060,7 @@ Namespace VendorData
                     cm.CommandType = CommandType.StoredProcedure
 
                     cm.Parameters.AddWithValue("@VendorID", vendorID)
-                    cm.Parameters.AddWithValue("@CompanyID", 66)
+                    cm.Parameters.AddWithValue("@CompanyID", Enums.ZaldenixCompanyID)
                     cm.Connection.Open()
 
                     Dim dr As SqlDataReader = cm.ExecuteReader(System.Data.CommandBehavior.CloseConnection)
