@@ -38,9 +38,7 @@ Public Class AsbestosResultsUoW
     ''' </summary>
     Public Function Save() As Boolean
         Dim easyBuildID, easyBuildUserID As Integer
-        Dim categoryID As Integer = 0
         Dim ok As Boolean = False
-        Dim ErrMsg As String = String.Empty
 
         easyBuildUserID = ApplicationServices.Permission.GetEasyBuildUserID(mUserID)
         easyBuildID = JobDetails.GetEasyBuildJobID(mJobViewID)

@@ -35,7 +35,6 @@ Public Class CollectExcessUoW
     Public Function Save(ByVal MethodName As String) As Boolean
         Dim easyBuildID, easyBuildUserID As Integer
         Dim ok As Boolean = False
-        Dim ErrMsg As String = String.Empty
 
         easyBuildUserID = ApplicationServices.Permission.GetEasyBuildUserID(mUserID)
         easyBuildID = JobDetails.GetEasyBuildJobID(mJobViewID)

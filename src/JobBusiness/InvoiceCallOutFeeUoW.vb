@@ -46,7 +46,6 @@ Public Class InvoiceCallOutFeeUoW
     ''' </summary>
     Public Function Save() As Boolean
         Dim easyBuildID, easyBuildUserID As Integer
-        Dim categoryID As Integer = 0
         Dim ok As Boolean = False
 
         Dim ErrMsg As String = String.Empty

@@ -72,7 +72,6 @@ Namespace JobBusiness
         End Sub
 
         Public Function Save() As Boolean
-            Dim sError As String = String.Empty
             Dim bSuccess As Boolean = False
             Dim GlassInvoiceTotal As Decimal
             ' These lookups and the user load run before the connection is opened, so they are
@@ -213,12 +212,10 @@ Namespace JobBusiness
         Protected Sub CreateQuotation(ByVal cn As SqlConnection, ByVal tr As SqlTransaction)
 
             Dim iLoop As Integer
-            Dim sError As String = String.Empty
             Dim Q As JobData.JobQuote.QuoteHeader
             Dim item As JobData.JobQuote.QuoteItem
             Dim liQ As New List(Of JobData.JobQuote.QuoteItem)
             Dim TotalPrice As Decimal = 0
-            Dim dMultiplePanelDiscount As Decimal = 0
             Dim sGlassUnit As String
             Dim lGlassUnit As New List(Of String)
 
@@ -286,7 +283,6 @@ Namespace JobBusiness
                 Dim dt As DataTable
                 Dim iLoop As Integer
                 Dim dtG As DataTable
-                Dim dtS As DataTable
                 Dim quoteHeaderID As Object
                 Dim VendorCostAmount As Double
                 Dim glassItemIDs As List(Of Integer)

@@ -74,7 +74,6 @@ Namespace VendorData
         Public Shared Function GetVendorGridSelect(ByVal Keyword As String) As String
 
             Dim searchKeywords() As String
-            Dim parameter As Integer = 0
             Dim separators() As Char = New Char(0) {" "c}
             Dim whereClause As String = String.Empty
 
